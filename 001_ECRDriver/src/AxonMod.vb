@@ -40,9 +40,9 @@ ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
         Dim Esito As Integer = InviaAxon(Totale1)
 
         If Esito = 0 Then
-            ErroriECR_.Esito = ECRErrors.NessunErrore
+            ErroriECR_.Esito = ECRErrors.EsitoOK
         Else
-            ErroriECR_.Esito = ECRErrors.ErrorePortaSeriale
+            ErroriECR_.Esito = ECRErrors.PortaNONValida
         End If
 
         Return ErroriECR_
@@ -377,7 +377,7 @@ ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
         ' pair an error with receipt data.
         ErroriECR_.Esito = InviaAxon(Totale1, True)
 
-        If ErroriECR_.Esito <> ECRErrors.NessunErrore Then
+        If ErroriECR_.Esito <> ECRErrors.EsitoOK Then
             ErroriECR_.Matricola = ""
             ErroriECR_.Chiusura = ""
             ErroriECR_.nDocumento = ""
@@ -411,7 +411,7 @@ ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
         Dim Larghezza As Int16 = 40
         ' Text that is empty after removing line breaks reports success without sending anything.
         If Trim(Replace(TxT, vbCr, "")) = "" Then
-            ErroriECR_.Esito = ECRErrors.NessunErrore
+            ErroriECR_.Esito = ECRErrors.EsitoOK
         Else
             Righe = Split(TxT, vbCr)
             For i = 0 To UBound(Righe)
@@ -618,7 +618,7 @@ ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
                                 Try
                                     Dim appo As String = IO.File.ReadAllText(FileScontrinoResponse)
                                     If InStr(appo, "<ESITO>OK</ESITO>") > 0 Then
-                                        InviaAxon = ECRErrors.NessunErrore
+                                        InviaAxon = ECRErrors.EsitoOK
                                     End If
                                     '' non gestisce gli errori...(se server spento)
                                     Exit Do
@@ -629,7 +629,7 @@ ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
                                 Aspetta(AttesaScontrino)
                             End If
                             If InizioLoad + TimeoutScontrino < TimeGet() Then
-                                InviaAxon = ECRErrors.TimeOutRaggiunto
+                                InviaAxon = ECRErrors.TimeOut_Risposta
                                 Exit Do
                             End If
                         Loop
@@ -642,13 +642,13 @@ ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
                     Else
                         ' Without waiting, success only means the ticket file was written. It does
                         ' not mean the device printed it.
-                        InviaAxon = ECRErrors.NessunErrore
+                        InviaAxon = ECRErrors.EsitoOK
                     End If
                 Else
-                    InviaAxon = ECRErrors.ErrorePortaSeriale
+                    InviaAxon = ECRErrors.PortaNONValida
                 End If
             Else
-                InviaAxon = ECRErrors.ErrorePortaSeriale
+                InviaAxon = ECRErrors.PortaNONValida
             End If
 
         Catch ex As Exception
@@ -804,7 +804,7 @@ ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
     Public Function Annullo_AxonFP(ByRef Registratoreset As ECRStructure, ByVal MatricolaAnnullo As String, ByVal DataAnnullo As Date, ByVal Chiusura As Integer, ByVal nScontrino As Integer) As ErroriECRStru
         Dim ErroriECR_ As New ErroriECRStru
         ' The error preset is overwritten by the result of the send.
-        ErroriECR_.Esito = ECRErrors.ErrorePortaSeriale
+        ErroriECR_.Esito = ECRErrors.PortaNONValida
         Registratore = Registratoreset
 
         Dim Totale1 As String = ""
@@ -819,4 +819,21 @@ ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
     End Function
 #End Region
 
+    Friend Function InviaAxon_DLL(Stringa As String, AspettaRisposta As Boolean, Reg As ECRStructure) As Int16
+        Throw New NotImplementedException()
+    End Function
+    Friend Sub GetDatiScontrinoAxon_DLL(ByRef ErroriECR_ As ErroriECRStru, Reg As ECRStructure)
+        Throw New NotImplementedException()
+    End Sub
+    Friend Function GetStatoRT_AxonFP_DLL(Reg As ECRStructure) As StatoRTStru
+        Throw New NotImplementedException()
+    End Function
+    ''' <summary>
+    ''' RT states read from the info file, as GetDescrizioneStatoRT names them.
+    ''' </summary>
+    Enum StatiRegistratore
+        Disconosciuto = 0
+        InServizio = 4
+        Dismessa = 5
+    End Enum
 End Module

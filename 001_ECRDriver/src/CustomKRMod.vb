@@ -2617,4 +2617,22 @@ EndIt:
         Return RitornoDaFunzione
     End Function
 
+    ''' <summary>
+    ''' Custom KR results; each is the ECRErrors code the caller receives in Esito.
+    ''' </summary>
+    Enum ErroriECR
+        AllOK = ECRErrors.EsitoOK
+        AllOK_withoutAction = ECRErrors.NONEseguito
+        UnknownError = ECRErrors.MancaCarta
+        TerminalNeedReadingX = ECRErrors.Effettuare_Chiusura
+        ErroreDiComunicazione = ECRErrors.TimeOut_Risposta
+        ErroreRegistrazioneCliente = ECRErrors.StampanteInErrore
+        FiscaleAperto = ECRErrors.StampanteAperta
+        NonInAttesa = ECRErrors.StampanteOccupata
+        NoIP = ECRErrors.ECRNONinRete
+        SocketConnessa = ECRErrors.ECRNONinRete
+        NoPortaCom = ECRErrors.PortaNONValida
+        NoProtocollo = ECRErrors.PortaNONValida
+        NoPrinter_DriverNotInstalled = ECRErrors.PortaNONValida
+    End Enum
 End Module

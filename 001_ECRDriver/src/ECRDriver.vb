@@ -884,6 +884,9 @@ Public Class ECRDriver
         <ComponentModel.Description("Comando NON Disponibile")> NONDisponibile = 10
         <ComponentModel.Description("Effettuare Chiusura")> Effettuare_Chiusura = 11
         <ComponentModel.Description("TimeOut Risposta")> TimeOut_Risposta = 12
+        <ComponentModel.Description("Documento Pendente")> DTRGODocPendente = 13
+        <ComponentModel.Description("Funzione NON Abilitata")> ECR_ErroreFunzioneNonAbilitata = 1010
+        <ComponentModel.Description("Stampante Occupata")> StampanteOccupata = 1099
         <ComponentModel.Description("NON Attivo")> NONAttivo = -999
     End Enum
     ''' <summary>

@@ -107,11 +107,11 @@ Module EpsonMod
                 If res <> 0 Then
                     Select Case res
                         Case ErrorCode.PortOccupata
-                            ComandoLiberoEpson.Esito = ECRErrors.ECR_PortaOccupata
+                            ComandoLiberoEpson.Esito = ECRErrors.PortaGiaAperta
                         Case ErrorCode.PortaInesistente
-                            ComandoLiberoEpson.Esito = ECRErrors.ECR_PortaInesistente
+                            ComandoLiberoEpson.Esito = ECRErrors.PortaNONValida
                         Case Else
-                            ComandoLiberoEpson.Esito = ECRErrors.ECR_ErrorePorta
+                            ComandoLiberoEpson.Esito = ECRErrors.PortaNONValida
                     End Select
                     GoTo ComandoLiberoEpson_Error
                 End If
@@ -152,7 +152,7 @@ Module EpsonMod
                             Else
                                 ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Stampante non raggiungibile exit connessione")
                                 res = ErrorCode.ServerNonTrovato
-                                ComandoLiberoEpson.Esito = ECRErrors.ECR_ServerNonTrovato
+                                ComandoLiberoEpson.Esito = ECRErrors.ECRNONinRete
                                 GoTo ComandoLiberoEpson_Error
                             End If
                         End If
@@ -175,7 +175,7 @@ Module EpsonMod
             Loop
             ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Stampante non raggiungibile exit connessione")
             res = ErrorCode.ServerNonTrovato
-            ComandoLiberoEpson.Esito = ECRErrors.ECR_ServerNonTrovato
+            ComandoLiberoEpson.Esito = ECRErrors.ECRNONinRete
             GoTo ComandoLiberoEpson_Error
 connect:
             GoTo connectionOK2
@@ -380,11 +380,11 @@ ComandoLiberoEpson_Error:
                 If res <> 0 Then
                     Select Case res
                         Case ErrorCode.PortOccupata
-                            ScontrinoEpsonFP.Esito = ECRErrors.ECR_PortaOccupata
+                            ScontrinoEpsonFP.Esito = ECRErrors.PortaGiaAperta
                         Case ErrorCode.PortaInesistente
-                            ScontrinoEpsonFP.Esito = ECRErrors.ECR_PortaInesistente
+                            ScontrinoEpsonFP.Esito = ECRErrors.PortaNONValida
                         Case Else
-                            ScontrinoEpsonFP.Esito = ECRErrors.ECR_ErrorePorta
+                            ScontrinoEpsonFP.Esito = ECRErrors.PortaNONValida
                     End Select
                     GoTo ScontrinoEpsonFP_Error
                 End If
@@ -421,7 +421,7 @@ ComandoLiberoEpson_Error:
                             Else
                                 ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Stampante non raggiungibile exit connessione")
                                 res = ErrorCode.ServerNonTrovato
-                                ScontrinoEpsonFP.Esito = ECRErrors.ECR_ServerNonTrovato
+                                ScontrinoEpsonFP.Esito = ECRErrors.ECRNONinRete
                                 GoTo ScontrinoEpsonFP_Error
                             End If
                         End If
@@ -444,7 +444,7 @@ ComandoLiberoEpson_Error:
             Loop
             ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Stampante non raggiungibile exit connessione")
             res = ErrorCode.ServerNonTrovato
-            ScontrinoEpsonFP.Esito = ECRErrors.ECR_ServerNonTrovato
+            ScontrinoEpsonFP.Esito = ECRErrors.ECRNONinRete
             GoTo ScontrinoEpsonFP_Error
 connect:
             GoTo connectionOK2
@@ -462,13 +462,13 @@ connectionOK2:
             Case VerificaEpson.StampanteOK
                 PrimaRiga = True
             Case VerificaEpson.CopercioAperto
-                ScontrinoEpsonFP.Esito = ECRErrors.ECR_CoperchioAperto
+                ScontrinoEpsonFP.Esito = ECRErrors.StampanteAperta
                 GoTo ScontrinoEpsonFP_Error
             Case VerificaEpson.MancaCarta
-                ScontrinoEpsonFP.Esito = ECRErrors.ECR_MancaCarta
+                ScontrinoEpsonFP.Esito = ECRErrors.MancaCarta
                 GoTo ScontrinoEpsonFP_Error
             Case Else
-                ScontrinoEpsonFP.Esito = ECRErrors.ECR_Generico
+                ScontrinoEpsonFP.Esito = ECRErrors.StampanteInErrore
                 GoTo ScontrinoEpsonFP_Error
         End Select
 
@@ -585,7 +585,7 @@ connectionOK2:
 
             StringaCassa = "10780140101REFUND " & MyRight("0000" & ResoRT_Chiusura, 4) & " " & MyRight("0000" & ResoRT_nScontrino, 4) & " " & Format(ResoRT_Data, "ddMMyyyy") & " " & ResoRT_Matricola
             res = InviaEpson(StringaCassa, False)
-            ScontrinoEpsonFP.Esito = ECRErrors.Nessuno
+            ScontrinoEpsonFP.Esito = ECRErrors.EsitoOK
         End If
 
         ' Apro lo scontrino
@@ -648,7 +648,7 @@ connectionOK2:
                             ScontrinoEpsonFP.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
                             GoTo ScontrinoEpsonFP_Error
                         ElseIf res <> -1 Then
-                            ScontrinoEpsonFP.Esito = ECRErrors.ECR_Generico
+                            ScontrinoEpsonFP.Esito = ECRErrors.StampanteInErrore
                             GoTo ScontrinoEpsonFP_Error
                         End If
                     Else
@@ -693,7 +693,7 @@ connectionOK2:
                                 ScontrinoEpsonFP.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
                                 GoTo ScontrinoEpsonFP_Error
                             ElseIf res <> -1 Then
-                                ScontrinoEpsonFP.Esito = ECRErrors.ECR_Generico
+                                ScontrinoEpsonFP.Esito = ECRErrors.StampanteInErrore
                                 GoTo ScontrinoEpsonFP_Error
                             End If
                         End If
@@ -714,7 +714,7 @@ connectionOK2:
                                 ScontrinoEpsonFP.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
                                 GoTo ScontrinoEpsonFP_Error
                             ElseIf res <> -1 Then
-                                ScontrinoEpsonFP.Esito = ECRErrors.ECR_Generico
+                                ScontrinoEpsonFP.Esito = ECRErrors.StampanteInErrore
                                 GoTo ScontrinoEpsonFP_Error
                             End If
                         Else
@@ -729,7 +729,7 @@ connectionOK2:
                                     ScontrinoEpsonFP.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
                                     GoTo ScontrinoEpsonFP_Error
                                 ElseIf res <> -1 Then
-                                    ScontrinoEpsonFP.Esito = ECRErrors.ECR_Generico
+                                    ScontrinoEpsonFP.Esito = ECRErrors.StampanteInErrore
                                     GoTo ScontrinoEpsonFP_Error
                                 End If
                             End If
@@ -744,7 +744,7 @@ connectionOK2:
                                     ScontrinoEpsonFP.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
                                     GoTo ScontrinoEpsonFP_Error
                                 ElseIf res <> -1 Then
-                                    ScontrinoEpsonFP.Esito = ECRErrors.ECR_Generico
+                                    ScontrinoEpsonFP.Esito = ECRErrors.StampanteInErrore
                                     GoTo ScontrinoEpsonFP_Error
                                 End If
                             End If
@@ -772,7 +772,7 @@ connectionOK2:
                         ScontrinoEpsonFP.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
                         GoTo ScontrinoEpsonFP_Error
                     ElseIf res <> -1 Then
-                        ScontrinoEpsonFP.Esito = ECRErrors.ECR_Generico
+                        ScontrinoEpsonFP.Esito = ECRErrors.StampanteInErrore
                         GoTo ScontrinoEpsonFP_Error
                     End If
 
@@ -800,7 +800,7 @@ connectionOK2:
                         ScontrinoEpsonFP.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
                         GoTo ScontrinoEpsonFP_Error
                     ElseIf res <> -1 Then
-                        ScontrinoEpsonFP.Esito = ECRErrors.ECR_Generico
+                        ScontrinoEpsonFP.Esito = ECRErrors.StampanteInErrore
                         GoTo ScontrinoEpsonFP_Error
                     End If
 
@@ -818,7 +818,7 @@ connectionOK2:
                         ScontrinoEpsonFP.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
                         GoTo ScontrinoEpsonFP_Error
                     ElseIf res <> -1 Then
-                        ScontrinoEpsonFP.Esito = ECRErrors.ECR_Generico
+                        ScontrinoEpsonFP.Esito = ECRErrors.StampanteInErrore
                         GoTo ScontrinoEpsonFP_Error
                     End If
 
@@ -835,7 +835,7 @@ connectionOK2:
                         ScontrinoEpsonFP.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
                         GoTo ScontrinoEpsonFP_Error
                     ElseIf res <> -1 Then
-                        ScontrinoEpsonFP.Esito = ECRErrors.ECR_Generico
+                        ScontrinoEpsonFP.Esito = ECRErrors.StampanteInErrore
                         GoTo ScontrinoEpsonFP_Error
                     End If
 
@@ -859,7 +859,7 @@ connectionOK2:
                                 ScontrinoEpsonFP.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
                                 GoTo ScontrinoEpsonFP_Error
                             ElseIf res <> -1 Then
-                                ScontrinoEpsonFP.Esito = ECRErrors.ECR_Generico
+                                ScontrinoEpsonFP.Esito = ECRErrors.StampanteInErrore
                                 GoTo ScontrinoEpsonFP_Error
                             End If
                         ElseIf Len(ContoStampa(i).Descrizione) = 16 Then
@@ -870,7 +870,7 @@ connectionOK2:
                                 ScontrinoEpsonFP.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
                                 GoTo ScontrinoEpsonFP_Error
                             ElseIf res <> -1 Then
-                                ScontrinoEpsonFP.Esito = ECRErrors.ECR_Generico
+                                ScontrinoEpsonFP.Esito = ECRErrors.StampanteInErrore
                                 GoTo ScontrinoEpsonFP_Error
                             End If
                         End If
@@ -895,7 +895,7 @@ connectionOK2:
                             ScontrinoEpsonFP.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
                             GoTo ScontrinoEpsonFP_Error
                         ElseIf res <> -1 Then
-                            ScontrinoEpsonFP.Esito = ECRErrors.ECR_Generico
+                            ScontrinoEpsonFP.Esito = ECRErrors.StampanteInErrore
                             GoTo ScontrinoEpsonFP_Error
                         End If
                     Else
@@ -911,7 +911,7 @@ connectionOK2:
                                     ScontrinoEpsonFP.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
                                     GoTo ScontrinoEpsonFP_Error
                                 ElseIf res <> -1 Then
-                                    ScontrinoEpsonFP.Esito = ECRErrors.ECR_Generico
+                                    ScontrinoEpsonFP.Esito = ECRErrors.StampanteInErrore
                                     GoTo ScontrinoEpsonFP_Error
                                 End If
                             End If
@@ -930,7 +930,7 @@ connectionOK2:
                                         ScontrinoEpsonFP.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
                                         GoTo ScontrinoEpsonFP_Error
                                     ElseIf res <> -1 Then
-                                        ScontrinoEpsonFP.Esito = ECRErrors.ECR_Generico
+                                        ScontrinoEpsonFP.Esito = ECRErrors.StampanteInErrore
                                         GoTo ScontrinoEpsonFP_Error
                                     End If
                                     LotteryCode = ""
@@ -987,7 +987,7 @@ connectionOK2:
                             ScontrinoEpsonFP.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
                             GoTo ScontrinoEpsonFP_Error
                         ElseIf res <> -1 Then
-                            ScontrinoEpsonFP.Esito = ECRErrors.ECR_Generico
+                            ScontrinoEpsonFP.Esito = ECRErrors.StampanteInErrore
                             GoTo ScontrinoEpsonFP_Error
                         End If
 
@@ -1014,7 +1014,7 @@ connectionOK2:
                         ScontrinoEpsonFP.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
                         GoTo ScontrinoEpsonFP_Error
                     ElseIf res <> -1 Then
-                        ScontrinoEpsonFP.Esito = ECRErrors.ECR_Generico
+                        ScontrinoEpsonFP.Esito = ECRErrors.StampanteInErrore
                         GoTo ScontrinoEpsonFP_Error
                     End If
                     LotteryCode = ""
@@ -1027,7 +1027,7 @@ connectionOK2:
                     ScontrinoEpsonFP.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
                     GoTo ScontrinoEpsonFP_Error
                 ElseIf res <> -1 Then
-                    ScontrinoEpsonFP.Esito = ECRErrors.ECR_Generico
+                    ScontrinoEpsonFP.Esito = ECRErrors.StampanteInErrore
                     GoTo ScontrinoEpsonFP_Error
                 End If
             End If
@@ -1042,7 +1042,7 @@ connectionOK2:
                 ScontrinoEpsonFP.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
                 GoTo ScontrinoEpsonFP_Error
             ElseIf res <> -1 Then
-                ScontrinoEpsonFP.Esito = ECRErrors.ECR_Generico
+                ScontrinoEpsonFP.Esito = ECRErrors.StampanteInErrore
                 GoTo ScontrinoEpsonFP_Error
             End If
 
@@ -1051,7 +1051,7 @@ connectionOK2:
         ' Esito is set to Nessuno before the GDFE block, so a failure in that block returns with
         ' Nessuno and the identifiers kept.
         Aspetta(5)
-        ScontrinoEpsonFP.Esito = ECRErrors.Nessuno
+        ScontrinoEpsonFP.Esito = ECRErrors.EsitoOK
         ' The warning is a separate document. It opens with "106301", prints lines of "1064011"
         ' plus 40 columns and closes with "106501". GDFE is cleared only after every line
         ' succeeds.
@@ -1134,7 +1134,7 @@ ScontrinoEpsonFP_Error:
 
         ' On any failure the identifiers are blanked, so the caller gets empty values instead of
         ' ones read before the error.
-        If ScontrinoEpsonFP.Esito <> ECRErrors.Nessuno Then
+        If ScontrinoEpsonFP.Esito <> ECRErrors.EsitoOK Then
             ScontrinoEpsonFP.Matricola = ""
             ScontrinoEpsonFP.Chiusura = ""
             ScontrinoEpsonFP.nDocumento = ""
@@ -1257,11 +1257,11 @@ ScontrinoEpsonFP_Error:
                 If NumeroProgressivo <> 0 Then
                     Select Case NumeroProgressivo
                         Case ErrorCode.PortOccupata
-                            StampaSuECREpsonFP.Esito = ECRErrors.ECR_PortaOccupata
+                            StampaSuECREpsonFP.Esito = ECRErrors.PortaGiaAperta
                         Case ErrorCode.PortaInesistente
-                            StampaSuECREpsonFP.Esito = ECRErrors.ECR_PortaInesistente
+                            StampaSuECREpsonFP.Esito = ECRErrors.PortaNONValida
                         Case Else
-                            StampaSuECREpsonFP.Esito = ECRErrors.ECR_Generico
+                            StampaSuECREpsonFP.Esito = ECRErrors.StampanteInErrore
                     End Select
                     GoTo ConnectionError
                 End If
@@ -1304,11 +1304,11 @@ ScontrinoEpsonFP_Error:
                 End If
             Loop
             ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Stampante non raggiungibile exit connessione")
-            StampaSuECREpsonFP.Esito = ECRErrors.ECR_ServerConnessioneNonTrovato
+            StampaSuECREpsonFP.Esito = ECRErrors.ECRNONinRete
             GoTo StampaSuECREpsonFP_Error
 connect:
 
-            StampaSuECREpsonFP.Esito = ECRErrors.ECR_ServerConnessioneNonTrovato
+            StampaSuECREpsonFP.Esito = ECRErrors.ECRNONinRete
             GoTo StampaSuECREpsonFP_Error
 connectionOK:
             On Error GoTo 0
@@ -1319,13 +1319,13 @@ connectionOK:
             Case VerificaEpson.StampanteOK
 
             Case VerificaEpson.CopercioAperto
-                StampaSuECREpsonFP.Esito = ECRErrors.ECR_CoperchioAperto
+                StampaSuECREpsonFP.Esito = ECRErrors.StampanteAperta
                 GoTo StampaSuECREpsonFP_Error
             Case VerificaEpson.MancaCarta
-                StampaSuECREpsonFP.Esito = ECRErrors.ECR_MancaCarta
+                StampaSuECREpsonFP.Esito = ECRErrors.MancaCarta
                 GoTo StampaSuECREpsonFP_Error
             Case Else
-                StampaSuECREpsonFP.Esito = ECRErrors.ECR_Generico
+                StampaSuECREpsonFP.Esito = ECRErrors.StampanteInErrore
                 GoTo StampaSuECREpsonFP_Error
         End Select
         '
@@ -1413,7 +1413,7 @@ connectionOK:
         If NumeroProgressivo <> 0 Then GoTo StampaSuECREpsonFP_Error
 
 
-        StampaSuECREpsonFP.Esito = ECRErrors.Nessuno
+        StampaSuECREpsonFP.Esito = ECRErrors.EsitoOK
 
 StampaSuECREpsonFP_Error:
         ' Disabilito la gestione degli errori
@@ -1435,7 +1435,7 @@ ConnectionError:
         ' NumeroProgressivo holds whatever was stored in it last (port error, status result or
         ' print result). Any nonzero value forces ECR_Generico.
         If NumeroProgressivo <> 0 Then
-            StampaSuECREpsonFP.Esito = ECRErrors.ECR_Generico
+            StampaSuECREpsonFP.Esito = ECRErrors.StampanteInErrore
         End If
         StringaNF = ""
         ' The pause grows with the document at 20 per line after the first. Example: 51 lines give
@@ -1515,12 +1515,12 @@ ConnectionError:
                     Loop
                     If Connected = False Then
                         ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Stampante non raggiungibile exit connessione")
-                        ScriviDisplayEpsonFP.Esito = ECRErrors.ECR_ServerConnessioneNonTrovato
+                        ScriviDisplayEpsonFP.Esito = ECRErrors.ECRNONinRete
                         GoTo ScriviDisplayEpsonFP_Error
                     End If
                 Else
                     ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Stampante non raggiungibile exit connessione")
-                    ScriviDisplayEpsonFP.Esito = ECRErrors.ECR_ServerConnessioneNonTrovato
+                    ScriviDisplayEpsonFP.Esito = ECRErrors.ECRNONinRete
                     GoTo ScriviDisplayEpsonFP_Error
                 End If
 
@@ -1532,7 +1532,7 @@ ConnectionError:
         Riga2 = Left(Riga2 & Space(20), 20)
         InviaDisplay("1062012" & Riga1 & Riga2 & "01")
 
-        ScriviDisplayEpsonFP.Esito = ECRErrors.Nessuno
+        ScriviDisplayEpsonFP.Esito = ECRErrors.EsitoOK
 
 ScriviDisplayEpsonFP_Error:
         ' Chiudo la Porta di comunicazione se richiesto
@@ -1612,12 +1612,12 @@ ScriviDisplayEpsonFP_Error:
                     Loop
                     If Connected = False Then
                         ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Stampante non raggiungibile exit connessione")
-                        LetturaFiscaleEpsonFP.Esito = ECRErrors.ECR_ServerConnessioneNonTrovato
+                        LetturaFiscaleEpsonFP.Esito = ECRErrors.ECRNONinRete
                         GoTo LetturaFiscaleEpsonFP_Error
                     End If
                 Else
                     ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Stampante non raggiungibile exit connessione")
-                    LetturaFiscaleEpsonFP.Esito = ECRErrors.ECR_ServerConnessioneNonTrovato
+                    LetturaFiscaleEpsonFP.Esito = ECRErrors.ECRNONinRete
                     GoTo LetturaFiscaleEpsonFP_Error
                 End If
 
@@ -1633,9 +1633,9 @@ ScriviDisplayEpsonFP_Error:
         If NumeroProgressivo = 22 Then
             LetturaFiscaleEpsonFP.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
         ElseIf NumeroProgressivo <> -1 Then
-            LetturaFiscaleEpsonFP.Esito = ECRErrors.ECR_Generico
+            LetturaFiscaleEpsonFP.Esito = ECRErrors.StampanteInErrore
         Else
-            LetturaFiscaleEpsonFP.Esito = ECRErrors.Nessuno
+            LetturaFiscaleEpsonFP.Esito = ECRErrors.EsitoOK
         End If
 
 LetturaFiscaleEpsonFP_Error:
@@ -1721,12 +1721,12 @@ LetturaFiscaleEpsonFP_Error:
                     Loop
                     If Connected = False Then
                         ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Stampante non raggiungibile exit connessione")
-                        ChiusuraFiscaleEpsonFP.Esito = ECRErrors.ECR_ServerConnessioneNonTrovato
+                        ChiusuraFiscaleEpsonFP.Esito = ECRErrors.ECRNONinRete
                         GoTo ChiusuraFiscaleEpsonFP_Error
                     End If
                 Else
                     ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Stampante non raggiungibile exit connessione")
-                    ChiusuraFiscaleEpsonFP.Esito = ECRErrors.ECR_ServerConnessioneNonTrovato
+                    ChiusuraFiscaleEpsonFP.Esito = ECRErrors.ECRNONinRete
                     GoTo ChiusuraFiscaleEpsonFP_Error
                 End If
             End If
@@ -1742,7 +1742,7 @@ LetturaFiscaleEpsonFP_Error:
             If NumeroProgressivo = 22 Then
                 ChiusuraFiscaleEpsonFP.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
             ElseIf NumeroProgressivo <> -1 Then
-                ChiusuraFiscaleEpsonFP.Esito = ECRErrors.ECR_Generico
+                ChiusuraFiscaleEpsonFP.Esito = ECRErrors.StampanteInErrore
             End If
         End If
 
@@ -1753,10 +1753,10 @@ LetturaFiscaleEpsonFP_Error:
         If NumeroProgressivo = 22 Then
             ChiusuraFiscaleEpsonFP.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
         ElseIf NumeroProgressivo <> -1 Then
-            ChiusuraFiscaleEpsonFP.Esito = ECRErrors.ECR_Generico
+            ChiusuraFiscaleEpsonFP.Esito = ECRErrors.StampanteInErrore
         Else
             ' The "300101" outcome is assigned last, so it decides Esito when both commands run.
-            ChiusuraFiscaleEpsonFP.Esito = ECRErrors.Nessuno
+            ChiusuraFiscaleEpsonFP.Esito = ECRErrors.EsitoOK
         End If
 
 ChiusuraFiscaleEpsonFP_Error:
@@ -1843,12 +1843,12 @@ ChiusuraFiscaleEpsonFP_Error:
                     Loop
                     If Connected = False Then
                         ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Stampante non raggiungibile exit connessione")
-                        ApriCassettoEpsonFP.Esito = ECRErrors.ECR_ServerConnessioneNonTrovato
+                        ApriCassettoEpsonFP.Esito = ECRErrors.ECRNONinRete
                         GoTo ApriCassettoEpsonFP_Error
                     End If
                 Else
                     ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Stampante non raggiungibile exit connessione")
-                    ApriCassettoEpsonFP.Esito = ECRErrors.ECR_ServerConnessioneNonTrovato
+                    ApriCassettoEpsonFP.Esito = ECRErrors.ECRNONinRete
                     GoTo ApriCassettoEpsonFP_Error
                 End If
 
@@ -1858,7 +1858,7 @@ ChiusuraFiscaleEpsonFP_Error:
         InviaEpson("105001", False)
 
 
-        ApriCassettoEpsonFP.Esito = ECRErrors.Nessuno
+        ApriCassettoEpsonFP.Esito = ECRErrors.EsitoOK
 
 ApriCassettoEpsonFP_Error:
         ' Chiudo la Porta di comunicazione se richiesto
@@ -1941,12 +1941,12 @@ ApriCassettoEpsonFP_Error:
                     Loop
                     If Connected = False Then
                         ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Stampante non raggiungibile exit connessione")
-                        RistampaUltimoScontrinoEpsonFP.Esito = ECRErrors.ECR_ServerConnessioneNonTrovato
+                        RistampaUltimoScontrinoEpsonFP.Esito = ECRErrors.ECRNONinRete
                         GoTo RistampaUltimoScontrinoEpsonFP_Error
                     End If
                 Else
                     ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Stampante non raggiungibile exit connessione")
-                    RistampaUltimoScontrinoEpsonFP.Esito = ECRErrors.ECR_ServerConnessioneNonTrovato
+                    RistampaUltimoScontrinoEpsonFP.Esito = ECRErrors.ECRNONinRete
                     GoTo RistampaUltimoScontrinoEpsonFP_Error
                 End If
 
@@ -1962,9 +1962,9 @@ ApriCassettoEpsonFP_Error:
         If NumeroProgressivo = 22 Then
             RistampaUltimoScontrinoEpsonFP.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
         ElseIf NumeroProgressivo <> -1 Then
-            RistampaUltimoScontrinoEpsonFP.Esito = ECRErrors.ECR_Generico
+            RistampaUltimoScontrinoEpsonFP.Esito = ECRErrors.StampanteInErrore
         Else
-            RistampaUltimoScontrinoEpsonFP.Esito = ECRErrors.Nessuno
+            RistampaUltimoScontrinoEpsonFP.Esito = ECRErrors.EsitoOK
         End If
 
 RistampaUltimoScontrinoEpsonFP_Error:
@@ -2051,12 +2051,12 @@ RistampaUltimoScontrinoEpsonFP_Error:
                     Loop
                     If Connected = False Then
                         ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Stampante non raggiungibile exit connessione")
-                        StampaMemoriaFiscaleEpsonFP.Esito = ECRErrors.ECR_ServerConnessioneNonTrovato
+                        StampaMemoriaFiscaleEpsonFP.Esito = ECRErrors.ECRNONinRete
                         GoTo StampaMemoriaFiscaleEpsonFP_Error
                     End If
                 Else
                     ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Stampante non raggiungibile exit connessione")
-                    StampaMemoriaFiscaleEpsonFP.Esito = ECRErrors.ECR_ServerConnessioneNonTrovato
+                    StampaMemoriaFiscaleEpsonFP.Esito = ECRErrors.ECRNONinRete
                     GoTo StampaMemoriaFiscaleEpsonFP_Error
                 End If
 
@@ -2074,9 +2074,9 @@ RistampaUltimoScontrinoEpsonFP_Error:
         If NumeroProgressivo = 22 Then
             StampaMemoriaFiscaleEpsonFP.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
         ElseIf NumeroProgressivo <> -1 Then
-            StampaMemoriaFiscaleEpsonFP.Esito = ECRErrors.ECR_Generico
+            StampaMemoriaFiscaleEpsonFP.Esito = ECRErrors.StampanteInErrore
         Else
-            StampaMemoriaFiscaleEpsonFP.Esito = ECRErrors.Nessuno
+            StampaMemoriaFiscaleEpsonFP.Esito = ECRErrors.EsitoOK
         End If
 
 StampaMemoriaFiscaleEpsonFP_Error:
@@ -2155,12 +2155,12 @@ StampaMemoriaFiscaleEpsonFP_Error:
                     Loop
                     If Connected = False Then
                         ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Stampante non raggiungibile exit connessione")
-                        StampaGiornaleDiFondoEpsonFP.Esito = ECRErrors.ECR_ServerConnessioneNonTrovato
+                        StampaGiornaleDiFondoEpsonFP.Esito = ECRErrors.ECRNONinRete
                         GoTo StampaGiornaleDiFondoEpsonFP_Error
                     End If
                 Else
                     ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Stampante non raggiungibile exit connessione")
-                    StampaGiornaleDiFondoEpsonFP.Esito = ECRErrors.ECR_ServerConnessioneNonTrovato
+                    StampaGiornaleDiFondoEpsonFP.Esito = ECRErrors.ECRNONinRete
                     GoTo StampaGiornaleDiFondoEpsonFP_Error
                 End If
 
@@ -2178,9 +2178,9 @@ StampaMemoriaFiscaleEpsonFP_Error:
         If NumeroProgressivo = 22 Then
             StampaGiornaleDiFondoEpsonFP.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
         ElseIf NumeroProgressivo <> -1 Then
-            StampaGiornaleDiFondoEpsonFP.Esito = ECRErrors.ECR_Generico
+            StampaGiornaleDiFondoEpsonFP.Esito = ECRErrors.StampanteInErrore
         Else
-            StampaGiornaleDiFondoEpsonFP.Esito = ECRErrors.Nessuno
+            StampaGiornaleDiFondoEpsonFP.Esito = ECRErrors.EsitoOK
         End If
 
 StampaGiornaleDiFondoEpsonFP_Error:
@@ -2258,12 +2258,12 @@ StampaGiornaleDiFondoEpsonFP_Error:
                 Loop
                 If Connected = False Then
                     ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Stampante non raggiungibile exit connessione")
-                    LeggiDataCassaEpsonFP.Esito = ECRErrors.ECR_ServerConnessioneNonTrovato
+                    LeggiDataCassaEpsonFP.Esito = ECRErrors.ECRNONinRete
                     GoTo LeggiDataCassaEpsonFP_Error
                 End If
             Else
                 ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Stampante non raggiungibile exit connessione")
-                LeggiDataCassaEpsonFP.Esito = ECRErrors.ECR_ServerConnessioneNonTrovato
+                LeggiDataCassaEpsonFP.Esito = ECRErrors.ECRNONinRete
                 GoTo LeggiDataCassaEpsonFP_Error
             End If
 
@@ -2287,10 +2287,10 @@ StampaGiornaleDiFondoEpsonFP_Error:
         If Len(StringaEco = 10) <> 0 Then
             LeggiDataCassaEpsonFP.Dati = Mid(StringaEco, 1, 2) & "/" & Mid(StringaEco, 3, 2) & "/" & 2000 + Val(Mid(StringaEco, 5, 2)) & " " & Mid(StringaEco, 7, 2) & ":" & Mid(StringaEco, 9, 2)
             If IsDate(LeggiDataCassaEpsonFP.Dati) Then
-                LeggiDataCassaEpsonFP.Esito = ECRErrors.Nessuno
+                LeggiDataCassaEpsonFP.Esito = ECRErrors.EsitoOK
             Else
                 LeggiDataCassaEpsonFP.Dati = ""
-                LeggiDataCassaEpsonFP.Esito = ECRErrors.ECR_Generico
+                LeggiDataCassaEpsonFP.Esito = ECRErrors.StampanteInErrore
             End If
         End If
 
@@ -3000,12 +3000,12 @@ VerificaStato_error:
                     Loop
                     If Connected = False Then
                         ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Stampante non raggiungibile exit connessione")
-                        GetStatoRT_EpsonFP.Esito = ECRErrors.ECR_ServerConnessioneNonTrovato
+                        GetStatoRT_EpsonFP.Esito = ECRErrors.ECRNONinRete
                         GoTo GetStatoRT_EpsonFP_Error
                     End If
                 Else
                     ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Stampante non raggiungibile exit connessione")
-                    GetStatoRT_EpsonFP.Esito = ECRErrors.ECR_ServerConnessioneNonTrovato
+                    GetStatoRT_EpsonFP.Esito = ECRErrors.ECRNONinRete
                     GoTo GetStatoRT_EpsonFP_Error
                 End If
 
@@ -3075,7 +3075,7 @@ VerificaStato_error:
             GetStatoRT_EpsonFP.OccupazioneDGFE = CInt(Val(Mid(StringaEco, InStr(StringaEco, "1077") + 4 + 3, 2)))
         End If
         '
-        GetStatoRT_EpsonFP.Esito = ECRErrors.Nessuno
+        GetStatoRT_EpsonFP.Esito = ECRErrors.EsitoOK
 GetStatoRT_EpsonFP_Error:
         ' Chiudo la Porta di comunicazione Se richiesto
         '
@@ -3150,12 +3150,12 @@ GetStatoRT_EpsonFP_Error:
                     Loop
                     If Connected = False Then
                         ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Stampante non raggiungibile exit connessione")
-                        Annullo_EpsonFP.Esito = ECRErrors.ECR_ServerConnessioneNonTrovato
+                        Annullo_EpsonFP.Esito = ECRErrors.ECRNONinRete
                         GoTo Annullo_EpsonFP_Error
                     End If
                 Else
                     ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Stampante non raggiungibile exit connessione")
-                    Annullo_EpsonFP.Esito = ECRErrors.ECR_ServerConnessioneNonTrovato
+                    Annullo_EpsonFP.Esito = ECRErrors.ECRNONinRete
                     GoTo Annullo_EpsonFP_Error
                 End If
 
@@ -3187,7 +3187,7 @@ GetStatoRT_EpsonFP_Error:
             If res <> -1 Then
                 GoTo Annullo_EpsonFP_Error
             End If
-            Annullo_EpsonFP.Esito = ECRErrors.Nessuno
+            Annullo_EpsonFP.Esito = ECRErrors.EsitoOK
         ElseIf stat = "1" Then 'head aperto
             Annullo_EpsonFP.Esito = 0
         Else
@@ -3213,4 +3213,51 @@ Annullo_EpsonFP_Error:
         On Error GoTo 0
     End Function
 
+    Friend Const STX As Integer = 2
+    Friend Const ETX As Integer = 3
+    ''' <summary>
+    ''' Err.Number after SerialPort.Open, as the sibling modules test it.
+    ''' </summary>
+    Enum ErrorCode
+        PortOccupata = 5
+        PortaInesistente = 57
+        ServerNonTrovato = 8
+    End Enum
+    ''' <summary>
+    ''' Results of VerificaStato.
+    ''' </summary>
+    Enum VerificaEpson
+        StampanteOK = -1
+        MancaCarta = 2
+        CopercioAperto = 3
+    End Enum
+    ''' <summary>
+    ''' ContoStru.Tipo row codes, the same as the other modules and H2000RT's CONTODETTTYPE.
+    ''' </summary>
+    Enum TipoDett
+        Item = 1
+        Reparto = 2
+        PrimoSconto = 3
+        Sconto = 4
+        SecondoSconto = 5
+        Maggiorazione = 6
+        Pagamento = -1
+        ContoEsplicito = -2
+        Commento1 = 20
+        Commento2 = 21
+        AcquisizioneBarcode = 22
+        PagamentoApertoFisso = 23
+        Cliente = 24
+    End Enum
 End Module
+''' <summary>
+''' Payment kinds in ContoStru.RepartoCassa for Epson (1, cash, falls to Case Else).
+''' </summary>
+Public Enum TipoCassa
+    Assegni = 2
+    CartaCredito = 3
+    VoucherToSeller = 4
+    BuoniPastoToSeller = 5
+    TicketMaxFast = 6
+    SpecialPaymentItaly = 7
+End Enum

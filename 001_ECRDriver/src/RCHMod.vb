@@ -91,11 +91,11 @@ Module RCHMod
 
                     If Connected = False Then
                         'SCADUTO IL TEMPO PER CONNETTERMI
-                        ComandoLiberoRCH.Esito = ECRErrors.NonConnesso
+                        ComandoLiberoRCH.Esito = ECRErrors.ECRNONinRete
                         GoTo Fine
                     End If
                 Else
-                    ComandoLiberoRCH.Esito = ECRErrors.NonConnesso
+                    ComandoLiberoRCH.Esito = ECRErrors.ECRNONinRete
                     GoTo Fine
                 End If
             End If
@@ -106,11 +106,11 @@ Module RCHMod
 
         ' 22 becomes UscireSuECR; any code other than -1 becomes GeneriEvenutali.
         If Risposta = 22 Then
-            ComandoLiberoRCH.Esito = ECRErrors.UscireSuECR
+            ComandoLiberoRCH.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
         ElseIf Risposta <> -1 Then
-            ComandoLiberoRCH.Esito = ECRErrors.GeneriEvenutali
+            ComandoLiberoRCH.Esito = ECRErrors.StampanteInErrore
         Else
-            ComandoLiberoRCH.Esito = ECRErrors.Esito_OK
+            ComandoLiberoRCH.Esito = ECRErrors.EsitoOK
         End If
 
 Fine:
@@ -197,11 +197,11 @@ CopriLan:
             Select Case Err.Number
                 Case 0
                 Case 5
-                    ScontrinoRCH.Esito = ECRErrors.PortaNA
+                    ScontrinoRCH.Esito = ECRErrors.PortaNONValida
 
                     GoTo Tronca
                 Case 57
-                    ScontrinoRCH.Esito = ECRErrors.PortaOccupata
+                    ScontrinoRCH.Esito = ECRErrors.PortaGiaAperta
 
                     GoTo Tronca
                 Case Else
@@ -251,7 +251,7 @@ Connetti1:
                                 Beep()
                                 GoTo Connetti1
                             Else
-                                ScontrinoRCH.Esito = ECRErrors.NonRaggiungibile
+                                ScontrinoRCH.Esito = ECRErrors.ECRNONinRete
 
                                 GoTo Tronca
                             End If
@@ -279,7 +279,7 @@ Connetti1:
             End While
 
 NonRaggiungibile:
-            ScontrinoRCH.Esito = ECRErrors.NonRaggiungibile
+            ScontrinoRCH.Esito = ECRErrors.ECRNONinRete
 
             GoTo Tronca
 
@@ -296,11 +296,11 @@ Connesso1:
         Risposta = InviaStringaRCH("=K", Tipo)
         If Risposta = 22 Then
             'SONO DI FISCALE
-            ScontrinoRCH.Esito = ECRErrors.UscireSuECR
+            ScontrinoRCH.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
 
             GoTo Tronca
         ElseIf Risposta <> -1 Then
-            ScontrinoRCH.Esito = ECRErrors.GeneriEvenutali
+            ScontrinoRCH.Esito = ECRErrors.StampanteInErrore
 
             GoTo Tronca
         End If
@@ -314,11 +314,11 @@ Connesso1:
         If Risposta = -1 Then
             PrimaRiga = True
         ElseIf Risposta = 1 Then
-            ScontrinoRCH.Esito = ECRErrors.SerrRR
+            ScontrinoRCH.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
             GoTo Tronca
         ElseIf Risposta = 2 Then
             'SONO AL TOTALE
-            ScontrinoRCH.Esito = ECRErrors.UscireSuECR
+            ScontrinoRCH.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
 
             GoTo Tronca
         Else
@@ -333,12 +333,12 @@ Connesso1:
                     Tentativi += 1
                     GoTo CopriLan
                 Else
-                    ScontrinoRCH.Esito = ECRErrors.GeneriEvenutali
+                    ScontrinoRCH.Esito = ECRErrors.StampanteInErrore
 
                     GoTo Tronca
                 End If
             Else
-                ScontrinoRCH.Esito = ECRErrors.GeneriEvenutali
+                ScontrinoRCH.Esito = ECRErrors.StampanteInErrore
 
                 GoTo Tronca
             End If
@@ -524,7 +524,7 @@ Connesso1:
                         ' failure ends with GeneriEvenutali, and that includes another 100.
                         If Risposta = 22 Then
                             'SONO DI FISCALE
-                            ScontrinoRCH.Esito = ECRErrors.UscireSuECR
+                            ScontrinoRCH.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
 
                             GoTo Tronca
                         ElseIf Risposta = 100 Then
@@ -536,17 +536,17 @@ Connesso1:
 
                             If Risposta = 22 Then
                                 'SONO DI FISCALE
-                                ScontrinoRCH.Esito = ECRErrors.UscireSuECR
+                                ScontrinoRCH.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
 
                                 GoTo Tronca
                             ElseIf Risposta <> -1 Then
                                 'SONO DI NON FISCALE
-                                ScontrinoRCH.Esito = ECRErrors.GeneriEvenutali
+                                ScontrinoRCH.Esito = ECRErrors.StampanteInErrore
 
                                 GoTo Tronca
                             End If
                         ElseIf Risposta <> -1 Then
-                            ScontrinoRCH.Esito = ECRErrors.GeneriEvenutali
+                            ScontrinoRCH.Esito = ECRErrors.StampanteInErrore
                             GoTo Tronca
                         End If
                     End If
@@ -577,7 +577,7 @@ Connesso1:
                     Risposta = InviaStringaRCH(Stringa, Tipo)
                     If Risposta = 22 Then
                         'SONO DI FISCALE
-                        ScontrinoRCH.Esito = ECRErrors.UscireSuECR
+                        ScontrinoRCH.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
 
                         GoTo Tronca
                     ElseIf Risposta = 100 Then
@@ -587,18 +587,18 @@ Connesso1:
 
                         If Risposta = 22 Then
                             'SONO DI FISCALE
-                            ScontrinoRCH.Esito = ECRErrors.UscireSuECR
+                            ScontrinoRCH.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
 
                             GoTo Tronca
                         ElseIf Risposta <> -1 Then
                             'SONO DI NON FISCALE
-                            ScontrinoRCH.Esito = ECRErrors.GeneriEvenutali
+                            ScontrinoRCH.Esito = ECRErrors.StampanteInErrore
 
                             GoTo Tronca
                         End If
                     ElseIf Risposta <> -1 Then
                         'SONO DI NON FISCALE
-                        ScontrinoRCH.Esito = ECRErrors.GeneriEvenutali
+                        ScontrinoRCH.Esito = ECRErrors.StampanteInErrore
 
                         GoTo Tronca
                     End If
@@ -610,7 +610,7 @@ Connesso1:
 
                     If Risposta = 22 Then
                         'SONO DI FISCALE
-                        ScontrinoRCH.Esito = ECRErrors.UscireSuECR
+                        ScontrinoRCH.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
 
                         GoTo Tronca
                     ElseIf Risposta = 100 Then
@@ -620,12 +620,12 @@ Connesso1:
 
                         If Risposta = 22 Then
                             'SONO DI FISCALE
-                            ScontrinoRCH.Esito = ECRErrors.UscireSuECR
+                            ScontrinoRCH.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
 
                             GoTo Tronca
                         ElseIf Risposta <> -1 Then
                             'SONO DI NON FISCALE
-                            ScontrinoRCH.Esito = ECRErrors.GeneriEvenutali
+                            ScontrinoRCH.Esito = ECRErrors.StampanteInErrore
 
                             GoTo Tronca
                         End If
@@ -644,11 +644,11 @@ Connesso1:
                         Risposta = InviaStringaRCH(Stringa, Tipo)
                         If Risposta = 22 Then
                             'SONO DI FISCALE
-                            ScontrinoRCH.Esito = ECRErrors.UscireSuECR
+                            ScontrinoRCH.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
 
                             GoTo Tronca
                         ElseIf Risposta <> -1 Then
-                            ScontrinoRCH.Esito = ECRErrors.GeneriEvenutali
+                            ScontrinoRCH.Esito = ECRErrors.StampanteInErrore
 
                             GoTo Tronca
                         End If
@@ -659,12 +659,12 @@ Connesso1:
                     Risposta = InviaStringaRCH(Stringa, Tipo)
                     If Risposta = 22 Then
                         'SONO DI FISCALE
-                        ScontrinoRCH.Esito = ECRErrors.UscireSuECR
+                        ScontrinoRCH.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
 
                         GoTo Tronca
                     ElseIf Risposta <> -1 Then
                         'SONO DI NON FISCALE
-                        ScontrinoRCH.Esito = ECRErrors.GeneriEvenutali
+                        ScontrinoRCH.Esito = ECRErrors.StampanteInErrore
 
                         GoTo Tronca
                     End If
@@ -675,11 +675,11 @@ Connesso1:
                         Risposta = InviaStringaRCH(Stringa, Tipo)
                         If Risposta = 22 Then
                             'SONO DI FISCALE
-                            ScontrinoRCH.Esito = ECRErrors.UscireSuECR
+                            ScontrinoRCH.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
 
                             GoTo Tronca
                         ElseIf Risposta <> -1 Then
-                            ScontrinoRCH.Esito = ECRErrors.GeneriEvenutali
+                            ScontrinoRCH.Esito = ECRErrors.StampanteInErrore
 
                             GoTo Tronca
                         End If
@@ -689,12 +689,12 @@ Connesso1:
                     Risposta = InviaStringaRCH(Stringa, Tipo)
                     If Risposta = 22 Then
                         'SONO DI FISCALE
-                        ScontrinoRCH.Esito = ECRErrors.UscireSuECR
+                        ScontrinoRCH.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
 
                         GoTo Tronca
                     ElseIf Risposta <> -1 Then
                         'SONO DI NON FISCALE
-                        ScontrinoRCH.Esito = ECRErrors.GeneriEvenutali
+                        ScontrinoRCH.Esito = ECRErrors.StampanteInErrore
 
                         GoTo Tronca
                     End If
@@ -705,11 +705,11 @@ Connesso1:
                         Risposta = InviaStringaRCH(Stringa, Tipo)
                         If Risposta = 22 Then
                             'SONO DI FISCALE
-                            ScontrinoRCH.Esito = ECRErrors.UscireSuECR
+                            ScontrinoRCH.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
 
                             GoTo Tronca
                         ElseIf Risposta <> -1 Then
-                            ScontrinoRCH.Esito = ECRErrors.GeneriEvenutali
+                            ScontrinoRCH.Esito = ECRErrors.StampanteInErrore
 
                             GoTo Tronca
                         End If
@@ -719,12 +719,12 @@ Connesso1:
                     Risposta = InviaStringaRCH(Stringa, Tipo)
                     If Risposta = 22 Then
                         'SONO DI FISCALE
-                        ScontrinoRCH.Esito = ECRErrors.UscireSuECR
+                        ScontrinoRCH.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
 
                         GoTo Tronca
                     ElseIf Risposta <> -1 Then
                         'SONO DI NON FISCALE
-                        ScontrinoRCH.Esito = ECRErrors.GeneriEvenutali
+                        ScontrinoRCH.Esito = ECRErrors.StampanteInErrore
 
                         GoTo Tronca
                     End If
@@ -746,11 +746,11 @@ Connesso1:
                         Risposta = InviaStringaRCH(Stringa, Tipo)
                         If Risposta = 22 Then
                             'SONO DI FISCALE
-                            ScontrinoRCH.Esito = ECRErrors.UscireSuECR
+                            ScontrinoRCH.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
 
                             GoTo Tronca
                         ElseIf Risposta <> -1 Then
-                            ScontrinoRCH.Esito = ECRErrors.GeneriEvenutali
+                            ScontrinoRCH.Esito = ECRErrors.StampanteInErrore
 
                             GoTo Tronca
                         End If
@@ -760,11 +760,11 @@ Connesso1:
                         Risposta = InviaStringaRCH(Stringa, Tipo)
                         If Risposta = 22 Then
                             'SONO DI FISCALE
-                            ScontrinoRCH.Esito = ECRErrors.UscireSuECR
+                            ScontrinoRCH.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
 
                             GoTo Tronca
                         ElseIf Risposta <> -1 Then
-                            ScontrinoRCH.Esito = ECRErrors.GeneriEvenutali
+                            ScontrinoRCH.Esito = ECRErrors.StampanteInErrore
 
                             GoTo Tronca
                         End If
@@ -773,11 +773,11 @@ Connesso1:
                         Risposta = InviaStringaRCH(Stringa, Tipo)
                         If Risposta = 22 Then
                             'SONO DI FISCALE
-                            ScontrinoRCH.Esito = ECRErrors.UscireSuECR
+                            ScontrinoRCH.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
 
                             GoTo Tronca
                         ElseIf Risposta <> -1 Then
-                            ScontrinoRCH.Esito = ECRErrors.GeneriEvenutali
+                            ScontrinoRCH.Esito = ECRErrors.StampanteInErrore
 
                             GoTo Tronca
                         End If
@@ -786,11 +786,11 @@ Connesso1:
                         Risposta = InviaStringaRCH(Stringa, Tipo)
                         If Risposta = 22 Then
                             'SONO DI FISCALE
-                            ScontrinoRCH.Esito = ECRErrors.UscireSuECR
+                            ScontrinoRCH.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
 
                             GoTo Tronca
                         ElseIf Risposta <> -1 Then
-                            ScontrinoRCH.Esito = ECRErrors.GeneriEvenutali
+                            ScontrinoRCH.Esito = ECRErrors.StampanteInErrore
 
                             GoTo Tronca
                         End If
@@ -823,11 +823,11 @@ Connesso1:
                         Risposta = InviaStringaRCH(Stringa, Tipo)
                         If Risposta = 22 Then
                             'SONO DI FISCALE
-                            ScontrinoRCH.Esito = ECRErrors.UscireSuECR
+                            ScontrinoRCH.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
 
                             GoTo Tronca
                         ElseIf Risposta <> -1 Then
-                            ScontrinoRCH.Esito = ECRErrors.GeneriEvenutali
+                            ScontrinoRCH.Esito = ECRErrors.StampanteInErrore
 
                             GoTo Tronca
                         End If
@@ -843,11 +843,11 @@ Connesso1:
             Risposta = InviaStringaRCH(Stringa, Tipo)
             If Risposta = 22 Then
                 'SONO DI FISCALE
-                ScontrinoRCH.Esito = ECRErrors.UscireSuECR
+                ScontrinoRCH.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
 
                 GoTo Tronca
             ElseIf Risposta <> -1 Then
-                ScontrinoRCH.Esito = ECRErrors.GeneriEvenutali
+                ScontrinoRCH.Esito = ECRErrors.StampanteInErrore
 
                 GoTo Tronca
             End If
@@ -871,11 +871,11 @@ Connesso1:
                     If Risposta = 22 Then
                         'SONO DI FISCALE
                         'PASSO PER IL BUFFER
-                        ScontrinoRCH.Esito = ECRErrors.UscireSuECR
+                        ScontrinoRCH.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
 
                         GoTo Tronca
                     ElseIf Risposta <> -1 Then
-                        ScontrinoRCH.Esito = ECRErrors.GeneriEvenutali
+                        ScontrinoRCH.Esito = ECRErrors.StampanteInErrore
 
                         GoTo Tronca
                     End If
@@ -903,11 +903,11 @@ Connesso1:
                     If Risposta = 22 Then
                         'SONO DI FISCALE
                         'PASSO PER IL BUFFER
-                        ScontrinoRCH.Esito = ECRErrors.UscireSuECR
+                        ScontrinoRCH.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
 
                         GoTo Tronca
                     ElseIf Risposta <> -1 Then
-                        ScontrinoRCH.Esito = ECRErrors.GeneriEvenutali
+                        ScontrinoRCH.Esito = ECRErrors.StampanteInErrore
 
                         GoTo Tronca
                     End If
@@ -956,12 +956,12 @@ Tronca:
 
         ' An Esito still at 0 means no step set an error, so it is reported as Esito_OK.
         If ScontrinoRCH.Esito = 0 Then
-            ScontrinoRCH.Esito = ECRErrors.Esito_OK
+            ScontrinoRCH.Esito = ECRErrors.EsitoOK
             ScontrinoRCH.Dati = ""
         End If
         ' On failure the RT numbers are cleared, so a caller never gets values for a receipt that
         ' did not print.
-        If ScontrinoRCH.Esito <> ECRErrors.Esito_OK Then
+        If ScontrinoRCH.Esito <> ECRErrors.EsitoOK Then
             ScontrinoRCH.Matricola = ""
             ScontrinoRCH.Chiusura = ""
             ScontrinoRCH.nDocumento = ""
@@ -1031,11 +1031,11 @@ Tronca:
 
                     If Connected = False Then
                         'SCADUTO IL TEMPO PER CONNETTERMI
-                        RistampaUltimoScontrinoRCH.Esito = ECRErrors.NonConnesso
+                        RistampaUltimoScontrinoRCH.Esito = ECRErrors.ECRNONinRete
                         GoTo Fine
                     End If
                 Else
-                    RistampaUltimoScontrinoRCH.Esito = ECRErrors.NonConnesso
+                    RistampaUltimoScontrinoRCH.Esito = ECRErrors.ECRNONinRete
                     GoTo Fine
                 End If
             End If
@@ -1066,7 +1066,7 @@ Tronca:
                 GoTo Fine
             End If
 
-            RistampaUltimoScontrinoRCH.Esito = ECRErrors.Esito_OK
+            RistampaUltimoScontrinoRCH.Esito = ECRErrors.EsitoOK
         End If
 
 Fine:
@@ -1136,11 +1136,11 @@ Tronca:
 
                     If Connected = False Then
                         'SCADUTO IL TEMPO PER CONNETTERMI
-                        StampaMemoriaFiscaleRCH.Esito = ECRErrors.NonConnesso
+                        StampaMemoriaFiscaleRCH.Esito = ECRErrors.ECRNONinRete
                         GoTo Fine
                     End If
                 Else
-                    StampaMemoriaFiscaleRCH.Esito = ECRErrors.NonConnesso
+                    StampaMemoriaFiscaleRCH.Esito = ECRErrors.ECRNONinRete
                     GoTo Fine
                 End If
             End If
@@ -1166,7 +1166,7 @@ Tronca:
         Risposta = InviaStringaRCH(Stringa, Tipo)
 
         ' Esito_OK is set once "=C3" succeeds, whatever "=C401" and the status check return.
-        StampaMemoriaFiscaleRCH.Esito = ECRErrors.Esito_OK
+        StampaMemoriaFiscaleRCH.Esito = ECRErrors.EsitoOK
 
 Fine:
         If wasOpen = False Then
@@ -1233,11 +1233,11 @@ Tronca:
 
                     If Connected = False Then
                         'SCADUTO IL TEMPO PER CONNETTERMI
-                        StampaGiornaleDiFondoRCH.Esito = ECRErrors.NonConnesso
+                        StampaGiornaleDiFondoRCH.Esito = ECRErrors.ECRNONinRete
                         GoTo Fine
                     End If
                 Else
-                    StampaGiornaleDiFondoRCH.Esito = ECRErrors.NonConnesso
+                    StampaGiornaleDiFondoRCH.Esito = ECRErrors.ECRNONinRete
                     GoTo Fine
                 End If
             End If
@@ -1265,7 +1265,7 @@ Tronca:
         Stringa = "=C1"
         Risposta = InviaStringaRCH(Stringa, Tipo)
 
-        StampaGiornaleDiFondoRCH.Esito = ECRErrors.Esito_OK
+        StampaGiornaleDiFondoRCH.Esito = ECRErrors.EsitoOK
 
 Fine:
         If wasOpen = False Then
@@ -1328,11 +1328,11 @@ Tronca:
 
                 If Connected = False Then
                     'SCADUTO IL TEMPO PER CONNETTERMI
-                    LeggiDataCassaRCH.Esito = ECRErrors.NonConnesso
+                    LeggiDataCassaRCH.Esito = ECRErrors.ECRNONinRete
                     GoTo Fine
                 End If
             Else
-                LeggiDataCassaRCH.Esito = ECRErrors.NonConnesso
+                LeggiDataCassaRCH.Esito = ECRErrors.ECRNONinRete
                 GoTo Fine
             End If
         End If
@@ -1345,9 +1345,9 @@ Tronca:
 
         LeggiDataCassaRCH.Dati = Data
         If IsDate(LeggiDataCassaRCH.Dati) Then
-            LeggiDataCassaRCH.Esito = ECRErrors.Esito_OK
+            LeggiDataCassaRCH.Esito = ECRErrors.EsitoOK
         Else
-            LeggiDataCassaRCH.Esito = ECRErrors.GeneriEvenutali
+            LeggiDataCassaRCH.Esito = ECRErrors.StampanteInErrore
             LeggiDataCassaRCH.Dati = ""
         End If
 Fine:
@@ -1417,11 +1417,11 @@ Tronca:
 
                     If Connected = False Then
                         'SCADUTO IL TEMPO PER CONNETTERMI
-                        LetturaFiscaleRCH.Esito = ECRErrors.NonConnesso
+                        LetturaFiscaleRCH.Esito = ECRErrors.ECRNONinRete
                         GoTo Fine
                     End If
                 Else
-                    LetturaFiscaleRCH.Esito = ECRErrors.NonConnesso
+                    LetturaFiscaleRCH.Esito = ECRErrors.ECRNONinRete
                     GoTo Fine
                 End If
             End If
@@ -1445,11 +1445,11 @@ Tronca:
         Risposta = InviaStringaRCH(Stringa, Tipo)
 
         If Risposta = 22 Then
-            LetturaFiscaleRCH.Esito = ECRErrors.UscireSuECR
+            LetturaFiscaleRCH.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
         ElseIf Risposta <> -1 Then
-            LetturaFiscaleRCH.Esito = ECRErrors.GeneriEvenutali
+            LetturaFiscaleRCH.Esito = ECRErrors.StampanteInErrore
         Else
-            LetturaFiscaleRCH.Esito = ECRErrors.Esito_OK
+            LetturaFiscaleRCH.Esito = ECRErrors.EsitoOK
         End If
 
 Fine:
@@ -1521,11 +1521,11 @@ Tronca:
 
                     If Connected = False Then
                         'SCADUTO IL TEMPO PER CONNETTERMI
-                        ChiusuraFiscaleRCH.Esito = ECRErrors.NonConnesso
+                        ChiusuraFiscaleRCH.Esito = ECRErrors.ECRNONinRete
                         GoTo Fine
                     End If
                 Else
-                    ChiusuraFiscaleRCH.Esito = ECRErrors.NonConnesso
+                    ChiusuraFiscaleRCH.Esito = ECRErrors.ECRNONinRete
                     GoTo Fine
                 End If
             End If
@@ -1549,11 +1549,11 @@ Tronca:
         Risposta = InviaStringaRCH(Stringa, Tipo)
 
         If Risposta = 22 Then
-            ChiusuraFiscaleRCH.Esito = ECRErrors.UscireSuECR
+            ChiusuraFiscaleRCH.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
         ElseIf Risposta <> -1 Then
-            ChiusuraFiscaleRCH.Esito = ECRErrors.GeneriEvenutali
+            ChiusuraFiscaleRCH.Esito = ECRErrors.StampanteInErrore
         Else
-            ChiusuraFiscaleRCH.Esito = ECRErrors.Esito_OK
+            ChiusuraFiscaleRCH.Esito = ECRErrors.EsitoOK
         End If
 
 Fine:
@@ -1625,11 +1625,11 @@ Tronca:
 
                     If Connected = False Then
                         'SCADUTO IL TEMPO PER CONNETTERMI
-                        ApriCassettoRCH.Esito = ECRErrors.NonConnesso
+                        ApriCassettoRCH.Esito = ECRErrors.ECRNONinRete
                         GoTo Fine
                     End If
                 Else
-                    ApriCassettoRCH.Esito = ECRErrors.NonConnesso
+                    ApriCassettoRCH.Esito = ECRErrors.ECRNONinRete
                     GoTo Fine
                 End If
             End If
@@ -1645,7 +1645,7 @@ Tronca:
         InviaStringaRCH("=C86", Tipo)
 
 
-        ApriCassettoRCH.Esito = ECRErrors.Esito_OK
+        ApriCassettoRCH.Esito = ECRErrors.EsitoOK
 
 Fine:
         If wasOPen = False Then
@@ -1713,11 +1713,11 @@ Tronca:
 
                     If Connected = False Then
                         'SCADUTO IL TEMPO PER CONNETTERMI
-                        ScriviDisplayRCH.Esito = ECRErrors.NonConnesso
+                        ScriviDisplayRCH.Esito = ECRErrors.ECRNONinRete
                         GoTo Fine
                     End If
                 Else
-                    ScriviDisplayRCH.Esito = ECRErrors.NonConnesso
+                    ScriviDisplayRCH.Esito = ECRErrors.ECRNONinRete
                     GoTo Fine
                 End If
             End If
@@ -1734,7 +1734,7 @@ Tronca:
             InviaDisplay(Tipo, "=D1/(" + Riga2 + ")")
         End If
 
-        ScriviDisplayRCH.Esito = ECRErrors.Esito_OK
+        ScriviDisplayRCH.Esito = ECRErrors.EsitoOK
 
 Fine:
         If wasOPen = False Then
@@ -2317,15 +2317,15 @@ Fine:
             Select Case Risposta
                 Case 0
                 Case 5
-                    StampaSuECRRCH.Esito = ECRErrors.PortaNA
+                    StampaSuECRRCH.Esito = ECRErrors.PortaNONValida
 
                     GoTo Tronca2
                 Case 57
-                    StampaSuECRRCH.Esito = ECRErrors.PortaOccupata
+                    StampaSuECRRCH.Esito = ECRErrors.PortaGiaAperta
 
                     GoTo Tronca2
                 Case Else
-                    StampaSuECRRCH.Esito = ECRErrors.GeneriEvenutali
+                    StampaSuECRRCH.Esito = ECRErrors.StampanteInErrore
 
                     GoTo Tronca2
             End Select
@@ -2377,7 +2377,7 @@ Connesso2:
 
         GoTo StampaDoc
 NonRaggiungibile2:
-        StampaSuECRRCH.Esito = ECRErrors.NonConnesso
+        StampaSuECRRCH.Esito = ECRErrors.ECRNONinRete
 
         GoTo Tronca
 StampaDoc:
@@ -2394,19 +2394,19 @@ StampaDoc:
                 PrimaRiga = True
             Case 1
                 'ERRORE
-                StampaSuECRRCH.Esito = ECRErrors.SerrRR
+                StampaSuECRRCH.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
 
                 GoTo Tronca
 
             Case 2
                 'SONO AL TOTALE
-                StampaSuECRRCH.Esito = ECRErrors.UscireSuECR
+                StampaSuECRRCH.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
 
                 GoTo Tronca
 
             Case Else
                 'ERRORE
-                StampaSuECRRCH.Esito = ECRErrors.GeneriEvenutali
+                StampaSuECRRCH.Esito = ECRErrors.StampanteInErrore
 
                 GoTo Tronca
         End Select
@@ -2531,7 +2531,7 @@ StampaDoc:
             GoTo Tronca
         End If
 
-        StampaSuECRRCH.Esito = ECRErrors.Esito_OK
+        StampaSuECRRCH.Esito = ECRErrors.EsitoOK
 
 Tronca:
         On Error Resume Next
@@ -2546,7 +2546,7 @@ Tronca:
 Tronca2:
         ' This includes the PrintECR codes 1010 and 1099 and the serial open error numbers.
         If Risposta Then
-            StampaSuECRRCH.Esito = ECRErrors.GeneriEvenutali
+            StampaSuECRRCH.Esito = ECRErrors.StampanteInErrore
         End If
         StringaNF = ""
         ' Pauses 20 ms per line before returning. With 50 lines UltimaRiga is 49, so the pause is
@@ -2635,11 +2635,11 @@ Tronca2:
 
                     If Connected = False Then
                         'SCADUTO IL TEMPO PER CONNETTERMI
-                        GetStatoRT_RCH.Esito = ECRErrors.NonConnesso
+                        GetStatoRT_RCH.Esito = ECRErrors.ECRNONinRete
                         GoTo Fine
                     End If
                 Else
-                    GetStatoRT_RCH.Esito = ECRErrors.NonConnesso
+                    GetStatoRT_RCH.Esito = ECRErrors.ECRNONinRete
                     GoTo Fine
                 End If
             End If
@@ -2681,7 +2681,7 @@ Tronca2:
             End If
 
             If R1 <> "" Then
-                GetStatoRT_RCH.Esito = ECRErrors.Esito_OK
+                GetStatoRT_RCH.Esito = ECRErrors.EsitoOK
             End If
 
         End If
@@ -2760,11 +2760,11 @@ Tronca:
 
                     If Connected = False Then
                         'SCADUTO IL TEMPO PER CONNETTERMI
-                        Annullo_RCH.Esito = ECRErrors.NonConnesso
+                        Annullo_RCH.Esito = ECRErrors.ECRNONinRete
                         GoTo Fine
                     End If
                 Else
-                    Annullo_RCH.Esito = ECRErrors.NonConnesso
+                    Annullo_RCH.Esito = ECRErrors.ECRNONinRete
                     GoTo Fine
                 End If
             End If
@@ -2795,7 +2795,7 @@ Tronca:
             ' Success depends only on "=C1". A failed void command sets Esito to 0, but a later -1
             ' from "=C1" still sets Esito_OK.
             If Risposta = -1 Then
-                Annullo_RCH.Esito = ECRErrors.Esito_OK
+                Annullo_RCH.Esito = ECRErrors.EsitoOK
             End If
         End If
 
@@ -2813,4 +2813,7 @@ Tronca:
         On Error GoTo 0
     End Function
 
+    Enum TipoFatturaRT
+        D00 = 0
+    End Enum
 End Module

@@ -76,11 +76,11 @@ Module XonXoffMod
             If CodiceErrore <> 0 Then
                Select Case CodiceErrore
                   Case 5
-                     Ret.Esito = ECRErrors.ECRErrorePortaInAccesso
+                     Ret.Esito = ECRErrors.PortaGiaAperta
                   Case 57
-                     Ret.Esito = ECRErrors.ECRErroreNessunECR
+                     Ret.Esito = ECRErrors.PortaNONValida
                   Case Else
-                     Ret.Esito = ECRErrors.ECRErroreGenerico
+                     Ret.Esito = ECRErrors.StampanteInErrore
                End Select
                ' A failed Open jumps straight to cleanup. Err.Number 5 and 57 get their own
                ' results, and every other code becomes ECRErroreGenerico.
@@ -134,7 +134,7 @@ Module XonXoffMod
                         Continue While
                      Else
                         CodiceErrore = 5
-                        Ret.Esito = ECRErrors.ECRErroreRispostaNonXonXoff
+                        Ret.Esito = ECRErrors.ECRNONinRete
                         GoTo Tombe
                      End If
                   End If
@@ -158,7 +158,7 @@ Module XonXoffMod
             End If
          End While
          CodiceErrore = 57
-         Ret.Esito = ECRErrors.ECRErroreRispostaNonXonXoff
+         Ret.Esito = ECRErrors.ECRNONinRete
          GoTo Tombe
 Saremas1:
          Application.DoEvents()
@@ -368,10 +368,10 @@ Saremas:
          ' Failure is reported only for an empty reply or a reply that is exactly one NAK
          ' (Chr(21)). A NAK mixed with other bytes passes this test.
          If RispostaScontrino = "" Then
-            Ret.Esito = ECRErrors.ECRErroreRispostaNonXonXoff
+            Ret.Esito = ECRErrors.ECRNONinRete
             GoTo Tombe
          ElseIf RispostaScontrino = Chr(21) Then
-            Ret.Esito = ECRErrors.ECRErroreRispostaNonXonXoff
+            Ret.Esito = ECRErrors.ECRNONinRete
             GoTo Tombe
          End If
 
@@ -447,11 +447,11 @@ Tombe:
             If CodiceErrore <> 0 Then
                Select Case CodiceErrore
                   Case 5
-                     Ret.Esito = ECRErrors.ECRErrorePortaInAccesso
+                     Ret.Esito = ECRErrors.PortaGiaAperta
                   Case 57
-                     Ret.Esito = ECRErrors.ECRErroreNessunECR
+                     Ret.Esito = ECRErrors.PortaNONValida
                   Case Else
-                     Ret.Esito = ECRErrors.ECRErroreGenerico
+                     Ret.Esito = ECRErrors.StampanteInErrore
                End Select
                GoTo Tombe
             End If
@@ -493,7 +493,7 @@ Tombe:
                         Continue While
                      Else
                         CodiceErrore = 5
-                        Ret.Esito = ECRErrors.ECRErroreRispostaNonXonXoff
+                        Ret.Esito = ECRErrors.ECRNONinRete
                         GoTo Tombe
                      End If
                   End If
@@ -513,7 +513,7 @@ Tombe:
             End If
          End While
          CodiceErrore = 57
-         Ret.Esito = ECRErrors.ECRErroreRispostaNonXonXoff
+         Ret.Esito = ECRErrors.ECRNONinRete
          GoTo Tombe
 
 Saremas1:
@@ -627,7 +627,7 @@ Saremas:
             ' The character at offset 24 after 9H must be "0". Any other value ends the call with
             ' ECRErroreGenerico.
             If Mid(RispostaScontrino, InStr(RispostaScontrino, "9H") + 24, 1) <> "0" Then
-               Ret.Esito = ECRErrors.ECRErroreGenerico
+               Ret.Esito = ECRErrors.StampanteInErrore
                GoTo Tombe
             End If
 
@@ -637,7 +637,7 @@ Saremas:
                If Mid(RispostaScontrino, InStr(RispostaScontrino, "9H") + 20, 3) = "052" Then
                   Ret.Esito = ECRErrors.DTRGODocPendente
                Else
-                  Ret.Esito = ECRErrors.ECRErroreGenerico
+                  Ret.Esito = ECRErrors.StampanteInErrore
                End If
                GoTo Tombe
             End If
@@ -668,7 +668,7 @@ Saremas:
                      WriteSarema("k")
                      ControllaSarema(TipoCassa, False)
                   Else
-                     Ret.Esito = ECRErrors.ECRErroreGenerico
+                     Ret.Esito = ECRErrors.StampanteInErrore
                      GoTo Tombe
                   End If
                End If
@@ -702,10 +702,10 @@ Saremas:
 
          ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " <- Risposta Comando:" & RispostaScontrino)
          If RispostaScontrino = "" Then
-            Ret.Esito = ECRErrors.ECRErroreRispostaNonXonXoff
+            Ret.Esito = ECRErrors.ECRNONinRete
             GoTo Tombe
          ElseIf RispostaScontrino = Chr(21) Then
-            Ret.Esito = ECRErrors.ECRErroreRispostaNonXonXoff
+            Ret.Esito = ECRErrors.ECRNONinRete
             GoTo Tombe
          End If
 
@@ -837,7 +837,7 @@ Saremas:
                      If Mid(RispostaScontrino, InStr(RispostaScontrino, "9H") + 20, 3) = "052" Then
                         Ret.Esito = ECRErrors.DTRGODocPendente
                      Else
-                        Ret.Esito = ECRErrors.ECRErroreGenerico
+                        Ret.Esito = ECRErrors.StampanteInErrore
                      End If
                      GoTo Tombe
                   End If
@@ -990,25 +990,25 @@ Saremas:
                ' value indented by three spaces.
                If Len(ContoStampa(Iteratore).Descrizione) <> 16 Then
 
-                  RispostaScontrino = Chr$(34) & "** PARTITA IVA **" & Chr(34) & "@"
+                  RispostaScontrino = Chr(34) & "** PARTITA IVA **" & Chr(34) & "@"
                   WriteSarema(RispostaScontrino)
                   ControllaSarema(Tipo, False)
-                  RispostaScontrino = Chr$(34) & "   " & ContoStampa(Iteratore).Descrizione & Chr(34) & "@"
+                  RispostaScontrino = Chr(34) & "   " & ContoStampa(Iteratore).Descrizione & Chr(34) & "@"
                   WriteSarema(RispostaScontrino)
                   ControllaSarema(Tipo, False)
-                  RispostaScontrino = Chr$(34) & "*****************" & Chr(34) & "@"
+                  RispostaScontrino = Chr(34) & "*****************" & Chr(34) & "@"
                   WriteSarema(RispostaScontrino)
                   ControllaSarema(Tipo, False)
 
                ElseIf Len(ContoStampa(Iteratore).Descrizione) = 16 Then
 
-                  RispostaScontrino = Chr$(34) & "** COD FISCALE **" & Chr(34) & "@"
+                  RispostaScontrino = Chr(34) & "** COD FISCALE **" & Chr(34) & "@"
                   WriteSarema(RispostaScontrino)
                   ControllaSarema(Tipo, False)
-                  RispostaScontrino = Chr$(34) & ContoStampa(Iteratore).Descrizione & Chr(34) & "@"
+                  RispostaScontrino = Chr(34) & ContoStampa(Iteratore).Descrizione & Chr(34) & "@"
                   WriteSarema(RispostaScontrino)
                   ControllaSarema(Tipo, False)
-                  RispostaScontrino = Chr$(34) & "*****************" & Chr(34) & "@"
+                  RispostaScontrino = Chr(34) & "*****************" & Chr(34) & "@"
                   WriteSarema(RispostaScontrino)
                   ControllaSarema(Tipo, False)
 
@@ -1420,11 +1420,11 @@ Tombe:
             If NumeroErrore <> 0 Then
                Select Case NumeroErrore
                   Case 5
-                     Ret.Esito = ECRErrors.ECRErrorePortaInAccesso
+                     Ret.Esito = ECRErrors.PortaGiaAperta
                   Case 57
-                     Ret.Esito = ECRErrors.ECRErroreNessunECR
+                     Ret.Esito = ECRErrors.PortaNONValida
                   Case Else
-                     Ret.Esito = ECRErrors.ECRErroreApriCassetto
+                     Ret.Esito = ECRErrors.PortaNONValida
                End Select
                GoTo FineSeriale
             End If
@@ -1470,11 +1470,11 @@ Tombe:
                GoTo Saremas1
             End If
          End While
-         Ret.Esito = ECRErrors.ECRErroreRispostaNonXonXoff
+         Ret.Esito = ECRErrors.ECRNONinRete
          GoTo Fine
 
 Saremas1:
-         Ret.Esito = ECRErrors.ECRErroreRispostaNonXonXoff
+         Ret.Esito = ECRErrors.ECRNONinRete
          GoTo Fine
 Saremas:
       End If
@@ -1497,14 +1497,14 @@ Saremas:
          If InStr(RispostaScontrino, "9H") > 0 And InStr(RispostaScontrino, "2X") > 0 Then
 
             If Mid(RispostaScontrino, InStr(RispostaScontrino, "9H") + 24, 1) <> "0" Then
-               Ret.Esito = ECRErrors.ECRErroreGenerico
+               Ret.Esito = ECRErrors.StampanteInErrore
                GoTo Fine
             End If
 
             ' Unlike ScontrinoXonXoff, a non-zero code here is always ECRErroreGenerico; 052 is
             ' not told apart.
             If Mid(RispostaScontrino, InStr(RispostaScontrino, "9H") + 20, 3) <> "000" Then
-               Ret.Esito = ECRErrors.ECRErroreGenerico
+               Ret.Esito = ECRErrors.StampanteInErrore
                GoTo Fine
             End If
 
@@ -1524,7 +1524,7 @@ Saremas:
                   WriteSarema("k")
                   ControllaSarema(Tipo, False)
                Else
-                  Ret.Esito = ECRErrors.ECRErroreGenerico
+                  Ret.Esito = ECRErrors.StampanteInErrore
                   GoTo Fine
                End If
             End If
@@ -1610,7 +1610,7 @@ Fine:
 
 FineSeriale:
       If NumeroErrore <> 0 Then
-         Ret.Esito = ECRErrors.ECRErroreApriCassetto
+         Ret.Esito = ECRErrors.PortaNONValida
       End If
 
       StringaNF = ""
@@ -1672,11 +1672,11 @@ FineSeriale:
                End While
 
                If Connected = False Then
-                  Ret.Esito = ECRErrors.ECRErroreRispostaNonXonXoff
+                  Ret.Esito = ECRErrors.ECRNONinRete
                   GoTo Fine
                End If
             Else
-               Ret.Esito = ECRErrors.ECRErroreRispostaNonXonXoff
+               Ret.Esito = ECRErrors.ECRNONinRete
                GoTo Fine
             End If
          End If
@@ -1763,11 +1763,11 @@ Fine:
                End While
 
                If Connected = False Then
-                  Ret.Esito = ECRErrors.ECRErroreRispostaNonXonXoff
+                  Ret.Esito = ECRErrors.ECRNONinRete
                   GoTo Fine
                End If
             Else
-               Ret.Esito = ECRErrors.ECRErroreRispostaNonXonXoff
+               Ret.Esito = ECRErrors.ECRNONinRete
                GoTo Fine
             End If
          End If
@@ -1852,11 +1852,11 @@ Fine:
                End While
 
                If Connected = False Then
-                  Ret.Esito = ECRErrors.ECRErroreRispostaNonXonXoff
+                  Ret.Esito = ECRErrors.ECRNONinRete
                   GoTo Fine
                End If
             Else
-               Ret.Esito = ECRErrors.ECRErroreRispostaNonXonXoff
+               Ret.Esito = ECRErrors.ECRNONinRete
                GoTo Fine
             End If
          End If
@@ -1987,11 +1987,11 @@ Fine:
                End While
 
                If Connected = False Then
-                  Ret.Esito = ECRErrors.ECRErroreRispostaNonXonXoff
+                  Ret.Esito = ECRErrors.ECRNONinRete
                   GoTo Fine
                End If
             Else
-               Ret.Esito = ECRErrors.ECRErroreRispostaNonXonXoff
+               Ret.Esito = ECRErrors.ECRNONinRete
                GoTo Fine
             End If
          End If
@@ -2099,11 +2099,11 @@ Fine:
                End While
 
                If Connected = False Then
-                  Ret.Esito = ECRErrors.ECRErroreRispostaNonXonXoff
+                  Ret.Esito = ECRErrors.ECRNONinRete
                   GoTo Fine
                End If
             Else
-               Ret.Esito = ECRErrors.ECRErroreRispostaNonXonXoff
+               Ret.Esito = ECRErrors.ECRNONinRete
                GoTo Fine
             End If
          End If
@@ -2187,12 +2187,12 @@ Fine:
                End While
 
                If Connected = False Then
-                  Ret.Esito = ECRErrors.ECRErroreRispostaNonXonXoff
+                  Ret.Esito = ECRErrors.ECRNONinRete
                   GoTo Fine
                End If
 
             Else
-               Ret.Esito = ECRErrors.ECRErroreRispostaNonXonXoff
+               Ret.Esito = ECRErrors.ECRNONinRete
                GoTo Fine
             End If
          End If
@@ -2353,11 +2353,11 @@ Fine:
                End While
 
                If Connected = False Then
-                  Ret.Esito = ECRErrors.ECRErroreRispostaNonXonXoff
+                  Ret.Esito = ECRErrors.ECRNONinRete
                   GoTo Fine
                End If
             Else
-               Ret.Esito = ECRErrors.ECRErroreRispostaNonXonXoff
+               Ret.Esito = ECRErrors.ECRNONinRete
                GoTo Fine
             End If
          End If
@@ -2478,11 +2478,11 @@ Fine:
                End While
 
                If Connected = False Then
-                  Ret.Esito = ECRErrors.ECRErroreRispostaNonXonXoff
+                  Ret.Esito = ECRErrors.ECRNONinRete
                   GoTo Fine
                End If
             Else
-               Ret.Esito = ECRErrors.ECRErroreRispostaNonXonXoff
+               Ret.Esito = ECRErrors.ECRNONinRete
                GoTo Fine
             End If
          End If
@@ -2507,11 +2507,11 @@ Fine:
 
       If RispostaScontrino = "" Then
          Ret.IDStato = ECRStati.ECRStatoInAttesa
-         Ret.Esito = ECRErrors.ECRErroreRispostaNonXonXoff
+         Ret.Esito = ECRErrors.ECRNONinRete
          GoTo Fine
       ElseIf RispostaScontrino = Chr(21) Then
          Ret.IDStato = ECRStati.ECRStatoInAttesa
-         Ret.Esito = ECRErrors.ECRErroreRispostaNonXonXoff
+         Ret.Esito = ECRErrors.ECRNONinRete
          GoTo Fine
       End If
 
@@ -2635,11 +2635,11 @@ Fine:
                End While
 
                If Connected = False Then
-                  Ret.Esito = ECRErrors.ECRErroreRispostaNonXonXoff
+                  Ret.Esito = ECRErrors.ECRNONinRete
                   GoTo Fine
                End If
             Else
-               Ret.Esito = ECRErrors.ECRErroreRispostaNonXonXoff
+               Ret.Esito = ECRErrors.ECRNONinRete
                GoTo Fine
             End If
          End If
@@ -2814,11 +2814,11 @@ Fine:
                End While
 
                If Connected = False Then
-                  Ret.Esito = ECRErrors.ECRErroreRispostaNonXonXoff
+                  Ret.Esito = ECRErrors.ECRNONinRete
                   GoTo Fine
                End If
             Else
-               Ret.Esito = ECRErrors.ECRErroreRispostaNonXonXoff
+               Ret.Esito = ECRErrors.ECRNONinRete
                GoTo Fine
             End If
          End If
@@ -2937,11 +2937,11 @@ Fine:
                End While
 
                If Connected = False Then
-                  Ret.Esito = ECRErrors.ECRErroreRispostaNonXonXoff
+                  Ret.Esito = ECRErrors.ECRNONinRete
                   GoTo Fine
                End If
             Else
-               Ret.Esito = ECRErrors.ECRErroreRispostaNonXonXoff
+               Ret.Esito = ECRErrors.ECRNONinRete
                GoTo Fine
             End If
          End If
@@ -3032,10 +3032,10 @@ Fine:
                   GoTo Saremas1
                End If
             End While
-            Ret.Esito = ECRErrors.ECRErroreRispostaNonXonXoff
+            Ret.Esito = ECRErrors.ECRNONinRete
             GoTo Fine
 Saremas1:
-            Ret.Esito = ECRErrors.ECRErroreRispostaNonXonXoff
+            Ret.Esito = ECRErrors.ECRNONinRete
             GoTo Fine
 Saremas:
          End If
@@ -3125,10 +3125,10 @@ Fine:
                   GoTo Saremas1
                End If
             End While
-            Ret.Esito = ECRErrors.ECRErroreRispostaNonXonXoff
+            Ret.Esito = ECRErrors.ECRNONinRete
             GoTo Fine
 Saremas1:
-            Ret.Esito = ECRErrors.ECRErroreRispostaNonXonXoff
+            Ret.Esito = ECRErrors.ECRNONinRete
             GoTo Fine
 Saremas:
          End If
@@ -3229,4 +3229,16 @@ Fine:
       Return Replace(Stringa, "\", "/")
    End Function
 
+    ''' <summary>
+    ''' Device conditions reported in StatoRTStru.IDStato by 3i Fast/Easy and DTR GO.
+    ''' </summary>
+    Enum ECRStati
+        ECRStatoInAttesa = 20
+        ECRStatoFineCorsa = 21
+        ECRStatoPagamentoMisto = 22
+        ECRStatoRequest = 23
+        ECRStatoContanti = 24
+        ECRStatoErrore = 25
+        ECRStatoErroreComunicazione = 26
+    End Enum
 End Module

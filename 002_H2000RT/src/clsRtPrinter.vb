@@ -106,44 +106,44 @@ Public Class clsRtPrinter
                 ' A type not listed here leaves Tipo and Connessione unset.
                 Select Case iRtType
                     Case 1      'RCH
-                        ECRStru.Tipo = ECRType.RCHP
-                        ECRStru.Connessione = ConnectionType.TCPIP
-                        m_sECRType = ECRType.RCHP.ToString
-                        m_sECRConnection = ConnectionType.TCPIP.ToString
+                        ECRStru.Tipo = ECRType.RCHPrintF
+                        ECRStru.Connessione = ConnectionType.Ethernet
+                        m_sECRType = ECRType.RCHPrintF.ToString
+                        m_sECRConnection = ConnectionType.Ethernet.ToString
                     Case 8      'RCH SERIALE
-                        ECRStru.Tipo = ECRType.RCHP
+                        ECRStru.Tipo = ECRType.RCHPrintF
                         ECRStru.Connessione = ConnectionType.Seriale
-                        m_sECRType = ECRType.RCHP.ToString
+                        m_sECRType = ECRType.RCHPrintF.ToString
                         m_sECRConnection = ConnectionType.Seriale.ToString
 
                     Case 2      'EPSON FP
                         ECRStru.Tipo = ECRType.EPSONFP
-                        ECRStru.Connessione = ConnectionType.TCPIP
+                        ECRStru.Connessione = ConnectionType.Ethernet
                         m_sECRType = ECRType.EPSONFP.ToString
-                        m_sECRConnection = ConnectionType.TCPIP.ToString
+                        m_sECRConnection = ConnectionType.Ethernet.ToString
 
                     Case 0, 11      'DITRON
-                        ECRStru.Tipo = ECRType.DITRON
-                        ECRStru.Connessione = ConnectionType.DRIVER
-                        m_sECRType = ECRType.DITRON.ToString
-                        m_sECRConnection = ConnectionType.DRIVER.ToString
+                        ECRStru.Tipo = ECRType.Ditron_WinECRCom
+                        ECRStru.Connessione = ConnectionType.File
+                        m_sECRType = ECRType.Ditron_WinECRCom.ToString
+                        m_sECRConnection = ConnectionType.File.ToString
 
                     Case 6      'AXON
-                        ECRStru.Tipo = ECRType.DitronNativa
-                        ECRStru.Connessione = ConnectionType.DRIVER
-                        m_sECRType = ECRType.DitronNativa.ToString
-                        m_sECRConnection = ConnectionType.DRIVER.ToString
+                        ECRStru.Tipo = ECRType.AxonFP
+                        ECRStru.Connessione = ConnectionType.File
+                        m_sECRType = ECRType.AxonFP.ToString
+                        m_sECRConnection = ConnectionType.File.ToString
 
                     Case 3      'CUSTOM
-                        ECRStru.Tipo = ECRType.CUSTOM
-                        ECRStru.Connessione = ConnectionType.TCPIP
-                        m_sECRType = ECRType.CUSTOM.ToString
-                        m_sECRConnection = ConnectionType.TCPIP.ToString
+                        ECRStru.Tipo = ECRType.CustomKR
+                        ECRStru.Connessione = ConnectionType.Ethernet
+                        m_sECRType = ECRType.CustomKR.ToString
+                        m_sECRConnection = ConnectionType.Ethernet.ToString
 
                     Case 5      'CUSTOM SERIALE
-                        ECRStru.Tipo = ECRType.CUSTOM
+                        ECRStru.Tipo = ECRType.CustomKR
                         ECRStru.Connessione = ConnectionType.Seriale
-                        m_sECRType = ECRType.CUSTOM.ToString
+                        m_sECRType = ECRType.CustomKR.ToString
                         m_sECRConnection = ConnectionType.Seriale.ToString
 
                     Case 7      'EPSON FP SERIALE
@@ -153,28 +153,28 @@ Public Class clsRtPrinter
                         m_sECRConnection = ConnectionType.Seriale.ToString
 
                     Case 9      'AXON TCP/IP
-                        ECRStru.Tipo = ECRType.DitronNativa
-                        ECRStru.Connessione = ConnectionType.TCPIP
-                        m_sECRType = ECRType.DitronNativa.ToString
-                        m_sECRConnection = ConnectionType.TCPIP.ToString
+                        ECRStru.Tipo = ECRType.AxonFP
+                        ECRStru.Connessione = ConnectionType.Ethernet
+                        m_sECRType = ECRType.AxonFP.ToString
+                        m_sECRConnection = ConnectionType.Ethernet.ToString
 
                     Case 10     'AXON UDP
-                        ECRStru.Tipo = ECRType.DitronNativa
-                        ECRStru.Connessione = ConnectionType.TCPIPWRITE
-                        m_sECRType = ECRType.DitronNativa.ToString
-                        m_sECRConnection = ConnectionType.TCPIPWRITE.ToString
+                        ECRStru.Tipo = ECRType.AxonFP
+                        ECRStru.Connessione = ConnectionType.EthernetUDP
+                        m_sECRType = ECRType.AxonFP.ToString
+                        m_sECRConnection = ConnectionType.EthernetUDP.ToString
 
                     Case 12     'OLIVETTI
-                        ECRStru.Tipo = ECRType.OLIVETTI
-                        ECRStru.Connessione = ConnectionType.DRIVER
-                        m_sECRType = ECRType.OLIVETTI.ToString
-                        m_sECRConnection = ConnectionType.DRIVER.ToString
+                        ECRStru.Tipo = ECRType.Olivetti_ELA
+                        ECRStru.Connessione = ConnectionType.File
+                        m_sECRType = ECRType.Olivetti_ELA.ToString
+                        m_sECRConnection = ConnectionType.File.ToString
 
                     Case 13     'DTR GO
-                        ECRStru.Tipo = ECRType.GO
-                        ECRStru.Connessione = ConnectionType.TCPIP
-                        m_sECRType = ECRType.GO.ToString
-                        m_sECRConnection = ConnectionType.TCPIP.ToString
+                        ECRStru.Tipo = ECRType.DTR_GO
+                        ECRStru.Connessione = ConnectionType.Ethernet
+                        m_sECRType = ECRType.DTR_GO.ToString
+                        m_sECRConnection = ConnectionType.Ethernet.ToString
                 End Select
 
                 ' Only the settings for the chosen link are filled in. The UDP variant
@@ -188,20 +188,20 @@ Public Class clsRtPrinter
                         ECRStru.StopBits = iStopBits
                         ECRStru.HadShaking = iHandShaking
 
-                    Case ConnectionType.TCPIP, ConnectionType.TCPIPWRITE
+                    Case ConnectionType.Ethernet, ConnectionType.EthernetUDP
                         ECRStru.IPAddress = sIp
                         ' A non-numeric port leaves iPort at 0 without raising an error.
                         Integer.TryParse(sPort, iPort)
                         ECRStru.SocketPort = iPort
 
-                    Case ConnectionType.DRIVER
+                    Case ConnectionType.File
 
                         ECRStru.DriverPath = sDriverPath
 
                         ' If the ticket path points at a file, its folder is used. When the path
                         ' cannot be read at all, the last segment is also dropped, so a folder
                         ' that does not exist yet is replaced by its parent.
-                        If ECRStru.Tipo = ECRType.DitronNativa Then   'se anche ticketspath contiene il file dell'ecr, lo toglie (per facilitare la configurazione)
+                        If ECRStru.Tipo = ECRType.AxonFP Then   'se anche ticketspath contiene il file dell'ecr, lo toglie (per facilitare la configurazione)
                             Try
                                 Dim attr As System.IO.FileAttributes = System.IO.File.GetAttributes(sTicketPath)
                                 If Not attr.HasFlag(FileAttributes.Directory) Then
