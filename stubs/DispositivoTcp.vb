@@ -1,0 +1,84 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Threading
+
+''' <summary>
+''' Base of the register stand-ins reached over TCP: listens on 127.0.0.1 (port 0 takes a free
+''' one), serves each connection on its own thread, and keeps the journal of the commands a test
+''' can read. A device reads its own frames in Servi.
+''' </summary>
+Public MustInherit Class DispositivoTcp
+    Implements IDisposable
+
+    Private ReadOnly Ascolto As TcpListener
+    Private ReadOnly Connessioni As New List(Of TcpClient)
+    Private Chiuso As Boolean
+    ''' <summary>The commands received, in order.</summary>
+    Public ReadOnly Giornale As New List(Of String)
+
+    Protected Sub New(Porta As Integer)
+        Ascolto = New TcpListener(IPAddress.Loopback, Porta)
+        Ascolto.Start()
+        Dim Accetta As New Thread(AddressOf CicloAccetta) With {.IsBackground = True}
+        Accetta.Start()
+    End Sub
+
+    Public ReadOnly Property Porta As Integer
+        Get
+            Return CType(Ascolto.LocalEndpoint, IPEndPoint).Port
+        End Get
+    End Property
+
+    Protected Sub Registra(Comando As String)
+        SyncLock Giornale
+            Giornale.Add(Comando)
+        End SyncLock
+    End Sub
+
+    ''' <summary>A copy of the journal, safe to read while the device serves.</summary>
+    Public Function Comandi() As List(Of String)
+        SyncLock Giornale
+            Return New List(Of String)(Giornale)
+        End SyncLock
+    End Function
+
+    ''' <summary>Reads and answers one connection until the client closes it.</summary>
+    Protected MustOverride Sub Servi(Flusso As NetworkStream)
+
+    Private Sub CicloAccetta()
+        Do
+            Dim Client As TcpClient
+            Try
+                Client = Ascolto.AcceptTcpClient()
+            Catch ex As Exception
+                Exit Sub
+            End Try
+            SyncLock Connessioni
+                Connessioni.Add(Client)
+            End SyncLock
+            Dim Lavoro As New Thread(Sub()
+                                         Try
+                                             Servi(Client.GetStream())
+                                         Catch ex As Exception
+                                         Finally
+                                             Client.Close()
+                                         End Try
+                                     End Sub) With {.IsBackground = True}
+            Lavoro.Start()
+        Loop Until Chiuso
+    End Sub
+
+    Public Overrides Function ToString() As String
+        Return "127.0.0.1:" & Porta
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Chiuso = True
+        Ascolto.Stop()
+        SyncLock Connessioni
+            For Each Client In Connessioni
+                Client.Close()
+            Next
+        End SyncLock
+    End Sub
+End Class
