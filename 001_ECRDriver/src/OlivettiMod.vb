@@ -338,8 +338,8 @@ Module OlivettiMod
         Dim ris As StatoRTStru
         ris = Nothing
 
-        ris.Esito = -1
         Dim Esito As ErroriECRStru = InviaElaExecute("5300;1" & vbCrLf, True)
+        ris.Esito = Esito.Esito
         If Esito.Esito = -1 Then
             '*** Stato ***
             Dim Righe() As String, Dati() As String, Riga As String
