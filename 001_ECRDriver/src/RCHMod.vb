@@ -2311,8 +2311,7 @@ Fine:
                 Err.Clear()
                 .Open()
             End With
-            ' Err.Number is kept in Risposta. At Tronca2 any nonzero Risposta becomes
-            ' GeneriEvenutali.
+            ' Err.Number is kept in Risposta. At Tronca2 the Esito set here is kept.
             Risposta = Err.Number
             Select Case Risposta
                 Case 0
@@ -2544,8 +2543,9 @@ Tronca:
         Connected = False
         On Error GoTo 0
 Tronca2:
-        ' This includes the PrintECR codes 1010 and 1099 and the serial open error numbers.
-        If Risposta Then
+        ' A nonzero Risposta with no Esito set yet, such as the PrintECR codes 1010 and 1099,
+        ' becomes StampanteInErrore.
+        If Risposta AndAlso StampaSuECRRCH.Esito = 0 Then
             StampaSuECRRCH.Esito = ECRErrors.StampanteInErrore
         End If
         StringaNF = ""
@@ -2787,13 +2787,12 @@ Tronca:
             Stringa = "=" + "k/" + "&" + Format(DataAnnullo, "ddMMyy") + "/[" + CStr(Val(Chiusura)) + "/]" + CStr(Val(nScontrino))
             ' The string "0" is converted to Tipo 0.
             Risposta = InviaStringaRCH(Stringa, "0")
+            ' A refused void leaves Esito at 0 and skips "=C1".
             If Risposta <> -1 Then
-                Annullo_RCH.Esito = 0
+                GoTo Fine
             End If
             Stringa = "=C1"
             Risposta = InviaStringaRCH(Stringa, "0")
-            ' Success depends only on "=C1". A failed void command sets Esito to 0, but a later -1
-            ' from "=C1" still sets Esito_OK.
             If Risposta = -1 Then
                 Annullo_RCH.Esito = ECRErrors.EsitoOK
             End If
