@@ -757,7 +757,7 @@ Public Class clsRtPrinter
         Dim ECREsito As New ErroriECRStru
         If lstRows.Count > 0 Then
             ' 50 is passed to the driver here and recorded in the XML log as the column value.
-            ECREsito = ECR.StampaNONFiscale(String.Join(Environment.NewLine, lstRows), 50, BarCode)
+            ECREsito = ECR.StampaNONFiscale(String.Join(vbCrLf, lstRows), 50, BarCode)
         Else
             ' When there is nothing to print, Esito 0 is returned and the register is not called.
             ECREsito.Esito = 0
@@ -1088,11 +1088,8 @@ Public Class clsRtPrinter
                 End If
 
                 res = sFormatResEcr(ECRData, "sResoScontrino")
-                'scrittura log
-                If m_bLog Then WriteLog(m_objConfig.GetPrinterLogPath, "Reso - SCONTRINO: " & Scontrino & " - CHIUSURA: " & Chiusura & " - DATA: " & DataScontrino & " - MATR: " & Matricola & " - ADDCONTODETT: " & AddContoDett & " - RES: " & res)
-
-                'togli lock su semaforo
-                objLock.LockRtPrinter(False, True, False)
+                ' The refunded rows go, as after a print; the log and the unlock follow below.
+                lstConto = Nothing
 #End Region
             Else        'CUSTOM GP_DATI
                 If AddContoDett = True And Not (IsNothing(lstConto)) Then
@@ -1474,7 +1471,7 @@ Public Class clsRtPrinter
                 If bNonPagato Then Return 2   'nonpagato
                 If bPagEle Then Return 5  'pagamento elettronico
                 Return 1    'contante
-            Case 1, 6, 9, 10     'RCH-AXON-AXONTCP-AXONUDP
+            Case 1, 6, 8, 9, 10     'RCH-AXON-RCHSERIALE-AXONTCP-AXONUDP
                 If bNonPagato Then Return 2   'nonpagato
                 If bPagEle Then Return 4  'pagamento elettronico
                 Return 1    'contante
@@ -1508,7 +1505,7 @@ Public Class clsRtPrinter
             replCont = m_lRepPagCont
         Else
             Select Case iPrinterType
-                Case 2, 3, 4, 5, 13      'EPSON-CUSTOM-CUSTOMGPDATI-CUSTOMSERIALE-GO
+                Case 2, 3, 4, 5, 7, 13      'EPSON-CUSTOM-CUSTOMGPDATI-CUSTOMSERIALE-EPSONSERIALE-GO
                     replEleGen = 2
                     replEle = 3
                     replCont = 1
@@ -1516,7 +1513,7 @@ Public Class clsRtPrinter
                     replEleGen = 2
                     replEle = 5
                     replCont = 1
-                Case 1, 6, 9, 10     'RCH-AXON-AXTCP-AXUDP
+                Case 1, 6, 8, 9, 10     'RCH-AXON-RCHSERIALE-AXTCP-AXUDP
                     replEleGen = 2
                     replEle = 4
                     replCont = 1

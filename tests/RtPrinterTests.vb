@@ -1,0 +1,446 @@
+Imports System.Globalization
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Reflection
+Imports System.Text.RegularExpressions
+Imports System.Threading
+Imports H2000RT
+
+''' <summary>
+''' clsRtPrinter as the host program calls it: bInitPrinter on a temporary working, database, log and
+''' semaphore folder, then TestHelper.Attiva behind the licence check, then the job.
+''' </summary>
+Public MustInherit Class RtPrinterBanco
+    Implements IDisposable
+
+    Protected ReadOnly Cartella As String = CartellaTemp()
+    Protected ReadOnly Rt As New clsRtPrinter
+    Protected Cassa As IDisposable
+    Protected ReadOnly Oggi As String = Now.ToString("dd/MM/yyyy")
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If Cassa IsNot Nothing Then Cassa.Dispose()
+    End Sub
+
+    ''' <summary>bInitPrinter with the given type and link, every folder in Cartella; then the driver is switched on unless Attivo is False.</summary>
+    Protected Sub Avvia(Tipo As Integer, Optional Porta As String = "", Optional DriverPath As String = "", Optional Ignora As Boolean = False, Optional Attivo As Boolean = True)
+        If DriverPath = "" Then DriverPath = Cartella
+        Assert.True(Rt.bInitPrinter("127.0.0.1", Porta, Tipo, Cartella, Cartella, DriverPath, DriverPath, sSemaphorePath:=Cartella, bIgnoreAddZero:=Ignora, bUsePing:=False))
+        If Attivo Then Attiva()
+    End Sub
+
+    ''' <summary>One pizza on department 2 at 22%, paid in cash (department 0: the type's cash department).</summary>
+    Protected Sub Conto(Optional Importo As Double = 8)
+        Assert.True(Rt.bAddContoDett(1, "Pizza", 1, Importo, 2, dblAliq:=22))
+        Assert.True(Rt.bAddContoDett(-2, "Contanti", 1, Importo, 0))
+    End Sub
+
+    Protected Function Registro() As String
+        Return File.ReadAllText(Path.Combine(Cartella, "LogRT.txt"))
+    End Function
+
+    ''' <summary>The last record of the daily XML log.</summary>
+    Protected Function UltimoXml() As XElement
+        Dim Testo As String = File.ReadAllText(Path.Combine(Cartella, "XmlRT", String.Format("EcrDriver_H2000_{0:yyyyMMdd}.log", Now)))
+        Return XElement.Parse(Testo.Substring(Testo.LastIndexOf("<Operazione")))
+    End Function
+
+    Protected Shared Function InItaliano(Of T)(Lavoro As Func(Of T)) As T
+        Dim Cultura = Thread.CurrentThread.CurrentCulture
+        Thread.CurrentThread.CurrentCulture = New CultureInfo("it-IT")
+        Try
+            Return Lavoro()
+        Finally
+            Thread.CurrentThread.CurrentCulture = Cultura
+        End Try
+    End Function
+
+    ''' <summary>The lines of the last courtesy bill, from the XML log, with the runs of spaces as one.</summary>
+    Protected Function ContoDiCortesia() As String()
+        Return UltimoXml().Element("StampaNONFiscale").Element("Stringa").Value.Split(Chr(10)).Select(Function(r) Regex.Replace(r.Trim(), " +", " ")).ToArray()
+    End Function
+
+    ''' <summary>Runs a job on its own thread: a modal box that stays open fails the test instead of hanging it.</summary>
+    Protected Shared Function Entro(Lavoro As Func(Of String), Optional Secondi As Integer = 30) As String
+        Dim Risultato As String = Nothing
+        Dim Filo As New Thread(Sub() Risultato = Lavoro()) With {.IsBackground = True}
+        Filo.Start()
+        Assert.True(Filo.Join(Secondi * 1000), "The job did not end: a modal box is open.")
+        Return Risultato
+    End Function
+End Class
+
+''' <summary>
+''' The register jobs every model answers alike, against its stand-in: the receipt's reply carries
+''' the stand-in's document, closure and serial; the closure advances the closure and restarts the
+''' counter; the state.
+''' </summary>
+Public MustInherit Class RtPrinterRegistratore
+    Inherits RtPrinterBanco
+
+    ''' <summary>"document|closure|date|serial" as the stand-in holds them now.</summary>
+    Protected MustOverride Function Documento() As String
+    Protected MustOverride ReadOnly Property Matricola As String
+
+    <Fact>
+    Public Sub RtPrinterScontrinoEChiusuraFiscale()
+        Conto()
+        Dim Risposta As String = Rt.sStampaScontrino("", True, "")
+        Dim Prima As String = Documento()
+        Assert.Equal("OK|" & Prima, Risposta)
+        Assert.True(Rt.bChiusuraFiscale())
+        Conto()
+        Risposta = Rt.sStampaScontrino("", True, "")
+        Assert.Equal("OK|" & Documento(), Risposta)
+        Assert.StartsWith("1|", Documento())
+        Assert.NotEqual(Prima.Split("|"c)(1), Documento().Split("|"c)(1))
+    End Sub
+
+    <Fact>
+    Public Sub RtPrinterStatoCassa()
+        Assert.Equal("OK|4|" & Matricola, Rt.sStatoCassa())
+        Assert.True(Rt.bCassaInServizio())
+        Assert.Equal(4, Rt.iStatoCassa())
+    End Sub
+End Class
+
+''' <summary>Every job on Olivetti ELA (type 12) against stubs/Olivetti.vb.</summary>
+Public Class RtPrinterOlivettiTests
+    Inherits RtPrinterRegistratore
+
+    Private ReadOnly Ela As Stubs.Olivetti
+
+    Public Sub New()
+        Ela = New Stubs.Olivetti(Path.Combine(Cartella, "ela"))
+        Cassa = Ela
+        Avvia(12, DriverPath:=Ela.Cartella)
+    End Sub
+
+    Protected Overrides Function Documento() As String
+        Return Ela.Documento & "|" & Ela.Chiusura & "|" & Oggi & "|" & Ela.Matricola
+    End Function
+
+    Protected Overrides ReadOnly Property Matricola As String
+        Get
+            Return Ela.Matricola
+        End Get
+    End Property
+
+    Private Function Giornale(Optional Da As Integer = 0) As String()
+        Return Ela.Comandi().Skip(Da).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub RtPrinterScontrinoFiscale()
+        Conto()
+        Assert.Equal("OK|1|1|" & Oggi & "|99OLI000001", Rt.sStampaScontrino("", True, "", LotteryCode:="abcd1234"))
+        ' Type 12 sends the department as the VAT code; cash is department 1.
+        Assert.Equal({"1322;2", "1325;8,00;Pizza;2;;0", "1329;8,00;1", "1032;;0;ABCD1234", "1323", "5300;2"}, Giornale())
+        ' The rows went with the print.
+        Assert.Equal("KO|80|Non ci sono addebiti!", Rt.sStampaScontrino("", True, ""))
+    End Sub
+
+    <Fact>
+    Public Sub RtPrinterContoDiCortesiaTotaliIvaEPagamenti()
+        Rt.bAddContoDett(1, "Pizza", 2, 6.1, 2, dblAliq:=22)
+        Rt.bAddContoDett(2, "Tavolo 4", 0, 0, 0)
+        Rt.bAddContoDett(1, "Vino", 1, 11, 3, dblAliq:=10)
+        Rt.bAddContoDett(4, "Abbuono", 1, 2.44, 2, dblAliq:=22)
+        Rt.bAddContoDett(-2, "Contanti", 1, 10, 0)
+        Rt.bAddContoDett(-2, "Carta", 1, 15, 0, bPagEle:=True)
+        Assert.Equal("OK||||", InItaliano(Function() Rt.sStampaScontrino("", False, "")))
+        ' Width 32: at 22% 12,20 - 2,44 = 9,76 holds 1,76 of VAT, at 10% 11,00 holds 1,00.
+        Assert.All(UltimoXml()...<Stringa>.Value.Split(Chr(10)), Sub(r) Assert.True(r = "" OrElse r.Length = 32))
+        Assert.Equal({"DESCRIZIONE IVA Prezzo(E)", "Pizza 22,00% 12,20", "Tavolo 4", "Vino 10,00% 11,00", "Abbuono 22,00% 2,44", "",
+                      "TOTALE COMPLESSIVO 20,76", "di cui IVA 2,76", "", "Pagamento Contante 10,00", "Pagamento Elettron 15,00",
+                      "Non Riscosso 0,00", "Resto -4,24", "Importo Pagato 25,00", "", "DETTAGLIO FORME di PAGAMENTO", "Contanti 10,00", "Carta 15,00"},
+                     ContoDiCortesia())
+        ' The register gets the same rows, one print line each.
+        Dim Stampa = Giornale()
+        Assert.Equal({"1320;1;", "1321"}, {Stampa.First(), Stampa.Last()})
+        Assert.Contains("112;TOT.   COMPLESSIVO;0;1;1", Stampa)
+        Assert.Equal(0, Ela.Documento)
+    End Sub
+
+    <Fact>
+    Public Sub RtPrinterSoloRigheLibere()
+        Rt.bAddContoDett(1, "Pizza", 1, 8, 2)
+        Rt.bAddContoDett(2, "Prenotazione 12", 0, 0, 0)
+        Rt.bAddContoDett(2, "Arrivederci", 0, 0, 0)
+        Assert.Equal("OK||||", Rt.sStampaScontrino("", False, "", bCustomRows:=True))
+        Assert.Equal({"1320;1;", "112;PRENOTAZIONE 12;0;1;1", "112;ARRIVEDERCI;0;1;1", "1321"}, Giornale())
+    End Sub
+
+    <Fact>
+    Public Sub RtPrinterResoScontrino()
+        Conto()
+        Rt.sStampaScontrino("", True, "")
+        Conto()
+        Assert.Equal("OK|2|1|" & Oggi & "|99OLI000001", Rt.sResoScontrino("1", "1", Format(Today, "yyyy-MM-dd"), "99OLI000001"))
+        Dim Riferimento As String = ";00010001;" & Format(Today, "ddMMyyyy") & ";;1;;Merce resa, prego;8"
+        Assert.Equal({"5369;4" & Riferimento, "5369;1" & Riferimento, "5369;1" & Riferimento, "1322;2;2", "1325;8,00;Pizza;2;;0", "1329;;", "1323", "5300;2"}, Giornale(5))
+        ' The refunded rows went with the refund: nothing is left for the next receipt.
+        Assert.Equal("KO|80|Non ci sono addebiti!", Rt.sStampaScontrino("", True, ""))
+        Assert.Equal("KO|80|Inserire dettaglio addebiti da annullare!", Rt.sResoScontrino("1", "1", Format(Today, "yyyy-MM-dd"), "99OLI000001"))
+    End Sub
+
+    <Fact>
+    Public Sub RtPrinterAnnullaScontrino()
+        Conto()
+        Rt.sStampaScontrino("", True, "")
+        ' Olivetti's void reply has no serial, so the reply is the generic OK.
+        Assert.Equal("OK||||", Rt.sAnnullaScontrino("1", "1", Format(Today, "yyyy-MM-dd"), "99OLI000001", False))
+        Dim Riferimento As String = ";1;;00010001;" & Format(Today, "ddMMyyyy") & ";;Scontrino annullato;8"
+        Assert.Equal({"5368;4" & Riferimento, "5368;1" & Riferimento}, Giornale(5))
+        Assert.Equal(2, Ela.Documento)
+        ' A void that asks for the rows gets none.
+        Assert.Equal("KO|80|Inserire dettaglio addebiti da annullare!", Rt.sAnnullaScontrino("1", "1", Format(Today, "yyyy-MM-dd"), "99OLI000001", True))
+    End Sub
+
+    <Fact>
+    Public Sub RtPrinterLetturaCassettoDisplayDataVersione()
+        Assert.True(Rt.bLetturaFiscale())
+        Assert.True(Rt.bApriCassetto())
+        Assert.Equal({"1070;10", "912;1"}, Giornale())
+        ' Olivetti has no display and no date reading: the driver answers 10 without sending.
+        Assert.False(Rt.bScriviDisplay("Buongiorno", ""))
+        Assert.Equal("KO|10|", Rt.sDataCassa())
+        Assert.Equal("2.2.1", Rt.sVer())
+        Assert.Equal(2, Giornale().Length)
+    End Sub
+
+    <Fact>
+    Public Sub RtPrinterStatoCheBloccaERifiuto()
+        Ela.Stato = 2
+        Assert.Equal("OK|2|99OLI000001", Rt.sStatoCassa())
+        Assert.False(Rt.bCassaInServizio())
+        Conto()
+        Assert.Equal("KO|0|", Rt.sStampaScontrino("", True, ""))
+        Ela.Stato = 4
+        Ela.Rifiuta = "912"
+        Assert.False(Rt.bApriCassetto())
+        Ela.Rifiuta = "5300;1"
+        Assert.Equal("KO|0|99OLI000001", Rt.sStatoCassa())
+        Assert.Equal(0, Ela.Documento)
+    End Sub
+
+    <Fact>
+    Public Sub RtPrinterRigaAZero()
+        ' With bIgnoreAddZero a charge row at zero is dropped: no charge is left.
+        Avvia(12, DriverPath:=Ela.Cartella, Ignora:=True)
+        Assert.True(Rt.bAddContoDett(1, "Omaggio", 1, 0, 1))
+        Assert.Equal("KO|80|Non ci sono addebiti!", Rt.sStampaScontrino("", True, ""))
+        Assert.True(Rt.bAddContoDett(1, "Omaggio", 1, 0, 1))
+        Assert.Equal("KO|81|Nessun documento commerciale stampato!", Rt.sStampaScontrino("", True, "", bGestisciContoZero:=True))
+        Assert.Contains("RIGA ZERO SCARTATA", Registro())
+        Assert.Empty(Giornale())
+        ' Without it the row is a charge and is printed.
+        Avvia(12, DriverPath:=Ela.Cartella)
+        Rt.bAddContoDett(1, "Omaggio", 1, 0, 1)
+        Assert.Equal("OK|1|1|" & Oggi & "|99OLI000001", Rt.sStampaScontrino("", True, ""))
+        Assert.Contains("1325;0,00;Omaggio;1;;0", Giornale())
+    End Sub
+
+    <Fact>
+    Public Sub RtPrinterSenzaLicenzaMenoNovecentonovantanove()
+        Avvia(12, DriverPath:=Ela.Cartella, Attivo:=False)
+        Conto()
+        Assert.Equal("KO|-999|", Rt.sStampaScontrino("", True, ""))
+        Assert.False(Rt.bChiusuraFiscale())
+        Assert.Equal("KO|0|", Rt.sStatoCassa())
+        Assert.Empty(Giornale())
+    End Sub
+
+    <Fact>
+    Public Sub RtPrinterLogTestoEXml()
+        Conto()
+        Dim Risposta = Rt.sStampaScontrino("BC1", True, "Grazie")
+        Dim Righe = Registro()
+        Assert.Contains("INIZIALIZZAZIONE - RTTYPE: 12 - RTECRTYPE: 9 - RTECRCONNECTIONTYPE: 2", Righe)
+        Assert.Contains("RIGA - Tipo: 1 Descrizione: Pizza Quantita: 1 Prezzo: 8 Importo: 8", Righe)
+        Assert.Contains("SCONTRINO - BARCODE: BC1 - APPENDICE: Grazie - CODICE LOTTERIA: - RES - " & Risposta, Righe)
+        Dim Xml = UltimoXml()
+        Assert.Equal({"Olivetti_ELA", "File", "0;1;0;0;0;2000"}, {Xml.@Modello, Xml.@Connessione, Xml.@Opzioni})
+        Assert.Equal({"Pizza", "Contanti"}, Xml...<Line>.Select(Function(l) l.<Descrizione>.Value))
+        Assert.Equal({"-1", "99OLI000001", "1", "1"}, {Xml...<Esito>.Value, Xml...<Matricola>.Value, Xml...<Chiusura>.Value, Xml...<nDocumento>.Value})
+    End Sub
+
+    <Fact>
+    Public Sub RtPrinterStampanteTenutaDaUnAltro()
+        Dim Altro As New clsLockRtPrinter(Path.Combine(Cartella, "RTUSE.xml"), Path.Combine(Cartella, "RTUSE.lck"), "altro", "127.0.0.1", "", 12)
+        Assert.True(Altro.LockRtPrinter(True, False))
+        Dim Mio As New clsLockRtPrinter(Path.Combine(Cartella, "RTUSE.xml"), Path.Combine(Cartella, "RTUSE.lck"), Cartella, "127.0.0.1", "", 12)
+        Assert.False(Mio.LockRtPrinter(True, False))
+        ' The job waits on frmWait until the other holder lets go, then runs.
+        Dim Libera As New Thread(Sub()
+                                     Thread.Sleep(700)
+                                     Altro.LockRtPrinter(False, False)
+                                 End Sub)
+        Libera.Start()
+        Dim Inizio = Now
+        Assert.Equal("OK|4|99OLI000001", Entro(AddressOf Rt.sStatoCassa))
+        Assert.InRange((Now - Inizio).TotalMilliseconds, 600, 20000)
+        ' An entry left behind is cleared by bUnlockRTUse.
+        Assert.True(Altro.LockRtPrinter(True, False))
+        Assert.True(Rt.bUnlockRTUse())
+        Assert.Equal("OK|4|99OLI000001", Entro(AddressOf Rt.sStatoCassa, 5))
+        Assert.Empty(XDocument.Load(Path.Combine(Cartella, "RTUSE.xml"))...<RTPrinter>)
+    End Sub
+End Class
+
+''' <summary>The rules the jobs rest on that need no register.</summary>
+Public Class RtPrinterTests
+    Inherits RtPrinterBanco
+
+    Private Function Registratore() As ECRStructure
+        Return GetType(ECRDriver.ECRDriver).GetField("_Registratore", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing)
+    End Function
+
+    <Theory>
+    <InlineData(0, ECRType.Ditron_WinECRCom, ConnectionType.File)>
+    <InlineData(11, ECRType.Ditron_WinECRCom, ConnectionType.File)>
+    <InlineData(1, ECRType.RCHPrintF, ConnectionType.Ethernet)>
+    <InlineData(8, ECRType.RCHPrintF, ConnectionType.Seriale)>
+    <InlineData(2, ECRType.EpsonFP, ConnectionType.Ethernet)>
+    <InlineData(7, ECRType.EpsonFP, ConnectionType.Seriale)>
+    <InlineData(3, ECRType.CustomKR, ConnectionType.Ethernet)>
+    <InlineData(5, ECRType.CustomKR, ConnectionType.Seriale)>
+    <InlineData(6, ECRType.AxonFP, ConnectionType.File)>
+    <InlineData(9, ECRType.AxonFP, ConnectionType.Ethernet)>
+    <InlineData(10, ECRType.AxonFP, ConnectionType.EthernetUDP)>
+    <InlineData(12, ECRType.Olivetti_ELA, ConnectionType.File)>
+    <InlineData(13, ECRType.DTR_GO, ConnectionType.Ethernet)>
+    Public Sub RtPrinterTipoModelloECollegamento(Tipo As Integer, Modello As ECRType, Collegamento As ConnectionType)
+        Dim Biglietto As String = Path.Combine(Cartella, "ticket.ecr")
+        File.WriteAllText(Biglietto, "")
+        Assert.True(Rt.bInitPrinter("10.1.2.3", "9100", Tipo, Cartella, Cartella, "C:\ELA", Biglietto, sSerialPort:="COM3", iBaudRate:=19200, sSemaphorePath:=Cartella, bUsePing:=False))
+        Dim R = Registratore()
+        Assert.Equal({Modello, Collegamento}, {R.Tipo, R.Connessione})
+        Assert.Equal({CInt(Modello), CInt(Collegamento)}, {Rt.GetPrinterEcrType, Rt.GetPrinterEcrConnection})
+        Assert.Equal(1, R.RT)
+        ' Only the link of the type is filled in; Axon over files takes the ticket file's folder.
+        Dim Campi = {R.IPAddress & ":" & R.SocketPort, R.PortaSeriale & ":" & R.BaudaRate, R.DriverPath & "|" & R.TicketsPath}
+        Select Case Collegamento
+            Case ConnectionType.Ethernet, ConnectionType.EthernetUDP
+                Assert.Equal({"10.1.2.3:9100", ":0", "|"}, Campi)
+            Case ConnectionType.Seriale
+                Assert.Equal({":0", "COM3:19200", "|"}, Campi)
+            Case Else
+                Assert.Equal({":0", ":0", "C:\ELA|" & If(Tipo = 6, Cartella, Biglietto)}, Campi)
+        End Select
+        ' Axon answers asynchronously: wait and timeout are raised to 2000 and 10000 ms.
+        Assert.Equal(If(Tipo = 6 OrElse Tipo = 9 OrElse Tipo = 10, "0;1;0;0;2000;10000", "0;1;0;0;0;2000"), R.Options)
+    End Sub
+
+    <Fact>
+    Public Sub RtPrinterStringaOpzioni()
+        Assert.True(Rt.bInitPrinter("127.0.0.1", "9100", 2, Cartella, Cartella, "", "", sSemaphorePath:=Cartella, bUsePing:=False,
+                                    bPrintLeg:=True, bApriCassetto:=False, iBuffer:=2, iLenDesc:=30, iWaitFCms:=150, iTOutms:=1500))
+        Assert.Equal("1;0;2;30;150;2000", Registratore().Options)
+        ' A buffer mode other than 0-2 is 0, a length outside 18-44 is 0; Axon keeps what is above its floor.
+        Assert.True(Rt.bInitPrinter("127.0.0.1", "9100", 9, Cartella, Cartella, "", "", sSemaphorePath:=Cartella, bUsePing:=False,
+                                    iBuffer:=5, iLenDesc:=45, iWaitFCms:=2500, iTOutms:=12000))
+        Assert.Equal("0;1;0;0;2500;12000", Registratore().Options)
+    End Sub
+
+    ''' <summary>The departments the payment rows got, from the log of the rows.</summary>
+    Private Function RepartiPagamento() As String()
+        Return Regex.Matches(Registro(), "RIGA - Tipo: -2 .* Reparto: (-?\d+)").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToArray()
+    End Function
+
+    ''' <summary>
+    ''' A bill of 20 paid 1 in cash, 2 electronic, 3 unpaid and 4 both, all with department 0; then
+    ''' the payment lines of its courtesy bill, refused without the licence and logged all the same.
+    ''' </summary>
+    Private Function Pagamenti() As String()
+        Rt.bAddContoDett(1, "Cena", 1, 20, 1)
+        Rt.bAddContoDett(-2, "Contanti", 1, 1, 0)
+        Rt.bAddContoDett(-2, "Carta", 1, 2, 0, bPagEle:=True)
+        Rt.bAddContoDett(-2, "Conto", 1, 3, 0, NonRiscosso:=True)
+        Rt.bAddContoDett(-2, "Conto", 1, 4, 0, NonRiscosso:=True, bPagEle:=True)
+        Assert.Equal("KO|-999|", InItaliano(Function() Rt.sStampaScontrino("", False, "")))
+        ' The label width goes with the type's print width.
+        Return ContoDiCortesia().Skip(6).Take(3).Select(Function(r) r.Replace("Elettronico", "Elettron")).ToArray()
+    End Function
+
+    Private Shared ReadOnly Etichette As String() = {"Pagamento Contante 1,00", "Pagamento Elettron 2,00", "Non Riscosso 7,00"}
+
+    <Theory>
+    <InlineData(0, 5, 2)>
+    <InlineData(11, 5, 2)>
+    <InlineData(1, 4, 2)>
+    <InlineData(8, 4, 2)>
+    <InlineData(6, 4, 2)>
+    <InlineData(9, 4, 2)>
+    <InlineData(10, 4, 2)>
+    <InlineData(2, 3, 2)>
+    <InlineData(7, 3, 2)>
+    <InlineData(3, 3, 2)>
+    <InlineData(5, 3, 2)>
+    <InlineData(13, 3, 2)>
+    <InlineData(12, 4, 5)>
+    Public Sub RtPrinterRepartiDiPagamentoPerTipo(Tipo As Integer, Elettronico As Integer, NonRiscosso As Integer)
+        Avvia(Tipo, Attivo:=False)
+        ' A department given stays.
+        Rt.bAddContoDett(-2, "Buono", 1, 5, 7)
+        ' Unpaid wins over electronic; the courtesy bill labels each department back.
+        Assert.Equal(Etichette, Pagamenti())
+        Assert.Equal({"7", "1", CStr(Elettronico), CStr(NonRiscosso), CStr(NonRiscosso)}, RepartiPagamento())
+    End Sub
+
+    <Fact>
+    Public Sub RtPrinterRepartiDiPagamentoForzati()
+        Avvia(2, Attivo:=False)
+        Assert.True(Rt.bInitPag(True, 11, 12, 13))
+        Assert.Equal(Etichette, Pagamenti())
+        Assert.Equal({"11", "12", "13", "13"}, RepartiPagamento())
+    End Sub
+
+    <Fact>
+    Public Sub RtPrinterTotaleContoEPagato()
+        Avvia(2, Attivo:=False)
+        Rt.bAddContoDett(1, "Pizza", 2, 5, 1)
+        Rt.bAddContoDett(1, "Menu", 3, 2, 1, totImp:=7.5)
+        Rt.bAddContoDett(5, "Sconto", 1, 2, 1)
+        Rt.bAddContoDett(4, "Abbuono", 1, 1, 1)
+        Rt.bAddContoDett(6, "Servizio", 1, 3, 1)
+        Rt.bAddContoDett(2, "Testo", 1, 9, 1)
+        Rt.bAddContoDett(-2, "Contanti", 1, 5, 0)
+        Rt.bAddContoDett(-2, "Carta", 1, 6, 0, bPagEle:=True)
+        Rt.bAddContoDett(-2, "Conto", 1, 4, 0, NonRiscosso:=True)
+        Rt.bAddContoDett(-2, "Misto", 1, 2, 0, NonRiscosso:=True, bPagEle:=True)
+        ' 10 + 7,50 - 2 - 1; the surcharge and the text do not count.
+        Assert.Equal(14.5D, Rt.GetTotConto())
+        Assert.Equal({17D, 5D, 8D, 6D}, {Rt.GetTotPagato(), Rt.GetTotPagato(clsRtPrinter.PAGTYPE.PAGTYPECONTANTE),
+                                       Rt.GetTotPagato(clsRtPrinter.PAGTYPE.PAGTYPEELETT), Rt.GetTotPagato(clsRtPrinter.PAGTYPE.PAGTYPEENONRISC)})
+    End Sub
+
+    <Fact>
+    Public Sub RtPrinterNessunAddebitoSuAxon()
+        ' The Axon types answer 81 to a bill without charges, the others 80.
+        Avvia(9, Attivo:=False)
+        Rt.bAddContoDett(2, "Solo testo", 0, 0, 0)
+        Assert.Equal("KO|81|Nessun documento commerciale stampato!", Rt.sStampaScontrino("", True, ""))
+    End Sub
+
+    <Fact>
+    Public Sub RtPrinterDescrizioniErroriETipi()
+        Assert.Equal({"NONAttivo", "", "NONEseguito", "Nessun_Addebito", "Nessuna_Riga", "StampanteOccupata", "DescrizioneNonPervenuta"},
+                     {-999, -1, 0, 80, 81, 1099, 42}.Select(Function(e) Rt.sGetErrDesc(e)))
+        Assert.Equal(14, Rt.lGetPrinterTipeCount())
+        ' GP_DATI and the serial variants are not offered.
+        Assert.Equal({"DITRON|0", "RCH|1", "", "", "AXON UDP|10", "OLIVETTI|12", "DTR GO|13", ""},
+                     {0, 1, 4, 5, 10, 12, 13, 14}.Select(Function(i) Rt.sFindPrinter(i)))
+    End Sub
+
+    <Fact>
+    Public Sub RtPrinterPingRT()
+        Dim Ascolto As New TcpListener(IPAddress.Loopback, 0)
+        Ascolto.Start()
+        Dim Porta As String = CType(Ascolto.LocalEndpoint, IPEndPoint).Port
+        Avvia(1, Porta:=Porta)
+        Assert.True(Rt.bPingRT())
+        Ascolto.Stop()
+        Assert.False(Rt.bPingRT())
+    End Sub
+End Class
