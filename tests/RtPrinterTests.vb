@@ -444,3 +444,66 @@ Public Class RtPrinterTests
         Assert.False(Rt.bPingRT())
     End Sub
 End Class
+
+''' <summary>The jobs on RCH Print! F over TCP (type 1) against stubs/RCH.vb.</summary>
+Public Class RtPrinterRCHTests
+    Inherits RtPrinterRegistratore
+
+    Private ReadOnly Rch As New Stubs.RCH(0)
+
+    Public Sub New()
+        Cassa = Rch
+        Rch.UltimaChiusura = 41
+        Rch.UltimoDocumento = 16
+        Avvia(1, Porta:=Rch.Porta)
+    End Sub
+
+    Protected Overrides Function Documento() As String
+        Return Rch.UltimoDocumento & "|" & (Rch.UltimaChiusura + 1) & "|" & Oggi & "|" & Rch.Matricola
+    End Function
+
+    Protected Overrides ReadOnly Property Matricola As String
+        Get
+            Return Rch.Matricola
+        End Get
+    End Property
+
+    Private Function Giornale(Optional Da As Integer = 0) As String()
+        Return Rch.Comandi().Skip(Da).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub RtPrinterRCHScontrinoResoEAnnullo()
+        Conto()
+        Assert.Equal("OK|17|42|" & Oggi & "|99RCH000001", Rt.sStampaScontrino("", True, ""))
+        Assert.Equal({"=K", "<</?s", "<</?m", "<</?7", "<</?s", ">C933/$0", "=R2/$800/(PIZZA)", "=T1/$800/(CONTANTI)"}, Giornale())
+        Dim Data As String = Format(Today, "yyyy-MM-dd"), Riferimento As String = "/&" & Format(Today, "ddMMyy") & "/[42/]17"
+        Conto()
+        Assert.Equal("OK|18|42|" & Oggi & "|99RCH000001", Rt.sResoScontrino("17", "42", Data, "99RCH000001"))
+        Assert.Contains("=r" & Riferimento, Giornale(8))
+        ' The void's reply carries no document data: the generic OK.
+        Assert.Equal("OK||||", Rt.sAnnullaScontrino("17", "42", Data, "99RCH000001", False))
+        Assert.Contains("=k" & Riferimento, Giornale(8))
+        Assert.Equal(19, Rch.UltimoDocumento)
+    End Sub
+
+    <Fact>
+    Public Sub RtPrinterRCHDisplayDataLetturaECassetto()
+        Assert.True(Rt.bScriviDisplay("Totale", "8,00"))
+        Assert.Matches("^OK\|\d\d/\d\d/\d{4} \d\d:\d\d:\d\d$", InItaliano(AddressOf Rt.sDataCassa))
+        Assert.True(Rt.bLetturaFiscale())
+        Assert.True(Rt.bApriCassetto())
+        ' The display frames get no reply and may come in after the next job's.
+        Assert.Equal({"=D1/(T0TALE)", "=D2/(8,00)"}, Giornale().Where(Function(c) c.StartsWith("=D")))
+        Assert.Equal({"<</?d", "=C2", "=C10", "=C1", "<</?s", "=C86"}, Giornale().Where(Function(c) Not c.StartsWith("=D")))
+        Assert.Equal({41, 16}, {Rch.UltimaChiusura, Rch.UltimoDocumento})
+    End Sub
+
+    <Fact>
+    Public Sub RtPrinterRCHRigaRifiutata()
+        Rch.Rifiuta("=R", "0104")
+        Conto()
+        Assert.Equal("KO|1010|", Rt.sStampaScontrino("", True, ""))
+        Assert.Equal(16, Rch.UltimoDocumento)
+    End Sub
+End Class
