@@ -36,10 +36,10 @@ ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
         Dim Totale1 As String = ""
         Totale1 = ComandoLibero & vbCrLf
 
-        ' Any nonzero result is reported as a serial port error, whatever the actual code was.
+        ' Any result other than success is reported as a port error, whatever the actual code was.
         Dim Esito As Integer = InviaAxon(Totale1)
 
-        If Esito = 0 Then
+        If Esito = ECRErrors.EsitoOK Then
             ErroriECR_.Esito = ECRErrors.EsitoOK
         Else
             ErroriECR_.Esito = ECRErrors.PortaNONValida
@@ -541,10 +541,10 @@ ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
                 ' the module copy of the structure. Reading stops at the first empty line, so a
                 ' ServerDir entry after a blank line is not found.
                 If Registratore.TicketsPath = "" Then
-                    If IO.File.Exists(Registratore.DriverPath & "axonFPiD.ini") Then
+                    If IO.File.Exists(Registratore.DriverPath & "\axonFPiD.ini") Then
                         Dim Buf As String
                         Dim fileB As IO.StreamReader
-                        fileB = IO.File.OpenText(Registratore.DriverPath & "axonFPiD.ini")
+                        fileB = IO.File.OpenText(Registratore.DriverPath & "\axonFPiD.ini")
                         Buf = fileB.ReadLine()
                         'cerco ServerDir=
                         Do While Buf <> ""
@@ -698,11 +698,11 @@ ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
         n = InStrRev(Riga1, " ")
         If n = 0 Then n = 20
         Dim rig As String
-        rig = Left(Riga1, n - 5) & " " & Mid(Riga1, n + 1, 255)
+        rig = Left(Riga1, Math.Max(n - 5, 0)) & " " & Mid(Riga1, n + 1, 255)
         Totale1 = "7/0/1/" & rig & "/" & vbCrLf
         n = InStrRev(Riga2, " ")
         If n = 0 Then n = 20
-        rig = Left(Riga2, n - 5) & " " & Mid(Riga2, n + 1, 255)
+        rig = Left(Riga2, Math.Max(n - 5, 0)) & " " & Mid(Riga2, n + 1, 255)
         Totale1 = Totale1 & "7/0/2/" & rig & "/"
 
         ErroriECR_.Esito = InviaAxon(Totale1)
@@ -779,7 +779,7 @@ ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
                 End If
 
             End While
-
+            If ErroriECR_.Matricola <> "" Then ErroriECR_.Esito = ECRErrors.EsitoOK
 
         Else
             ' An exception from the library returns an empty status structure.
@@ -819,14 +819,95 @@ ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
     End Function
 #End Region
 
-    Friend Function InviaAxon_DLL(Stringa As String, AspettaRisposta As Boolean, Reg As ECRStructure) As Int16
-        Throw New NotImplementedException()
+    ''' <summary>
+    ''' Sends the command text, the same as a ticket file, to IPAddress:SocketPort: over TCP the
+    ''' send side is shut after the text and the reply runs to the end of the connection; over UDP
+    ''' it is one datagram each way. Without AspettaRisposta it returns "" once sent; with it, the
+    ''' reply, or Nothing when none comes within TimeoutScontrino. A failed connection throws.
+    ''' </summary>
+    Private Function ScambioAxon(Reg As ECRStructure, Stringa As String, AspettaRisposta As Boolean) As String
+        Dim Dati() As Byte = Text.Encoding.UTF8.GetBytes(Stringa)
+        If Reg.Connessione = ConnectionType.EthernetUDP Then
+            Using Udp As New Net.Sockets.UdpClient(Reg.IPAddress, Reg.SocketPort)
+                Udp.Send(Dati, Dati.Length)
+                If Not AspettaRisposta Then Return ""
+                Udp.Client.ReceiveTimeout = TimeoutScontrino
+                Dim Mittente As Net.IPEndPoint = Nothing
+                Try
+                    Return Text.Encoding.UTF8.GetString(Udp.Receive(Mittente))
+                Catch ex As Net.Sockets.SocketException
+                    Return Nothing
+                End Try
+            End Using
+        End If
+        Using Tcp As New Net.Sockets.TcpClient(Reg.IPAddress, Reg.SocketPort)
+            Dim Flusso As Net.Sockets.NetworkStream = Tcp.GetStream()
+            Flusso.Write(Dati, 0, Dati.Length)
+            Tcp.Client.Shutdown(Net.Sockets.SocketShutdown.Send)
+            If Not AspettaRisposta Then Return ""
+            Flusso.ReadTimeout = TimeoutScontrino
+            Try
+                Return New IO.StreamReader(Flusso, Text.Encoding.UTF8).ReadToEnd()
+            Catch ex As IO.IOException
+                Return Nothing
+            End Try
+        End Using
     End Function
+
+    ''' <summary>
+    ''' The value of a "KEY = value" line of an info reply, or "" when the line is missing.
+    ''' </summary>
+    Private Function InfoAxon(Risposta As String, Chiave As String) As String
+        For Each Riga As String In Split(Replace(Risposta & "", vbCr, ""), vbLf)
+            If Riga.StartsWith(Chiave & " = ") Then Return Mid(Riga, Len(Chiave) + 4)
+        Next
+        Return ""
+    End Function
+
+    ''' <summary>
+    ''' InviaAxon over the network, with the results of the file exchange: success once sent when
+    ''' no reply is awaited, otherwise success for a reply with ESITO OK, 0 for any other reply and
+    ''' a time-out for none. A connection that cannot be opened gives ECRNONinRete.
+    ''' </summary>
+    Friend Function InviaAxon_DLL(Stringa As String, AspettaRisposta As Boolean, Reg As ECRStructure) As Int16
+        Dim Risposta As String
+        Try
+            Risposta = ScambioAxon(Reg, Stringa, AspettaRisposta)
+        Catch ex As Net.Sockets.SocketException
+            Return ECRErrors.ECRNONinRete
+        End Try
+        If Not AspettaRisposta Then Return ECRErrors.EsitoOK
+        If Risposta Is Nothing Then Return ECRErrors.TimeOut_Risposta
+        If InStr(Risposta, "<ESITO>OK</ESITO>") > 0 Then Return ECRErrors.EsitoOK
+        Return ECRErrors.NONEseguito
+    End Function
+
+    ''' <summary>
+    ''' The serial, closure and next document for the receipt about to print, read with READINFO:S
+    ''' as the file exchange reads them; all three stay "" when no serial number comes back.
+    ''' </summary>
     Friend Sub GetDatiScontrinoAxon_DLL(ByRef ErroriECR_ As ErroriECRStru, Reg As ECRStructure)
-        Throw New NotImplementedException()
+        Dim Risposta As String = ScambioAxon(Reg, "READINFO:S;" & TmpDir & "\AxonInfo.txt;" & vbCrLf, True)
+        If InfoAxon(Risposta, "MATRICOLA") = "" Then Exit Sub
+        ErroriECR_.Matricola = InfoAxon(Risposta, "MATRICOLA")
+        ErroriECR_.Chiusura = Val(InfoAxon(Risposta, "PROSSIMO AZZERAMENTO"))
+        ErroriECR_.nDocumento = Val(InfoAxon(Risposta, "ULTIMO SCONTRINO FISCALE")) + 1
     End Sub
+
+    ''' <summary>
+    ''' The RT status read with READINFO:C, as the file exchange reads it; success when a serial
+    ''' number comes back.
+    ''' </summary>
     Friend Function GetStatoRT_AxonFP_DLL(Reg As ECRStructure) As StatoRTStru
-        Throw New NotImplementedException()
+        Dim Stato As New StatoRTStru
+        Dim Risposta As String = ScambioAxon(Reg, "READINFO:C;" & TmpDir & "\AxonInfo.txt;" & vbCrLf, True)
+        Stato.Matricola = InfoAxon(Risposta, "MATRICOLA")
+        Stato.Stato = InfoAxon(Risposta, "STATO")
+        Stato.IDStato = If(Stato.Stato = "IN SERVIZIO", StatiRegistratore.InServizio, If(Stato.Stato = "DISMESSA", StatiRegistratore.Dismessa, StatiRegistratore.Disconosciuto))
+        Stato.FilesPendenti = Val(InfoAxon(Risposta, "FILE XML PENDENTI"))
+        Stato.OccupazioneDGFE = Val(Replace(InfoAxon(Risposta, "OCCUPAZIONE DFGE"), "%", ""))
+        If Stato.Matricola <> "" Then Stato.Esito = ECRErrors.EsitoOK
+        Return Stato
     End Function
     ''' <summary>
     ''' RT states read from the info file, as GetDescrizioneStatoRT names them.
