@@ -668,7 +668,7 @@ Prova:
                     RitornoDaFunzione.FaseScontrino = 8
                     Variante = False
                     mmRighe += 1
-                    comando = Left(Space(2) & iVARate, iVARateTot)
+                    comando = Left(Space(2) & iVARate & Space(iVARateTot), iVARateTot)
                     comando = "3002" & "1" & iVARateTot & comando
                     Esito = InviaCustom(comando)
                     If Esito = 22 Then
@@ -843,7 +843,7 @@ Prova:
                                 comando = "300510 "
                             Case 5
                                 comando = "300705"
-                                comando &= Right(ContoStampa(Indice).Quantita & "00", 2)
+                                comando &= Right("00" & ContoStampa(Indice).Quantita, 2)
                                 comando &= "00"
                             Case 50
                                 comando = "300750"
@@ -957,10 +957,10 @@ Prova:
         Debug.Print(Environment.TickCount - t0 & " - " & "Chiusura SC")
         t0 = Environment.TickCount
         RitornoDaFunzione.FaseScontrino = 10 'Appendice
-        ' Besides 22, results -1 and 5 are both taken as success here.
+        ' Besides TerminalNeedReadingX, results -1 and 5 are both taken as success here.
         Esito = StampaAppendiceCustomKR(Appendice, Barcode)
 
-        If Esito = 22 Then
+        If Esito = ErroriECR.TerminalNeedReadingX Then
             RitornoDaFunzione.Esito = ErroriECR.TerminalNeedReadingX
             GoTo EndIt
         ElseIf Not (Esito = -1 OrElse Esito = 5) Then
@@ -1058,8 +1058,8 @@ EndIt:
 
     ''' <summary>
     ''' Prints free text as a non-fiscal document, or as an invoice when Fattura is set. LF
-    ''' characters are dropped and CR splits the lines. Text that is empty after that returns at
-    ''' once.
+    ''' characters are dropped and CR splits the lines. Text that is empty after that prints
+    ''' nothing.
     ''' </summary>
     Public Function StampaSuECRCustomKR(ByRef Registratoreset As ECRStructure, ByVal StringaNF As String, ByVal Tipo As Short, ByVal Colonne As Short, ByVal Fattura As Boolean, ByVal NumeroFattura As Long, ByVal TipoFattura As Integer, ByVal ImportoDocumento As Double, ByVal ScriviProgressivo As Boolean, ByVal Barcode As String) As ErroriECRStru
         Registratore = Registratoreset
@@ -1152,7 +1152,7 @@ ProvaLan:
         Dim NoNewLine As String = Replace(StringaNF, vbLf, "")
 
 
-        If Trim(Replace(NoNewLine, Chr(13), "")) = "" Then Return RitornoDaFunzione
+        If Trim(Replace(NoNewLine, Chr(13), "")) = "" Then GoTo EndIt
         RigaNF = Split(NoNewLine, Chr(13))
         Dim UB As Integer = UBound(RigaNF)
         If Fattura Then
@@ -1168,7 +1168,7 @@ ProvaLan:
             If ESito Then GoTo EndIt
         End If
 
-        ' Lines are cut or padded to Colonne, which is capped at 32: 40 gives 32.
+        ' Lines are cut to Colonne, which is capped at 32 (40 gives 32), and padded to 32.
         If Colonne > 32 Then Colonne = 32
         ' i was advanced by the opening command; it restarts here so only text lines count toward
         ' 149.
@@ -1177,7 +1177,7 @@ ProvaLan:
             ' TOTALE becomes "TOT.  ", six characters either way, so the line layout does not
             ' shift.
             NoNewLine = Replace(UCase(PulisciStr(RigaNF(Iriga))), "TOTALE", "TOT.  ")
-            Comando = "4003132" & Left(Left(NoNewLine, Colonne) & Space(Colonne), Colonne)
+            Comando = "4003132" & Left(Left(NoNewLine, Colonne) & Space(32), 32)
             ESito = PrintECR(Comando, i)
 
             If ESito Then GoTo EndIt
