@@ -1,0 +1,182 @@
+Imports System.Net.Sockets
+
+''' <summary>
+''' Stand-in for a Custom KR fiscal printer reached over TCP (ECRType.CustomKR, CustomKRMod): it
+''' replaces the register on 127.0.0.1. It reads the frames STX, two-digit counter, "0", command,
+''' two checksum digits, ETX, skipping the ACK bytes between them. A frame whose checksum is wrong
+''' gets NAK; every other one gets ACK and a reply frame STX "000" id data checksum ETX, with the
+''' data CustomKRMod parses (status 1009 and 1012, serial and RT state 1511, last closure 1104,
+''' last document 1004, DGFE use 8008, pending files 1510, date and time 1001, the refund or void
+''' reference 7101). A text whose declared length differs from the text is refused with an ERR.
+''' State: serial, last closure, last document and the receipt under way (1012): a sale, payment or
+''' customer row opens it, 3011 closes it and advances the document counter, 3013 ends it; a
+''' closure (2002) advances the closure number and restarts the counter.
+''' Test hooks: Stato (the 1009 answer), StatoRT, OccupazioneDGFE, FilePendenti, DataOra, and
+''' Rifiuti (commands that start with a key are refused with ERR and the value).
+''' Command line: Stubs.exe CustomKR [port] [serial].
+''' </summary>
+Public Class CustomKR
+    Inherits DispositivoTcp
+
+    Private Const STX As Byte = 2, ETX As Byte = 3, ACK As Byte = 6, NAK As Byte = 21
+    ''' <summary>The ERR code of a malformed command: the driver reads any code but 16 as a plain refusal.</summary>
+    Public Const ErroreFormato As String = "02"
+    Private Shared ReadOnly Latino As Encoding = Encoding.GetEncoding(28591)
+    ''' <summary>
+    ''' Text fields sent with their length: command prefix, where the length digits start (from 0),
+    ''' how many they are, and how many digits of amount follow the text.
+    ''' </summary>
+    Private Shared ReadOnly Campi As (Prefisso As String, Inizio As Integer, Cifre As Integer, Coda As Integer)() = {
+        ("3101", 7, 2, 9), ("30012", 5, 2, 9), ("30013", 5, 2, 9), ("30021", 5, 2, 0), ("30121", 5, 2, 0),
+        ("3010F", 5, 2, 0), ("3021", 6, 4, 0), ("40031", 5, 2, 0)}
+    ''' <summary>Rows that open a receipt.</summary>
+    Private Shared ReadOnly Righe As String() = {"3101", "3001", "3002", "3004", "3005", "3006", "3007", "3010", "3019"}
+
+    Public ReadOnly Property Matricola As String
+    Public Property UltimaChiusura As Integer
+    Public Property UltimoDocumento As Integer
+    ''' <summary>The 1009 answer: "00" ready, "10" paused, "01" fiscal document open, "11" busy.</summary>
+    Public Property Stato As String = "00"
+    ''' <summary>The RT state flagged in 1511: 1 registered, 2 censused, 3 activated, 4 in service.</summary>
+    Public Property StatoRT As Integer = 4
+    ''' <summary>DGFE use in tenths of a percent.</summary>
+    Public Property OccupazioneDGFE As Integer = 100
+    Public Property FilePendenti As Boolean
+    ''' <summary>Commands that start with a key are refused with ERR followed by the value.</summary>
+    Public ReadOnly Rifiuti As New Dictionary(Of String, String)
+    ''' <summary>The receipt under way, as 1012 reports it: 0 none, 1 open, 5 closed and not yet ended.</summary>
+    Public ReadOnly Property Fase As Integer
+    Private Scarto As TimeSpan
+    Private Aperti As Integer
+
+    Public Sub New(Optional Porta As Integer = 0, Optional Matricola As String = "KRT00012345")
+        MyBase.New(Porta)
+        Me.Matricola = Matricola
+    End Sub
+
+    Public Shared Function Avvia(args As String()) As Object
+        Return New CustomKR(If(args.Length > 0, CInt(args(0)), 0), If(args.Length > 1, args(1), "KRT00012345"))
+    End Function
+
+    ''' <summary>The register's clock; setting it moves the clock, which then runs on.</summary>
+    Public Property DataOra As Date
+        Get
+            Return Now + Scarto
+        End Get
+        Set(value As Date)
+            Scarto = value - Now
+        End Set
+    End Property
+
+    ''' <summary>The links the driver holds open.</summary>
+    Public ReadOnly Property Collegamenti As Integer
+        Get
+            Return Aperti
+        End Get
+    End Property
+
+    Protected Overrides Sub Servi(Flusso As NetworkStream)
+        Threading.Interlocked.Increment(Aperti)
+        Try
+            Dim Frame As List(Of Byte) = Nothing
+            Do
+                Dim Carattere As Integer = Flusso.ReadByte()
+                If Carattere < 0 Then Exit Do
+                If Carattere = STX Then
+                    Frame = New List(Of Byte)
+                ElseIf Carattere = ETX AndAlso Frame IsNot Nothing Then
+                    Dim Risposta As Byte() = Rispondi(Latino.GetString(Frame.ToArray()))
+                    Frame = Nothing
+                    Flusso.Write(Risposta, 0, Risposta.Length)
+                ElseIf Frame IsNot Nothing Then
+                    Frame.Add(CByte(Carattere))
+                End If
+            Loop
+        Finally
+            Threading.Interlocked.Decrement(Aperti)
+        End Try
+    End Sub
+
+    ''' <summary>Testo is what lies between STX and ETX: counter, "0", command, checksum.</summary>
+    Private Function Rispondi(Testo As String) As Byte()
+        If Testo.Length < 8 OrElse Testo(2) <> "0"c OrElse Somma(Testo.Substring(0, Testo.Length - 2)) <> Right(Testo, 2) Then Return {NAK}
+        Dim Comando As String = Testo.Substring(3, Testo.Length - 5)
+        Registra(Comando)
+        Dim Dati As String
+        SyncLock Me
+            Dati = Esegui(Comando)
+        End SyncLock
+        Dim Corpo As String = "000" & Left(Comando, 4) & Dati
+        Return Latino.GetBytes(ChrW(ACK) & ChrW(STX) & Corpo & Somma(Corpo) & ChrW(ETX))
+    End Function
+
+    Private Shared Function Somma(Testo As String) As String
+        Return (Testo.Sum(Function(c) AscW(c)) Mod 100).ToString("00")
+    End Function
+
+    ''' <summary>Carries out one command and returns the data of its reply.</summary>
+    Private Function Esegui(Comando As String) As String
+        For Each Rifiuto In Rifiuti
+            If Comando.StartsWith(Rifiuto.Key) Then Return "ERR" & Rifiuto.Value
+        Next
+        If Not LunghezzaGiusta(Comando) Then Return "ERR" & ErroreFormato
+        Dim Id As String = Left(Comando, 4)
+        If Righe.Contains(Id) Then _Fase = 1
+        Select Case Id
+            Case "1001"
+                Return DataOra.ToString("ddMMyyHHmm")
+            Case "1004"
+                Return UltimoDocumento.ToString("0000")
+            Case "1009"
+                Return Stato
+            Case "1012"
+                Return CStr(Fase)
+            Case "1104"
+                Return UltimaChiusura.ToString("0000")
+            Case "1510"
+                Return If(FilePendenti, "1", "0")
+            Case "1511"
+                Dim Flag As String = "0000"
+                If StatoRT >= 1 AndAlso StatoRT <= 4 Then Mid(Flag, StatoRT, 1) = "1"
+                Return "0" & Left(Matricola & Space(11), 11) & New String("0"c, 10) & Flag
+            Case "8008"
+                Return OccupazioneDGFE.ToString("0000")
+            Case "7101"
+                Return If(Riferimento(Comando), "1", "0")
+            Case "2002"
+                UltimaChiusura += 1
+                UltimoDocumento = 0
+            Case "3011"
+                If Fase = 1 Then
+                    UltimoDocumento += 1
+                    _Fase = 5
+                End If
+            Case "3013"
+                _Fase = 0
+        End Select
+        Return ""
+    End Function
+
+    Private Shared Function LunghezzaGiusta(Comando As String) As Boolean
+        For Each Campo In Campi
+            If Comando.StartsWith(Campo.Prefisso) Then
+                Dim Lunghezza As Integer
+                If Comando.Length < Campo.Inizio + Campo.Cifre OrElse Not Integer.TryParse(Comando.Substring(Campo.Inizio, Campo.Cifre), Lunghezza) Then Return False
+                Return Comando.Length = Campo.Inizio + Campo.Cifre + Lunghezza + Campo.Coda AndAlso Right(Comando, Campo.Coda).All(AddressOf Char.IsDigit)
+            End If
+        Next
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' 7101, R (refund) or A (void), closure(4), document(4), ddMMyy, mode: the reference holds
+    ''' when that document was issued, in an earlier closure or in the current one up to the last
+    ''' document, on a date not after today.
+    ''' </summary>
+    Private Function Riferimento(Comando As String) As Boolean
+        Dim Data As Date
+        If Comando.Length <> 20 OrElse Not Date.TryParseExact(Comando.Substring(13, 6), "ddMMyy", Nothing, Globalization.DateTimeStyles.None, Data) Then Return False
+        Dim Chiusura As Integer = Val(Comando.Substring(5, 4)), Documento As Integer = Val(Comando.Substring(9, 4))
+        Return Documento >= 1 AndAlso Chiusura >= 1 AndAlso Data <= DataOra.Date AndAlso (Chiusura <= UltimaChiusura OrElse (Chiusura = UltimaChiusura + 1 AndAlso Documento <= UltimoDocumento))
+    End Function
+End Class
