@@ -28,26 +28,14 @@ Public Class clsBillRow
     End Function
 
     ''' <summary>
-    ''' The row type code at the head of each CustomRT.txt record. "" leaves the row out of the
-    ''' file: subtotal, VAT number and change rows tell CustomRT nothing it prints.
+    ''' The row type code at the head of each CustomRT.txt record: the row's CONTODETTTYPE number
+    ''' (1 sale, 2 text, 4 allowance, 5 discount, 6 surcharge, -2 payment, ...), as clsRtPrinter
+    ''' keeps its enumerations in step with GP_DATI's (PAGTYPE). "" leaves out a row whose Tipo is no
+    ''' CONTODETTTYPE member.
     ''' </summary>
     Public Function GetGetGpDatiRowType() As String
-        Select Case m_objEcr.Tipo
-            Case 1
-                Return "VE"
-            Case 2
-                Return "DE"
-            Case 4
-                Return "AB"
-            Case 5
-                Return "SC"
-            Case 6
-                Return "MG"
-            Case -2
-                Return "PA"
-            Case Else
-                Return ""
-        End Select
+        If [Enum].IsDefined(GetType(clsRtPrinter.CONTODETTTYPE), CInt(m_objEcr.Tipo)) Then Return CInt(m_objEcr.Tipo).ToString
+        Return ""
     End Function
 
     Public Overrides Function ToString() As String

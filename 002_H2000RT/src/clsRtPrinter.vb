@@ -1023,7 +1023,6 @@ Public Class clsRtPrinter
 #End Region
             Else        'CUSTOM GP_DATI
                 If AddContoDett = True And Not (IsNothing(lstConto)) Then
-                    MessageBox.Show(lstConto.Count)
                     res = ECRGPDATI.sAnullaScontrino(Scontrino, Chiusura, DataScontrino, Matricola, lstConto)
                 Else
                     res = ECRGPDATI.sAnullaScontrino(Scontrino, Chiusura, DataScontrino, Matricola, Nothing)
@@ -1096,7 +1095,6 @@ Public Class clsRtPrinter
 #End Region
             Else        'CUSTOM GP_DATI
                 If AddContoDett = True And Not (IsNothing(lstConto)) Then
-                    MessageBox.Show(lstConto.Count)
                     res = ECRGPDATI.sResoScontrino(Scontrino, Chiusura, DataScontrino, lstConto)
                 Else
                     res = ECRGPDATI.sResoScontrino(Scontrino, Chiusura, DataScontrino, Nothing)
