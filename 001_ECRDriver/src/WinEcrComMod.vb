@@ -137,12 +137,10 @@ Module WinEcrComMod
 
             If ResoRT Then
 
-                Dim Chiusura As String = Replace(CStr(ResoRT_Data), "/", "")
+                Dim Chiusura As String = Format(ResoRT_Data, "ddMMyy")
 
                 Dim Matricola As String = Right("0000" & CStr(ResoRT_Chiusura), 4)
                 Dim Documento As String = Right("0000" & CStr(ResoRT_nScontrino), 4)
-
-                Chiusura = Left(Chiusura, 4) & Right(Chiusura, 2)
 
                 Stringa &= "INP TERM=180" & vbCrLf
                 Stringa &= "INP TERM=145" & vbCrLf
@@ -629,6 +627,7 @@ Module WinEcrComMod
             End If
 
         Catch
+            Ritorno = 5 'Scambio file fallito (cartelle mancanti o non scrivibili)
         End Try
 
         InviaWinECRCom = Ritorno
