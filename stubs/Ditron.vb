@@ -2,13 +2,13 @@ Imports System.Text.RegularExpressions
 
 ''' <summary>
 ''' Plain stand-in for Ditron's WinECRCom driver program and the RT register behind it
-''' (ECRType.Ditron_WinECRCom, WinEcrComMod.vb); it replaces the vendor program, not the register's
-''' firmware. It watches the exchange folder (ECRStructure.TicketsPath) for the command files
-''' scontrinoNN.dat, journals each command line, answers the INFO queries in the files the command
-''' names, and replies with ScontrinoNN.err: empty when the file was accepted, a message when it was
-''' refused. State: serial number, closure number z (from 1), documents n since the last closure
-''' (a document does n+=1, an azzgio does z+=1 and n=0), and the documents issued, so a refund or
-''' a void must name one of them (serial, closure and number, date).
+''' (ECRType.Ditron_WinECRCom, WinEcrComMod.vb), replacing both without rebuilding either. It
+''' watches the exchange folder (ECRStructure.TicketsPath) for the command files scontrinoNN.dat,
+''' journals each command line, answers the INFO queries in the files the command names, and
+''' replies with ScontrinoNN.err: empty when the file was accepted, a message when it was refused.
+''' State: serial number, closure number z (from 1), documents n since the last closure (a document
+''' does n+=1, an azzgio does z+=1 and n=0), and the documents issued, so a refund or a void must
+''' name one of them (serial, closure and number, date).
 ''' Test hooks: Stato (the IDStato of INFO CODICE=19; any value but 4 refuses documents, 6 asks for
 ''' a closure and the closure clears it), Pendenti (INFO CODICE=20) and Rifiuta (the next command
 ''' line starting with it is refused).
