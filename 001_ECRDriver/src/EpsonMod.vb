@@ -1157,8 +1157,8 @@ ScontrinoEpsonFP_Error:
 
         If Barcode <> "" Then
             ' Numeric codes of 7 or 8 digits use "1071013" and those of 12 or 13 digits use
-            ' "1071012". Both go through PrintECR, which reports success as 0. Anything else goes
-            ' through InviaEpson with the "1075..." prefix.
+            ' "1071012"; anything else uses the "1075..." prefix. All go through PrintECR, which
+            ' reports success as 0.
             If IsNumeric(Barcode) AndAlso (Len(Barcode) = 8 OrElse Len(Barcode) = 7) Then
                 stampa = "1071013" & Barcode
                 StampaAppendiceEpsonFP = PrintECR(stampa, progressivo)
@@ -1167,7 +1167,7 @@ ScontrinoEpsonFP_Error:
                 StampaAppendiceEpsonFP = PrintECR(stampa, progressivo)
             Else
                 stampa = "1075019011008000091" & Barcode
-                StampaAppendiceEpsonFP = InviaEpson(stampa, False)
+                StampaAppendiceEpsonFP = PrintECR(stampa, progressivo)
             End If
             If StampaAppendiceEpsonFP <> 0 Then Exit Function
         End If
