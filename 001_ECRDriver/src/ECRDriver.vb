@@ -388,9 +388,7 @@ Public Class ECRDriver
                 Case ECRType.Olivetti_ELA
                     StampaMemoriaFiscale.Esito = 10
                 Case ECRType.DTR_GO
-                    ' The result of this call is discarded, so for DTR_GO the caller always sees
-                    ' Esito 0.
-                    Call StampeDaMemoriaDGFESarema(_Registratore, DataDal, DataAl, "2w")
+                    StampaMemoriaFiscale = StampeDaMemoriaDGFESarema(_Registratore, DataDal, DataAl, "2w")
                 Case Else
                     StampaMemoriaFiscale.Esito = 1
             End Select
@@ -422,9 +420,7 @@ Public Class ECRDriver
                 Case ECRType.Olivetti_ELA
                     StampaGiornaleDiFondo.Esito = 10
                 Case ECRType.DTR_GO
-                    ' As in StampaMemoriaFiscale, this result is discarded and the caller sees
-                    ' Esito 0.
-                    Call StampeDaMemoriaDGFESarema(_Registratore, DataDal, DataAl, "5w")
+                    StampaGiornaleDiFondo = StampeDaMemoriaDGFESarema(_Registratore, DataDal, DataAl, "5w")
                 Case Else
                     StampaGiornaleDiFondo.Esito = 1
             End Select

@@ -243,9 +243,7 @@ Saremas:
          Dim Tempo As Long = TimeGet()
          WriteSarema(ComandoLibero)
          Select Case ComandoLibero
-            Case "x1F", "1F"
-            Case "z2F"
-            Case "z1F"
+            Case "x1F", "1F", "z2F", "z1F"
                RispostaScontrino = ""
                Tempo = TimeGet()
                While (Tempo + 800) Mod 86400000 > TimeGet
@@ -303,7 +301,7 @@ Saremas:
 
             Case Else
 
-               If InStr(ComandoLibero, "5OF") > 0 Then
+               If InStr(ComandoLibero, "50F") > 0 Then
                   RispostaScontrino = ""
                   Tempo = TimeGet()
                   While (Tempo + 2000) Mod 86400000 > TimeGet
@@ -375,6 +373,8 @@ Saremas:
             GoTo Tombe
          End If
 
+      Else
+         WriteSarema(ComandoLibero)
       End If
 
       ' -1 is the Esito value every function stores on its success path.
@@ -2567,6 +2567,7 @@ Fine:
          End If
       End If
 
+      Ret.Esito = -1
 Fine:
       If PortaAperta = False Then
          If Registratore.Connessione = ConnectionType.Seriale Then
@@ -3044,6 +3045,7 @@ Saremas:
       ' The fixed Tipo 35 has no effect on the pause, which depends only on the device type.
       WriteSarema(Chr(34) & Format(DataDal, "ddMMyy") & Format(DataAl, "ddMMyy") & Chr(34) & TipoST)
       ControllaSarema(35, False)
+      Ret.Esito = -1
 
       Comm.Close()
 
