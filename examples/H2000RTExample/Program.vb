@@ -11,10 +11,13 @@ Module Program
             Return 2
         End If
         Dim Tipo As Integer = CInt(args(0))
+        Dim Cartella As String = If(IsNumeric(args(1)), "", Path.GetFullPath(args(1)))
+        ' With a folder, 9100 is only the printer port written for CustomRT.exe (type 4).
+        Dim Porta As String = If(Cartella = "", args(1), "9100")
+        ' The host runs in its working folder, where CustomRT.exe leaves its answer.
         Dim Lavoro As String = Path.Combine(Path.GetTempPath(), "H2000RTExample")
         Directory.CreateDirectory(Lavoro)
-        Dim Porta As String = If(IsNumeric(args(1)), args(1), "")
-        Dim Cartella As String = If(Porta = "", args(1), "")
+        Directory.SetCurrentDirectory(Lavoro)
 
         Dim Stampante As New clsRtPrinter()
         Dim Init = Stampante.bInitPrinter("127.0.0.1", Porta, Tipo, Lavoro, Lavoro, Path.Combine(Cartella, "Driver"), Path.Combine(Cartella, "Tickets"),
