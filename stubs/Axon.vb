@@ -37,7 +37,6 @@ Public Class Axon
     Private ReadOnly CartellaDriver, CartellaTickets As String
     Private ReadOnly Rete As AxonTcp
     Private ReadOnly Udp As UdpClient
-    Private ReadOnly Dimensioni As New Dictionary(Of String, Long)
     Private ReadOnly Fermo As New ManualResetEvent(False)
     Private ReadOnly Blocco As New Object
 
@@ -111,13 +110,7 @@ Public Class Axon
     Protected Overrides Sub Controlla()
         If CartellaTickets = "" Then Exit Sub
         For Each Ticket As String In Directory.GetFiles(CartellaTickets, "scontrino??.txt")
-            Dim Dimensione As Long = New FileInfo(Ticket).Length
-            Dim Prima As Long
-            If Not Dimensioni.TryGetValue(Ticket, Prima) OrElse Prima <> Dimensione OrElse Dimensione = 0 Then
-                Dimensioni(Ticket) = Dimensione
-                Continue For
-            End If
-            Dimensioni.Remove(Ticket)
+            If Not Pronto(Ticket) Then Continue For
             Dim Testo As String = File.ReadAllText(Ticket)
             File.Delete(Ticket)
             Dim Esito As String = Esegui(Testo)

@@ -46,7 +46,6 @@ Public Class CustomKR
     Public ReadOnly Rifiuti As New Dictionary(Of String, String)
     ''' <summary>The receipt under way, as 1012 reports it: 0 none, 1 open, 5 closed and not yet ended.</summary>
     Public ReadOnly Property Fase As Integer
-    Private Scarto As TimeSpan
     Private Aperti As Integer
 
     Public Sub New(Optional Porta As Integer = 0, Optional Matricola As String = "KRT00012345")
@@ -57,16 +56,6 @@ Public Class CustomKR
     Public Shared Function Avvia(args As String()) As Object
         Return New CustomKR(If(args.Length > 0, CInt(args(0)), 0), If(args.Length > 1, args(1), "KRT00012345"))
     End Function
-
-    ''' <summary>The register's clock; setting it moves the clock, which then runs on.</summary>
-    Public Property DataOra As Date
-        Get
-            Return Now + Scarto
-        End Get
-        Set(value As Date)
-            Scarto = value - Now
-        End Set
-    End Property
 
     ''' <summary>The links the driver holds open.</summary>
     Public ReadOnly Property Collegamenti As Integer

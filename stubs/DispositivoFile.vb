@@ -6,12 +6,11 @@ Imports System.Threading
 ''' Keeps the journal of the commands a test can read.
 ''' </summary>
 Public MustInherit Class DispositivoFile
+    Inherits Dispositivo
     Implements IDisposable
 
     Private ReadOnly Ciclo As Thread
     Private Chiuso As Boolean
-    ''' <summary>The commands received, in order.</summary>
-    Public ReadOnly Giornale As New List(Of String)
 
     Protected Sub New()
         Ciclo = New Thread(AddressOf Guarda) With {.IsBackground = True}
@@ -22,17 +21,21 @@ Public MustInherit Class DispositivoFile
         Ciclo.Start()
     End Sub
 
-    Protected Sub Registra(Comando As String)
-        SyncLock Giornale
-            Giornale.Add(Comando)
-        End SyncLock
-    End Sub
+    Private ReadOnly Dimensioni As New Dictionary(Of String, Long)
 
-    ''' <summary>A copy of the journal, safe to read while the device serves.</summary>
-    Public Function Comandi() As List(Of String)
-        SyncLock Giornale
-            Return New List(Of String)(Giornale)
-        End SyncLock
+    ''' <summary>
+    ''' True once a command file's size has stayed the same, and not zero, over one look: the driver
+    ''' has finished writing it.
+    ''' </summary>
+    Protected Function Pronto(Nome As String) As Boolean
+        Dim Dimensione As Long = New FileInfo(Nome).Length
+        Dim Prima As Long
+        If Not Dimensioni.TryGetValue(Nome, Prima) OrElse Prima <> Dimensione OrElse Dimensione = 0 Then
+            Dimensioni(Nome) = Dimensione
+            Return False
+        End If
+        Dimensioni.Remove(Nome)
+        Return True
     End Function
 
     ''' <summary>Answers every command file found since the last look.</summary>

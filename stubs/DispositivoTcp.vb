@@ -8,13 +8,12 @@ Imports System.Threading
 ''' can read. A device reads its own frames in Servi.
 ''' </summary>
 Public MustInherit Class DispositivoTcp
+    Inherits Dispositivo
     Implements IDisposable
 
     Private ReadOnly Ascolto As TcpListener
     Private ReadOnly Connessioni As New List(Of TcpClient)
     Private Chiuso As Boolean
-    ''' <summary>The commands received, in order.</summary>
-    Public ReadOnly Giornale As New List(Of String)
 
     Protected Sub New(Porta As Integer)
         Ascolto = New TcpListener(IPAddress.Loopback, Porta)
@@ -28,19 +27,6 @@ Public MustInherit Class DispositivoTcp
             Return CType(Ascolto.LocalEndpoint, IPEndPoint).Port
         End Get
     End Property
-
-    Protected Sub Registra(Comando As String)
-        SyncLock Giornale
-            Giornale.Add(Comando)
-        End SyncLock
-    End Sub
-
-    ''' <summary>A copy of the journal, safe to read while the device serves.</summary>
-    Public Function Comandi() As List(Of String)
-        SyncLock Giornale
-            Return New List(Of String)(Giornale)
-        End SyncLock
-    End Function
 
     ''' <summary>Reads and answers one connection until the client closes it.</summary>
     Protected MustOverride Sub Servi(Flusso As NetworkStream)

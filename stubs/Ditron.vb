@@ -26,7 +26,6 @@ Public Class Ditron
     Public Rifiuta As String = ""
     ''' <summary>The documents issued: closure and number as CCCCNNNN, with the date as ddMMyy.</summary>
     Private ReadOnly Emessi As New Dictionary(Of String, String)
-    Private ReadOnly Visti As New Dictionary(Of String, Long)
 
     Public Sub New(Cartella As String, Optional Matricola As String = "72DTR000123")
         Me.Cartella = Cartella
@@ -47,14 +46,7 @@ Public Class Ditron
         For Each Nome In Directory.GetFiles(Cartella)
             Dim Trovato = Regex.Match(Path.GetFileName(Nome), "^scontrino(\d\d)\.dat$", RegexOptions.IgnoreCase)
             If Not Trovato.Success Then Continue For
-            ' A command file is read once its size has stayed the same over one look.
-            Dim Lunghezza = New FileInfo(Nome).Length
-            Dim Prima As Long
-            If Not Visti.TryGetValue(Nome, Prima) OrElse Prima <> Lunghezza OrElse Lunghezza = 0 Then
-                Visti(Nome) = Lunghezza
-                Continue For
-            End If
-            Visti.Remove(Nome)
+            If Not Pronto(Nome) Then Continue For
             Dim Testo = File.ReadAllText(Nome)
             File.Delete(Nome)
             Dim Errore = Esegui(Testo.Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries))

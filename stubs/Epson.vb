@@ -35,7 +35,6 @@ Public Class Epson
     ''' <summary>Receipts by serial, ddMMyyyy, number, closure: V sale, R refund, A voided.</summary>
     Public ReadOnly Scontrini As New Dictionary(Of String, String)
 
-    Private Scarto As TimeSpan
     Private Aperto, Reso, NonFiscale As Boolean
     Private Totale, Pagato As Long
 
@@ -46,16 +45,6 @@ Public Class Epson
     Public Shared Function Avvia(args As String()) As Object
         Return New Epson(If(args.Length > 0, CInt(args(0)), 0))
     End Function
-
-    ''' <summary>The register's clock; setting it keeps it running from the given time.</summary>
-    Public Property DataOra As Date
-        Get
-            Return Now + Scarto
-        End Get
-        Set(value As Date)
-            Scarto = value - Now
-        End Set
-    End Property
 
     Protected Overrides Sub Servi(Flusso As NetworkStream)
         Dim Frame As List(Of Byte) = Nothing
