@@ -81,6 +81,8 @@ Public MustInherit Class RtPrinterRegistratore
     ''' <summary>"document|closure|date|serial" as the stand-in holds them now.</summary>
     Protected MustOverride Function Documento() As String
     Protected MustOverride ReadOnly Property Matricola As String
+    ''' <summary>The IDStato the driver reads from the stand-in in service.</summary>
+    Protected Overridable ReadOnly Property Stato As Integer = 4
 
     <Fact>
     Public Sub RtPrinterScontrinoEChiusuraFiscale()
@@ -92,15 +94,16 @@ Public MustInherit Class RtPrinterRegistratore
         Conto()
         Risposta = Rt.sStampaScontrino("", True, "")
         Assert.Equal("OK|" & Documento(), Risposta)
-        Assert.StartsWith("1|", Documento())
+        ' The closure changed and the counter started again.
+        Assert.Equal(1, Val(Documento()))
         Assert.NotEqual(Prima.Split("|"c)(1), Documento().Split("|"c)(1))
     End Sub
 
     <Fact>
     Public Sub RtPrinterStatoCassa()
-        Assert.Equal("OK|4|" & Matricola, Rt.sStatoCassa())
-        Assert.True(Rt.bCassaInServizio())
-        Assert.Equal(4, Rt.iStatoCassa())
+        Assert.Equal("OK|" & Stato & "|" & Matricola, Rt.sStatoCassa())
+        Assert.Equal(Stato = 4, Rt.bCassaInServizio())
+        Assert.Equal(Stato, Rt.iStatoCassa())
     End Sub
 End Class
 
@@ -506,4 +509,159 @@ Public Class RtPrinterRCHTests
         Assert.Equal("KO|1010|", Rt.sStampaScontrino("", True, ""))
         Assert.Equal(16, Rch.UltimoDocumento)
     End Sub
+End Class
+
+''' <summary>Epson FP over TCP (type 2) against stubs/Epson.vb.</summary>
+Public Class RtPrinterEpsonTests
+    Inherits RtPrinterRegistratore
+
+    Private ReadOnly Epson As New Stubs.Epson(0)
+
+    Public Sub New()
+        Cassa = Epson
+        Avvia(2, Porta:=Epson.Porta)
+    End Sub
+
+    Protected Overrides Function Documento() As String
+        Return Epson.ProssimoDocumento - 1 & "|" & Epson.UltimaChiusura + 1 & "|" & Oggi & "|" & Epson.Matricola
+    End Function
+
+    Protected Overrides ReadOnly Property Matricola As String
+        Get
+            Return Epson.Matricola
+        End Get
+    End Property
+End Class
+
+''' <summary>Custom KR over TCP (type 3) against stubs/CustomKR.vb.</summary>
+Public Class RtPrinterCustomKRTests
+    Inherits RtPrinterRegistratore
+
+    Private ReadOnly Kr As New Stubs.CustomKR()
+
+    Public Sub New()
+        Cassa = Kr
+        Kr.UltimaChiusura = 123
+        Kr.UltimoDocumento = 45
+        Avvia(3, Porta:=Kr.Porta)
+    End Sub
+
+    Protected Overrides Function Documento() As String
+        Return Kr.UltimoDocumento & "|" & Kr.UltimaChiusura + 1 & "|" & Oggi & "|" & Kr.Matricola
+    End Function
+
+    <Fact>
+    Public Sub RtPrinterCustomKRDataEDisplay()
+        Kr.DataOra = #3/5/2026 14:30:00#
+        Assert.Equal("OK|05/03/2026 14:30", Rt.sDataCassa())
+        Assert.True(Rt.bScriviDisplay("Totale", "8,00"))
+    End Sub
+
+    Protected Overrides ReadOnly Property Matricola As String
+        Get
+            Return Kr.Matricola
+        End Get
+    End Property
+End Class
+
+''' <summary>DTR GO over TCP (type 13) against stubs/XonXoff.vb.</summary>
+Public Class RtPrinterDTRGOTests
+    Inherits RtPrinterRegistratore
+
+    Private ReadOnly Go As New Stubs.XonXoff("DTR_GO") With {.Chiusura = 41, .Documento = 6}
+
+    Public Sub New()
+        Cassa = Go
+        Avvia(13, Porta:=Go.Porta)
+    End Sub
+
+    Protected Overrides Function Documento() As String
+        Return Format(Go.Documento, "0000") & "|" & Go.Chiusura + 1 & "|" & Oggi & "|" & Go.Matricola
+    End Function
+
+    ''' <summary>XonXoffMod reads the DTR GO's serial but no state: IDStato stays 0.</summary>
+    Protected Overrides ReadOnly Property Stato As Integer = 0
+
+    Protected Overrides ReadOnly Property Matricola As String
+        Get
+            Return Go.Matricola
+        End Get
+    End Property
+End Class
+
+''' <summary>Ditron through WinECRCom (type 0) against stubs/Ditron.vb.</summary>
+Public Class RtPrinterDitronTests
+    Inherits RtPrinterRegistratore
+
+    Private ReadOnly Ditron As Stubs.Ditron
+
+    Public Sub New()
+        Ditron = New Stubs.Ditron(Path.Combine(Cartella, "scambio"))
+        Cassa = Ditron
+        Avvia(0, DriverPath:=Ditron.Cartella)
+    End Sub
+
+    Protected Overrides Function Documento() As String
+        Return Format(Ditron.Documento, "0000") & "|" & Format(Ditron.Chiusura, "0000") & "|" & Oggi & "|" & Ditron.Matricola
+    End Function
+
+    <Fact>
+    Public Sub RtPrinterDitronNonNativaAnnullaConLeRighe()
+        Avvia(11, DriverPath:=Ditron.Cartella)
+        Conto()
+        Rt.sStampaScontrino("", True, "")
+        ' Type 11 voids by hand: without pending rows nothing is sent.
+        Assert.Equal("KO|80|Inserire dettaglio addebiti da annullare!", Rt.sAnnullaScontrino("1", "1", Format(Today, "yyyy-MM-dd"), Ditron.Matricola, False))
+        Conto()
+        ' The reply of the manual void carries no document data: the generic OK.
+        Assert.Equal("OK||||", Rt.sAnnullaScontrino("1", "1", Format(Today, "yyyy-MM-dd"), Ditron.Matricola, False))
+        Dim Giornale = Ditron.Comandi()
+        Assert.Equal({"INP ALFA='72DTR000123', TERM=145", "INP ALFA='00010001', TERM=145", "INP NUM=" & Format(Today, "ddMMyy") & ", TERM=145",
+                      "CLEAR", "vend rep=2, pre=8.00, des='PIZZA'", "CHIUS"}, Giornale.Skip(Giornale.Count - 6))
+        Assert.Equal(2, Ditron.Documento)
+        ' The rows went with the void.
+        Assert.Equal("KO|80|Non ci sono addebiti!", Rt.sStampaScontrino("", True, ""))
+    End Sub
+
+    Protected Overrides ReadOnly Property Matricola As String
+        Get
+            Return Ditron.Matricola
+        End Get
+    End Property
+End Class
+
+''' <summary>Axon FP over TCP (type 9) against stubs/Axon.vb.</summary>
+Public Class RtPrinterAxonTests
+    Inherits RtPrinterRegistratore
+
+    Private ReadOnly Axon As New Stubs.Axon()
+
+    Public Sub New()
+        Cassa = Axon
+        Avvia(9, Porta:=Axon.Porta)
+    End Sub
+
+    Protected Overrides Function Documento() As String
+        Return Axon.Documento & "|" & Axon.Chiusura & "|" & Oggi & "|" & Axon.Matricola
+    End Function
+
+    <Fact>
+    Public Sub RtPrinterAxonSuUdpESuFile()
+        Avvia(10, Porta:=Axon.Porta)
+        Conto()
+        Assert.Equal("OK|1|1|" & Oggi & "|" & Axon.Matricola, Rt.sStampaScontrino("", True, ""))
+        Using Programma As New Stubs.Axon(0, Path.Combine(Cartella, "axon"), Path.Combine(Cartella, "axon"))
+            Programma.Documento = 6
+            Avvia(6, DriverPath:=Path.Combine(Cartella, "axon"))
+            Conto()
+            Assert.Equal("OK|7|1|" & Oggi & "|" & Programma.Matricola, Rt.sStampaScontrino("", True, ""))
+            Assert.Equal("3/S/PIZZA//1/8.00/2/22.0/" & vbCrLf & "5/1/8.00////", Programma.Comandi().Last())
+        End Using
+    End Sub
+
+    Protected Overrides ReadOnly Property Matricola As String
+        Get
+            Return Axon.Matricola
+        End Get
+    End Property
 End Class

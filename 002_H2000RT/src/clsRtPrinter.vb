@@ -22,7 +22,7 @@ Public Class clsRtPrinter
 
     ''' <summary>
     ''' Pending rows for the next print. Nothing until the first bAddContoDett and again after each
-    ''' print.
+    ''' print, refund or void that takes them.
     ''' </summary>
     Private lstConto As List(Of clsBillRow)                 'lista righe scontrino
     Private m_objConfig As clsRtPrinterConfig               'configurazione buono
@@ -959,8 +959,8 @@ Public Class clsRtPrinter
 
     ''' <summary>
     ''' Voids a receipt. Receipt number, closure and date arrive as strings and are parsed with
-    ''' TryParse, so unparsable values become 0 or Date.MinValue without an error. Pending rows are
-    ''' not cleared here.
+    ''' TryParse, so unparsable values become 0 or Date.MinValue without an error. Pending rows taken
+    ''' as its detail (AddContoDett or type 11) are cleared after it.
     ''' </summary>
     Public Function sAnnullaScontrino(Scontrino As String, Chiusura As String, DataScontrino As String, Matricola As String, AddContoDett As Boolean) As String
         Dim res As String = ""
@@ -1020,6 +1020,8 @@ Public Class clsRtPrinter
                 End If
 
                 res = sFormatResEcr(ECRData, "sAnnullaScontrino")
+                ' Rows taken as the void's detail go with it, as after a print.
+                If Not IsNothing(lstConto2) Then lstConto = Nothing
 #End Region
             Else        'CUSTOM GP_DATI
                 If AddContoDett = True And Not (IsNothing(lstConto)) Then
