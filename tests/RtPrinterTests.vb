@@ -35,6 +35,11 @@ Public MustInherit Class RtPrinterBanco
         Assert.True(Rt.bAddContoDett(-2, "Contanti", 1, Importo, 0))
     End Sub
 
+    ''' <summary>The reservations in RTUSE.xml: every job gives its own back.</summary>
+    Protected Function Prenotazioni() As Integer
+        Return XDocument.Load(Path.Combine(Cartella, "RTUSE.xml"))...<RTPrinter>.Count()
+    End Function
+
     Protected Function Registro() As String
         Return File.ReadAllText(Path.Combine(Cartella, "LogRT.txt"))
     End Function
@@ -78,11 +83,30 @@ End Class
 Public MustInherit Class RtPrinterRegistratore
     Inherits RtPrinterBanco
 
+    Private Dati As Func(Of Object())
+    Private Stato As Integer
+
+    ''' <summary>
+    ''' bInitPrinter with the type on its stand-in. Dati gives the document, closure and serial the
+    ''' stand-in holds at the time; Stato is the IDStato the driver reads from it in service.
+    ''' </summary>
+    Protected Sub Modello(Registratore As IDisposable, Tipo As Integer, Dati As Func(Of Object()), Optional Porta As String = "", Optional DriverPath As String = "", Optional Stato As Integer = 4)
+        Cassa = Registratore
+        Me.Dati = Dati
+        Me.Stato = Stato
+        Avvia(Tipo, Porta, DriverPath)
+    End Sub
+
+    ''' <summary>The commands the stand-in received, from the given one on.</summary>
+    Protected Function Giornale(Optional Da As Integer = 0) As String()
+        Return CType(Cassa, Stubs.Dispositivo).Comandi().Skip(Da).ToArray()
+    End Function
+
     ''' <summary>"document|closure|date|serial" as the stand-in holds them now.</summary>
-    Protected MustOverride Function Documento() As String
-    Protected MustOverride ReadOnly Property Matricola As String
-    ''' <summary>The IDStato the driver reads from the stand-in in service.</summary>
-    Protected Overridable ReadOnly Property Stato As Integer = 4
+    Protected Function Documento() As String
+        Dim D As Object() = Dati()
+        Return D(0) & "|" & D(1) & "|" & Oggi & "|" & D(2)
+    End Function
 
     <Fact>
     Public Sub RtPrinterScontrinoEChiusuraFiscale()
@@ -97,11 +121,12 @@ Public MustInherit Class RtPrinterRegistratore
         ' The closure changed and the counter started again.
         Assert.Equal(1, Val(Documento()))
         Assert.NotEqual(Prima.Split("|"c)(1), Documento().Split("|"c)(1))
+        Assert.Equal(0, Prenotazioni())
     End Sub
 
     <Fact>
     Public Sub RtPrinterStatoCassa()
-        Assert.Equal("OK|" & Stato & "|" & Matricola, Rt.sStatoCassa())
+        Assert.Equal("OK|" & Stato & "|" & Dati()(2), Rt.sStatoCassa())
         Assert.Equal(Stato = 4, Rt.bCassaInServizio())
         Assert.Equal(Stato, Rt.iStatoCassa())
     End Sub
@@ -115,23 +140,8 @@ Public Class RtPrinterOlivettiTests
 
     Public Sub New()
         Ela = New Stubs.Olivetti(Path.Combine(Cartella, "ela"))
-        Cassa = Ela
-        Avvia(12, DriverPath:=Ela.Cartella)
+        Modello(Ela, 12, Function() {Ela.Documento, Ela.Chiusura, Ela.Matricola}, DriverPath:=Ela.Cartella)
     End Sub
-
-    Protected Overrides Function Documento() As String
-        Return Ela.Documento & "|" & Ela.Chiusura & "|" & Oggi & "|" & Ela.Matricola
-    End Function
-
-    Protected Overrides ReadOnly Property Matricola As String
-        Get
-            Return Ela.Matricola
-        End Get
-    End Property
-
-    Private Function Giornale(Optional Da As Integer = 0) As String()
-        Return Ela.Comandi().Skip(Da).ToArray()
-    End Function
 
     <Fact>
     Public Sub RtPrinterScontrinoFiscale()
@@ -141,6 +151,24 @@ Public Class RtPrinterOlivettiTests
         Assert.Equal({"1322;2", "1325;8,00;Pizza;2;;0", "1329;8,00;1", "1032;;0;ABCD1234", "1323", "5300;2"}, Giornale())
         ' The rows went with the print.
         Assert.Equal("KO|80|Non ci sono addebiti!", Rt.sStampaScontrino("", True, ""))
+    End Sub
+
+    <Fact>
+    Public Sub RtPrinterOgniTipoDiRiga()
+        ' Quantity times price unless a line total is given; the descriptions lose accents and signs.
+        Rt.bAddContoDett(1, "Vino", 2, 6, 3, iNoIva:=1)
+        Rt.bAddContoDett(1, "Menù", 3, 2, 1, totImp:=5)
+        Rt.bAddContoDett(2, "Caffè & latte", 0, 0, 0)
+        For Each Tipo In {3, 4, 5, 6, 7, 9}
+            Rt.bAddContoDett(Tipo, "Riga " & Tipo, 1, Tipo / 2, 1)
+        Next
+        Rt.bAddContoDett(-1, "RSSMRA80A01H501U", 0, 0, 0)
+        Rt.bAddContoDett(-2, "Carta", 1, 17, 0, bPagEle:=True)
+        Rt.bAddContoDett(-3, "Resto", 1, 0, 0)
+        Assert.Equal("OK|1|1|" & Oggi & "|99OLI000001", Rt.sStampaScontrino("", True, ""))
+        Assert.Equal({"1322;2", "1325;12,00;Vino;3;;0", "1327;12,00;3;", "1325;5,00;Menu;1;;0", "112;CAFFE LATTE;0;1;1",
+                      "1332;2", "1327;2,00;", "1332;2", "1327;2,50;", "1332;2", "1328;3,00;",
+                      "112;pIVA/CF;0;1;1", "112;RSSMRA80A01H501U;0;1;1", "1329;17,00;4", "1323", "5300;2"}, Giornale())
     End Sub
 
     <Fact>
@@ -287,7 +315,7 @@ Public Class RtPrinterOlivettiTests
         Assert.True(Altro.LockRtPrinter(True, False))
         Assert.True(Rt.bUnlockRTUse())
         Assert.Equal("OK|4|99OLI000001", Entro(AddressOf Rt.sStatoCassa, 5))
-        Assert.Empty(XDocument.Load(Path.Combine(Cartella, "RTUSE.xml"))...<RTPrinter>)
+        Assert.Equal(0, Prenotazioni())
     End Sub
 End Class
 
@@ -316,13 +344,14 @@ Public Class RtPrinterTests
     Public Sub RtPrinterTipoModelloECollegamento(Tipo As Integer, Modello As ECRType, Collegamento As ConnectionType)
         Dim Biglietto As String = Path.Combine(Cartella, "ticket.ecr")
         File.WriteAllText(Biglietto, "")
-        Assert.True(Rt.bInitPrinter("10.1.2.3", "9100", Tipo, Cartella, Cartella, "C:\ELA", Biglietto, sSerialPort:="COM3", iBaudRate:=19200, sSemaphorePath:=Cartella, bUsePing:=False))
+        Dim Db As String = Path.Combine(Cartella, "db")
+        Assert.True(Rt.bInitPrinter("10.1.2.3", "9100", Tipo, Cartella, Db, "C:\ELA", Biglietto, sSerialPort:="COM3", iBaudRate:=19200, sSemaphorePath:=Cartella, bUsePing:=False))
         Dim R = Registratore()
         Assert.Equal({Modello, Collegamento}, {R.Tipo, R.Connessione})
-        Assert.Equal({CInt(Modello), CInt(Collegamento)}, {Rt.GetPrinterEcrType, Rt.GetPrinterEcrConnection})
-        Assert.Equal(1, R.RT)
+        Assert.Equal({Tipo, CInt(Modello), CInt(Collegamento), 1}, {Rt.GetPrinterType, Rt.GetPrinterEcrType, Rt.GetPrinterEcrConnection, R.RT})
+        Assert.Equal({Cartella, Db}, {Rt.GetPrinterWorkingPath, Rt.GetPrinterDbPath})
         ' Only the link of the type is filled in; Axon over files takes the ticket file's folder.
-        Dim Campi = {R.IPAddress & ":" & R.SocketPort, R.PortaSeriale & ":" & R.BaudaRate, R.DriverPath & "|" & R.TicketsPath}
+        Dim Campi = {Rt.GetPrinterIp & ":" & Rt.GetPrinterPort, R.PortaSeriale & ":" & R.BaudaRate, R.DriverPath & "|" & R.TicketsPath}
         Select Case Collegamento
             Case ConnectionType.Ethernet, ConnectionType.EthernetUDP
                 Assert.Equal({"10.1.2.3:9100", ":0", "|"}, Campi)
@@ -452,28 +481,11 @@ End Class
 Public Class RtPrinterRCHTests
     Inherits RtPrinterRegistratore
 
-    Private ReadOnly Rch As New Stubs.RCH(0)
+    Private ReadOnly Rch As New Stubs.RCH(0) With {.UltimaChiusura = 41, .UltimoDocumento = 16}
 
     Public Sub New()
-        Cassa = Rch
-        Rch.UltimaChiusura = 41
-        Rch.UltimoDocumento = 16
-        Avvia(1, Porta:=Rch.Porta)
+        Modello(Rch, 1, Function() {Rch.UltimoDocumento, Rch.UltimaChiusura + 1, Rch.Matricola}, Porta:=Rch.Porta)
     End Sub
-
-    Protected Overrides Function Documento() As String
-        Return Rch.UltimoDocumento & "|" & (Rch.UltimaChiusura + 1) & "|" & Oggi & "|" & Rch.Matricola
-    End Function
-
-    Protected Overrides ReadOnly Property Matricola As String
-        Get
-            Return Rch.Matricola
-        End Get
-    End Property
-
-    Private Function Giornale(Optional Da As Integer = 0) As String()
-        Return Rch.Comandi().Skip(Da).ToArray()
-    End Function
 
     <Fact>
     Public Sub RtPrinterRCHScontrinoResoEAnnullo()
@@ -515,40 +527,21 @@ End Class
 Public Class RtPrinterEpsonTests
     Inherits RtPrinterRegistratore
 
-    Private ReadOnly Epson As New Stubs.Epson(0)
-
     Public Sub New()
-        Cassa = Epson
-        Avvia(2, Porta:=Epson.Porta)
+        Dim Epson As New Stubs.Epson(0)
+        Modello(Epson, 2, Function() {Epson.ProssimoDocumento - 1, Epson.UltimaChiusura + 1, Epson.Matricola}, Porta:=Epson.Porta)
     End Sub
-
-    Protected Overrides Function Documento() As String
-        Return Epson.ProssimoDocumento - 1 & "|" & Epson.UltimaChiusura + 1 & "|" & Oggi & "|" & Epson.Matricola
-    End Function
-
-    Protected Overrides ReadOnly Property Matricola As String
-        Get
-            Return Epson.Matricola
-        End Get
-    End Property
 End Class
 
 ''' <summary>Custom KR over TCP (type 3) against stubs/CustomKR.vb.</summary>
 Public Class RtPrinterCustomKRTests
     Inherits RtPrinterRegistratore
 
-    Private ReadOnly Kr As New Stubs.CustomKR()
+    Private ReadOnly Kr As New Stubs.CustomKR() With {.UltimaChiusura = 123, .UltimoDocumento = 45}
 
     Public Sub New()
-        Cassa = Kr
-        Kr.UltimaChiusura = 123
-        Kr.UltimoDocumento = 45
-        Avvia(3, Porta:=Kr.Porta)
+        Modello(Kr, 3, Function() {Kr.UltimoDocumento, Kr.UltimaChiusura + 1, Kr.Matricola}, Porta:=Kr.Porta)
     End Sub
-
-    Protected Overrides Function Documento() As String
-        Return Kr.UltimoDocumento & "|" & Kr.UltimaChiusura + 1 & "|" & Oggi & "|" & Kr.Matricola
-    End Function
 
     <Fact>
     Public Sub RtPrinterCustomKRDataEDisplay()
@@ -556,37 +549,17 @@ Public Class RtPrinterCustomKRTests
         Assert.Equal("OK|05/03/2026 14:30", Rt.sDataCassa())
         Assert.True(Rt.bScriviDisplay("Totale", "8,00"))
     End Sub
-
-    Protected Overrides ReadOnly Property Matricola As String
-        Get
-            Return Kr.Matricola
-        End Get
-    End Property
 End Class
 
 ''' <summary>DTR GO over TCP (type 13) against stubs/XonXoff.vb.</summary>
 Public Class RtPrinterDTRGOTests
     Inherits RtPrinterRegistratore
 
-    Private ReadOnly Go As New Stubs.XonXoff("DTR_GO") With {.Chiusura = 41, .Documento = 6}
-
     Public Sub New()
-        Cassa = Go
-        Avvia(13, Porta:=Go.Porta)
+        Dim Go As New Stubs.XonXoff("DTR_GO") With {.Chiusura = 41, .Documento = 6}
+        ' XonXoffMod reads the DTR GO's serial but no state: IDStato stays 0.
+        Modello(Go, 13, Function() {Format(Go.Documento, "0000"), Go.Chiusura + 1, Go.Matricola}, Porta:=Go.Porta, Stato:=0)
     End Sub
-
-    Protected Overrides Function Documento() As String
-        Return Format(Go.Documento, "0000") & "|" & Go.Chiusura + 1 & "|" & Oggi & "|" & Go.Matricola
-    End Function
-
-    ''' <summary>XonXoffMod reads the DTR GO's serial but no state: IDStato stays 0.</summary>
-    Protected Overrides ReadOnly Property Stato As Integer = 0
-
-    Protected Overrides ReadOnly Property Matricola As String
-        Get
-            Return Go.Matricola
-        End Get
-    End Property
 End Class
 
 ''' <summary>Ditron through WinECRCom (type 0) against stubs/Ditron.vb.</summary>
@@ -597,13 +570,8 @@ Public Class RtPrinterDitronTests
 
     Public Sub New()
         Ditron = New Stubs.Ditron(Path.Combine(Cartella, "scambio"))
-        Cassa = Ditron
-        Avvia(0, DriverPath:=Ditron.Cartella)
+        Modello(Ditron, 0, Function() {Format(Ditron.Documento, "0000"), Format(Ditron.Chiusura, "0000"), Ditron.Matricola}, DriverPath:=Ditron.Cartella)
     End Sub
-
-    Protected Overrides Function Documento() As String
-        Return Format(Ditron.Documento, "0000") & "|" & Format(Ditron.Chiusura, "0000") & "|" & Oggi & "|" & Ditron.Matricola
-    End Function
 
     <Fact>
     Public Sub RtPrinterDitronNonNativaAnnullaConLeRighe()
@@ -615,19 +583,12 @@ Public Class RtPrinterDitronTests
         Conto()
         ' The reply of the manual void carries no document data: the generic OK.
         Assert.Equal("OK||||", Rt.sAnnullaScontrino("1", "1", Format(Today, "yyyy-MM-dd"), Ditron.Matricola, False))
-        Dim Giornale = Ditron.Comandi()
         Assert.Equal({"INP ALFA='72DTR000123', TERM=145", "INP ALFA='00010001', TERM=145", "INP NUM=" & Format(Today, "ddMMyy") & ", TERM=145",
-                      "CLEAR", "vend rep=2, pre=8.00, des='PIZZA'", "CHIUS"}, Giornale.Skip(Giornale.Count - 6))
+                      "CLEAR", "vend rep=2, pre=8.00, des='PIZZA'", "CHIUS"}, Giornale().Reverse().Take(6).Reverse())
         Assert.Equal(2, Ditron.Documento)
         ' The rows went with the void.
         Assert.Equal("KO|80|Non ci sono addebiti!", Rt.sStampaScontrino("", True, ""))
     End Sub
-
-    Protected Overrides ReadOnly Property Matricola As String
-        Get
-            Return Ditron.Matricola
-        End Get
-    End Property
 End Class
 
 ''' <summary>Axon FP over TCP (type 9) against stubs/Axon.vb.</summary>
@@ -637,13 +598,8 @@ Public Class RtPrinterAxonTests
     Private ReadOnly Axon As New Stubs.Axon()
 
     Public Sub New()
-        Cassa = Axon
-        Avvia(9, Porta:=Axon.Porta)
+        Modello(Axon, 9, Function() {Axon.Documento, Axon.Chiusura, Axon.Matricola}, Porta:=Axon.Porta)
     End Sub
-
-    Protected Overrides Function Documento() As String
-        Return Axon.Documento & "|" & Axon.Chiusura & "|" & Oggi & "|" & Axon.Matricola
-    End Function
 
     <Fact>
     Public Sub RtPrinterAxonSuUdpESuFile()
@@ -658,10 +614,4 @@ Public Class RtPrinterAxonTests
             Assert.Equal("3/S/PIZZA//1/8.00/2/22.0/" & vbCrLf & "5/1/8.00////", Programma.Comandi().Last())
         End Using
     End Sub
-
-    Protected Overrides ReadOnly Property Matricola As String
-        Get
-            Return Axon.Matricola
-        End Get
-    End Property
 End Class
