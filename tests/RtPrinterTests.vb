@@ -50,6 +50,7 @@ Public MustInherit Class RtPrinterBanco
         Return XElement.Parse(Testo.Substring(Testo.LastIndexOf("<Operazione")))
     End Function
 
+    ''' <summary>Runs under the host's Italian culture: the courtesy bill's amounts and rates follow it.</summary>
     Protected Shared Function InItaliano(Of T)(Lavoro As Func(Of T)) As T
         Dim Cultura = Thread.CurrentThread.CurrentCulture
         Thread.CurrentThread.CurrentCulture = New CultureInfo("it-IT")
