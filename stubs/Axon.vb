@@ -65,9 +65,17 @@ Public Class Axon
         End Get
     End Property
 
-    ''' <summary>Journals one command text and carries it out: the ESITO line, or Nothing when mute.</summary>
+    ''' <summary>Carries out one command text and journals it: the ESITO line, or Nothing when mute.</summary>
     Private Function Esegui(Testo As String) As String
-        Registra(Testo.TrimEnd(ControlChars.Cr, ControlChars.Lf))
+        ' Journaled once carried out, so a test that sees the command also sees its effect.
+        Try
+            Return Carica(Testo)
+        Finally
+            Registra(Testo.TrimEnd(ControlChars.Cr, ControlChars.Lf))
+        End Try
+    End Function
+
+    Private Function Carica(Testo As String) As String
         If Muto Then Return Nothing
         Dim Righe() As String = Testo.Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries)
         Dim Fiscale As Boolean = Righe.Any(Function(r) r.StartsWith("3/") OrElse r.StartsWith("+/"))
