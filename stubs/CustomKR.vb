@@ -67,20 +67,7 @@ Public Class CustomKR
     Protected Overrides Sub Servi(Flusso As NetworkStream)
         Threading.Interlocked.Increment(Aperti)
         Try
-            Dim Frame As List(Of Byte) = Nothing
-            Do
-                Dim Carattere As Integer = Flusso.ReadByte()
-                If Carattere < 0 Then Exit Do
-                If Carattere = STX Then
-                    Frame = New List(Of Byte)
-                ElseIf Carattere = ETX AndAlso Frame IsNot Nothing Then
-                    Dim Risposta As Byte() = Rispondi(Latino.GetString(Frame.ToArray()))
-                    Frame = Nothing
-                    Flusso.Write(Risposta, 0, Risposta.Length)
-                ElseIf Frame IsNot Nothing Then
-                    Frame.Add(CByte(Carattere))
-                End If
-            Loop
+            ServiFrame(Flusso, Latino, AddressOf Rispondi)
         Finally
             Threading.Interlocked.Decrement(Aperti)
         End Try
@@ -88,7 +75,7 @@ Public Class CustomKR
 
     ''' <summary>Testo is what lies between STX and ETX: counter, "0", command, checksum.</summary>
     Private Function Rispondi(Testo As String) As Byte()
-        If Testo.Length < 8 OrElse Testo(2) <> "0"c OrElse Somma(Testo.Substring(0, Testo.Length - 2)) <> Right(Testo, 2) Then Return {NAK}
+        If Testo.Length < 8 OrElse Testo(2) <> "0"c OrElse Somma100(Testo.Substring(0, Testo.Length - 2)) <> Right(Testo, 2) Then Return {NAK}
         Dim Comando As String = Testo.Substring(3, Testo.Length - 5)
         Registra(Comando)
         Dim Dati As String
@@ -96,12 +83,9 @@ Public Class CustomKR
             Dati = Esegui(Comando)
         End SyncLock
         Dim Corpo As String = "000" & Left(Comando, 4) & Dati
-        Return Latino.GetBytes(ChrW(ACK) & ChrW(STX) & Corpo & Somma(Corpo) & ChrW(ETX))
+        Return Latino.GetBytes(ChrW(ACK) & ChrW(STX) & Corpo & Somma100(Corpo) & ChrW(ETX))
     End Function
 
-    Private Shared Function Somma(Testo As String) As String
-        Return (Testo.Sum(Function(c) AscW(c)) Mod 100).ToString("00")
-    End Function
 
     ''' <summary>Carries out one command and returns the data of its reply.</summary>
     Private Function Esegui(Comando As String) As String

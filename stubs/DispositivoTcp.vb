@@ -31,6 +31,33 @@ Public MustInherit Class DispositivoTcp
     ''' <summary>Reads and answers one connection until the client closes it.</summary>
     Protected MustOverride Sub Servi(Flusso As NetworkStream)
 
+    ''' <summary>
+    ''' Serves the frames STX ... ETX of one connection: bytes outside a frame (the driver's ACKs)
+    ''' are skipped, Rispondi gets the text between STX and ETX and gives the bytes to send back
+    ''' (Nothing sends nothing).
+    ''' </summary>
+    Protected Shared Sub ServiFrame(Flusso As NetworkStream, Codifica As Encoding, Rispondi As Func(Of String, Byte()))
+        Dim Frame As List(Of Byte) = Nothing
+        Do
+            Dim b As Integer = Flusso.ReadByte()
+            If b < 0 Then Exit Sub
+            If b = 2 Then
+                Frame = New List(Of Byte)
+            ElseIf b = 3 AndAlso Frame IsNot Nothing Then
+                Dim Risposta As Byte() = Rispondi(Codifica.GetString(Frame.ToArray()))
+                Frame = Nothing
+                If Risposta IsNot Nothing Then Flusso.Write(Risposta, 0, Risposta.Length)
+            ElseIf Frame IsNot Nothing Then
+                Frame.Add(CByte(b))
+            End If
+        Loop
+    End Sub
+
+    ''' <summary>The checksum of Epson and Custom frames: the sum of the character codes, modulo 100, in two digits.</summary>
+    Protected Shared Function Somma100(Testo As String) As String
+        Return (Testo.Sum(Function(c) AscW(c)) Mod 100).ToString("00")
+    End Function
+
     Private Sub CicloAccetta()
         Do
             Dim Client As TcpClient

@@ -47,34 +47,12 @@ Public Class Epson
     End Function
 
     Protected Overrides Sub Servi(Flusso As NetworkStream)
-        Dim Frame As List(Of Byte) = Nothing
-        Do
-            Dim b As Integer = Flusso.ReadByte()
-            If b < 0 Then Exit Sub
-            If b = 2 Then
-                Frame = New List(Of Byte)
-            ElseIf Frame Is Nothing Then
-                ' Bytes outside a frame (the ACK after a display write) are skipped.
-            ElseIf b = 3 Then
-                Dim Risposta As String = Leggi(Encoding.Default.GetString(Frame.ToArray()))
-                If Risposta IsNot Nothing Then
-                    Dim Dati As Byte() = Encoding.Default.GetBytes(Risposta)
-                    Flusso.Write(Dati, 0, Dati.Length)
-                End If
-                Frame = Nothing
-            Else
-                Frame.Add(CByte(b))
-            End If
-        Loop
+        ServiFrame(Flusso, Encoding.Default, AddressOf Leggi)
     End Sub
 
-    Private Shared Function Checksum(Testo As String) As String
-        Return Format(Testo.Sum(Function(c) AscW(c)) Mod 100, "00")
-    End Function
-
     ''' <summary>Checks one frame body (counter, "E", command, checksum) and builds the reply frame.</summary>
-    Private Function Leggi(Testo As String) As String
-        If Len(Testo) < 6 OrElse Checksum(Left(Testo, Len(Testo) - 2)) <> Right(Testo, 2) Then
+    Private Function Leggi(Testo As String) As Byte()
+        If Len(Testo) < 6 OrElse Somma100(Left(Testo, Len(Testo) - 2)) <> Right(Testo, 2) Then
             Registra("CHECKSUM? " & Testo)
             Return Nothing
         End If
@@ -84,7 +62,7 @@ Public Class Epson
         SyncLock Scontrini
             Corpo = Left(Testo, 3) & Rispondi(Comando)
         End SyncLock
-        Return Chr(2) & Corpo & Checksum(Corpo) & Chr(3)
+        Return Encoding.Default.GetBytes(Chr(2) & Corpo & Somma100(Corpo) & Chr(3))
     End Function
 
     Private Function Rispondi(Comando As String) As String

@@ -52,19 +52,7 @@ Public Class RCH
     End Sub
 
     Protected Overrides Sub Servi(Flusso As NetworkStream)
-        Dim Frame As New List(Of Byte)
-        Do
-            Dim B As Integer = Flusso.ReadByte()
-            If B < 0 Then Exit Sub
-            ' Bytes outside a frame (the driver's ACKs) are skipped.
-            If B = 2 Then Frame.Clear()
-            If B = 2 OrElse Frame.Count > 0 Then Frame.Add(CByte(B))
-            If B = 3 AndAlso Frame.Count > 0 Then
-                Dim Risposta = Encoding.Default.GetBytes(Rispondi(Encoding.Default.GetString(Frame.ToArray())))
-                Frame.Clear()
-                Flusso.Write(Risposta, 0, Risposta.Length)
-            End If
-        Loop
+        ServiFrame(Flusso, Encoding.Default, Function(Corpo) Encoding.Default.GetBytes(Rispondi(Chr(2) & Corpo & Chr(3))))
     End Sub
 
     Private Function Rispondi(Frame As String) As String
