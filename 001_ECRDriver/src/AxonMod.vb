@@ -825,7 +825,7 @@ ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
     ''' it is one datagram each way. Without AspettaRisposta it returns "" once sent; with it, the
     ''' reply, or Nothing when none comes within TimeoutScontrino. A failed connection throws.
     ''' </summary>
-    Private Function ScambioAxon(Reg As ECRStructure, Stringa As String, AspettaRisposta As Boolean) As String
+    Private Function ScambioAxon(ByVal Reg As ECRStructure, ByVal Stringa As String, ByVal AspettaRisposta As Boolean) As String
         Dim Dati() As Byte = Text.Encoding.UTF8.GetBytes(Stringa)
         If Reg.Connessione = ConnectionType.EthernetUDP Then
             Using Udp As New Net.Sockets.UdpClient(Reg.IPAddress, Reg.SocketPort)
@@ -857,7 +857,7 @@ ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
     ''' <summary>
     ''' The value of a "KEY = value" line of an info reply, or "" when the line is missing.
     ''' </summary>
-    Private Function InfoAxon(Risposta As String, Chiave As String) As String
+    Private Function InfoAxon(ByVal Risposta As String, ByVal Chiave As String) As String
         For Each Riga As String In Split(Replace(Risposta & "", vbCr, ""), vbLf)
             If Riga.StartsWith(Chiave & " = ") Then Return Mid(Riga, Len(Chiave) + 4)
         Next
@@ -869,7 +869,7 @@ ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
     ''' no reply is awaited, otherwise success for a reply with ESITO OK, 0 for any other reply and
     ''' a time-out for none. A connection that cannot be opened gives ECRNONinRete.
     ''' </summary>
-    Friend Function InviaAxon_DLL(Stringa As String, AspettaRisposta As Boolean, Reg As ECRStructure) As Int16
+    Friend Function InviaAxon_DLL(ByVal Stringa As String, ByVal AspettaRisposta As Boolean, ByVal Reg As ECRStructure) As Int16
         Dim Risposta As String
         Try
             Risposta = ScambioAxon(Reg, Stringa, AspettaRisposta)
@@ -886,7 +886,7 @@ ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
     ''' The serial, closure and next document for the receipt about to print, read with READINFO:S
     ''' as the file exchange reads them; all three stay "" when no serial number comes back.
     ''' </summary>
-    Friend Sub GetDatiScontrinoAxon_DLL(ByRef ErroriECR_ As ErroriECRStru, Reg As ECRStructure)
+    Friend Sub GetDatiScontrinoAxon_DLL(ByRef ErroriECR_ As ErroriECRStru, ByVal Reg As ECRStructure)
         Dim Risposta As String = ScambioAxon(Reg, "READINFO:S;" & TmpDir & "\AxonInfo.txt;" & vbCrLf, True)
         If InfoAxon(Risposta, "MATRICOLA") = "" Then Exit Sub
         ErroriECR_.Matricola = InfoAxon(Risposta, "MATRICOLA")
@@ -898,7 +898,7 @@ ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
     ''' The RT status read with READINFO:C, as the file exchange reads it; success when a serial
     ''' number comes back.
     ''' </summary>
-    Friend Function GetStatoRT_AxonFP_DLL(Reg As ECRStructure) As StatoRTStru
+    Friend Function GetStatoRT_AxonFP_DLL(ByVal Reg As ECRStructure) As StatoRTStru
         Dim Stato As New StatoRTStru
         Dim Risposta As String = ScambioAxon(Reg, "READINFO:C;" & TmpDir & "\AxonInfo.txt;" & vbCrLf, True)
         Stato.Matricola = InfoAxon(Risposta, "MATRICOLA")

@@ -120,7 +120,7 @@ Module EpsonMod
         Else
             ' Up to five attempts, each starting with a ping of 500. A failed ping waits 1000. A
             ' failed connect closes the socket and waits 2000. The fifth failure ends with
-            ' ECR_ServerNonTrovato.
+            ' ECRNONinRete.
             Dim counterConnessione As Short = 0
             Do
                 If Registratore.IPAddress <> "" Then
@@ -1048,8 +1048,8 @@ connectionOK2:
 
         End If
 
-        ' Esito is set to Nessuno before the GDFE block, so a failure in that block returns with
-        ' Nessuno and the identifiers kept.
+        ' Esito is set to EsitoOK before the GDFE block, so a failure in that block returns with
+        ' EsitoOK and the identifiers kept.
         Aspetta(5)
         ScontrinoEpsonFP.Esito = ECRErrors.EsitoOK
         ' The warning is a separate document. It opens with "106301", prints lines of "1064011"
@@ -1268,7 +1268,7 @@ ScontrinoEpsonFP_Error:
             End With
         Else
             ' Up to five connect attempts, 2000 apart, with no ping. An empty address ends with
-            ' ECR_ServerConnessioneNonTrovato.
+            ' ECRNONinRete.
             Dim counterConnessione As Short = 0
             Do
                 If Registratore.IPAddress <> "" Then
@@ -1334,8 +1334,11 @@ connectionOK:
         '
         Dim StrToPrint As String = Replace(StringaNF, Chr(10), "")
         ' LF is removed and the text is split on CR, so both CRLF and a bare CR end a line. Text
-        ' made only of blanks returns before anything is sent.
-        If Trim(Replace(StrToPrint, Chr(13), "")) = "" Then Exit Function
+        ' made only of blanks sends nothing and closes the link.
+        If Trim(Replace(StrToPrint, Chr(13), "")) = "" Then
+            NumeroProgressivo = 0
+            GoTo StampaSuECREpsonFP_Error
+        End If
         '
         ' Carico la stringa nell'array
         ' separandola in base ai Line Feed
@@ -1433,7 +1436,7 @@ StampaSuECREpsonFP_Error:
         On Error GoTo 0
 ConnectionError:
         ' NumeroProgressivo holds whatever was stored in it last (port error, status result or
-        ' print result). Any nonzero value forces ECR_Generico.
+        ' print result). Any nonzero value forces StampanteInErrore.
         If NumeroProgressivo <> 0 Then
             StampaSuECREpsonFP.Esito = ECRErrors.StampanteInErrore
         End If
@@ -1554,7 +1557,7 @@ ScriviDisplayEpsonFP_Error:
 
     ''' <summary>
     ''' Sends "200101" once. 22 gives ECR_ErroreFunzioneNonAbilitata and other failures give
-    ''' ECR_Generico. An open connection is reused and left open.
+    ''' StampanteInErrore. An open connection is reused and left open.
     ''' </summary>
     Public Function LetturaFiscaleEpsonFP(ByRef Registratoreset As ECRStructure, ByVal Tipo As Short) As ErroriECRStru
         ' ***************************************************************************
@@ -1780,7 +1783,7 @@ ChiusuraFiscaleEpsonFP_Error:
     End Function
 
     ''' <summary>
-    ''' Sends "105001" without checking the result, so Esito is Nessuno whenever a connection
+    ''' Sends "105001" without checking the result, so Esito is EsitoOK whenever a connection
     ''' exists. Reusing an open connection is what lets ScontrinoEpsonFP call it in the middle of a
     ''' receipt.
     ''' </summary>

@@ -104,7 +104,7 @@ Module RCHMod
         Stringa = ComandoLibero
         Risposta = InviaStringaRCH(Stringa, 0)
 
-        ' 22 becomes UscireSuECR; any code other than -1 becomes GeneriEvenutali.
+        ' 22 becomes ECR_ErroreFunzioneNonAbilitata; any code other than -1 becomes StampanteInErrore.
         If Risposta = 22 Then
             ComandoLiberoRCH.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
         ElseIf Risposta <> -1 Then
@@ -192,7 +192,7 @@ CopriLan:
                 Err.Clear()
                 .Open()
             End With
-            ' Err 5 is reported as PortaNA and 57 as PortaOccupata. Any other open error returns
+            ' Err 5 is reported as PortaNONValida and 57 as PortaGiaAperta. Any other open error returns
             ' Esito 2.
             Select Case Err.Number
                 Case 0
@@ -241,7 +241,7 @@ Connetti1:
                             'QUANDO RITORNO QUI LA CONNESSIONE NON E' RIUSCITA
                             If CounterConneziona < 4 Then
                                 ' A failed connection is retried up to four more times, 2 s apart
-                                ' with a beep, five attempts in all. After that NonRaggiungibile
+                                ' with a beep, five attempts in all. After that ECRNONinRete
                                 ' is returned.
                                 LanECR.Disconnect(True)
                                 LanECR.Close()
@@ -261,7 +261,7 @@ Connetti1:
                         GoTo Connesso1
                     Else
                         ' A failed ping waits 1 s and pings again, up to five pings, before
-                        ' NonRaggiungibile.
+                        ' ECRNONinRete.
                         If CounterConneziona < 4 Then
                             Aspetta(1000)
                             CounterConneziona += 1
@@ -292,7 +292,7 @@ Connesso:
 Connesso1:
 
         ' "=K" is sent first. A 22 here means the printer is in the state InviaStringaRCH maps to
-        ' 22, and the receipt is refused with UscireSuECR.
+        ' 22, and the receipt is refused with ECR_ErroreFunzioneNonAbilitata.
         Risposta = InviaStringaRCH("=K", Tipo)
         If Risposta = 22 Then
             'SONO DI FISCALE
@@ -521,7 +521,7 @@ Connesso1:
                         Risposta = InviaStringaRCH(Stringa, Tipo)
 
                         ' A 100 reply sends "=K" and "=o", then the same line once more. A second
-                        ' failure ends with GeneriEvenutali, and that includes another 100.
+                        ' failure ends with StampanteInErrore, and that includes another 100.
                         If Risposta = 22 Then
                             'SONO DI FISCALE
                             ScontrinoRCH.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
@@ -954,7 +954,7 @@ Tronca:
 
         Connected = False
 
-        ' An Esito still at 0 means no step set an error, so it is reported as Esito_OK.
+        ' An Esito still at 0 means no step set an error, so it is reported as EsitoOK.
         If ScontrinoRCH.Esito = 0 Then
             ScontrinoRCH.Esito = ECRErrors.EsitoOK
             ScontrinoRCH.Dati = ""
@@ -1165,7 +1165,7 @@ Tronca:
         Stringa = "=C1"
         Risposta = InviaStringaRCH(Stringa, Tipo)
 
-        ' Esito_OK is set once "=C3" succeeds, whatever "=C401" and the status check return.
+        ' EsitoOK is set once "=C3" succeeds, whatever "=C401" and the status check return.
         StampaMemoriaFiscaleRCH.Esito = ECRErrors.EsitoOK
 
 Fine:
@@ -1571,7 +1571,7 @@ Tronca:
     End Function
 
     ''' <summary>
-    ''' Sends "=C86" with Tipo 0 and reports Esito_OK without checking the reply.
+    ''' Sends "=C86" with Tipo 0 and reports EsitoOK without checking the reply.
     ''' </summary>
     Public Function ApriCassettoRCH(ByRef RegistratoreSet As ECRStructure) As ErroriECRStru
 
@@ -2332,7 +2332,7 @@ Fine:
             While True
 Connetti2:
                 ' There is no ping here. Up to five connection attempts are made, 2 s apart, and
-                ' an empty IP address reports NonConnesso.
+                ' an empty IP address reports ECRNONinRete.
                 If Registratore.IPAddress <> "" Then
                     Connected = False
                     LanECR = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
@@ -2417,8 +2417,11 @@ StampaDoc:
         ' LF is dropped and CR splits the lines, so both CR LF and a bare CR end a line.
         Testo = Replace(StringaNF, vbLf, "")
 
-        ' An empty or blank text ends the function here, before anything is printed.
-        If Trim(Replace(Testo, vbCr, "")) = "" Then Exit Function
+        ' An empty or blank text prints nothing and closes the link.
+        If Trim(Replace(Testo, vbCr, "")) = "" Then
+            Risposta = 0
+            GoTo Tronca
+        End If
         StringArray = Split(Testo, vbCr)
 
         Dim UltimaRiga As Integer

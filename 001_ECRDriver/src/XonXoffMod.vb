@@ -83,7 +83,7 @@ Module XonXoffMod
                      Ret.Esito = ECRErrors.StampanteInErrore
                End Select
                ' A failed Open jumps straight to cleanup. Err.Number 5 and 57 get their own
-               ' results, and every other code becomes ECRErroreGenerico.
+               ' results, and every other code becomes StampanteInErrore.
                GoTo Tombe
             End If
             ' From here on runtime errors are no longer skipped. An exception in the command
@@ -625,14 +625,14 @@ Saremas:
          If InStr(RispostaScontrino, "9H") > 0 And InStr(RispostaScontrino, "2X") > 0 Then
 
             ' The character at offset 24 after 9H must be "0". Any other value ends the call with
-            ' ECRErroreGenerico.
+            ' StampanteInErrore.
             If Mid(RispostaScontrino, InStr(RispostaScontrino, "9H") + 24, 1) <> "0" Then
                Ret.Esito = ECRErrors.StampanteInErrore
                GoTo Tombe
             End If
 
             ' The three digits at offset 20 must be "000". The value "052" is the only one
-            ' reported as DTRGODocPendente; every other value becomes ECRErroreGenerico.
+            ' reported as DTRGODocPendente; every other value becomes StampanteInErrore.
             If Mid(RispostaScontrino, InStr(RispostaScontrino, "9H") + 20, 3) <> "000" Then
                If Mid(RispostaScontrino, InStr(RispostaScontrino, "9H") + 20, 3) = "052" Then
                   Ret.Esito = ECRErrors.DTRGODocPendente
@@ -1432,7 +1432,7 @@ Tombe:
       Else
 
          ' No ping and no retry counter on ping here. After five failed connects, or with an empty
-         ' IPAddress, the call ends with ECRErroreRispostaNonXonXoff.
+         ' IPAddress, the call ends with ECRNONinRete.
          While (True)
             If Registratore.IPAddress <> "" Then
                Connected = False
@@ -1501,7 +1501,7 @@ Saremas:
                GoTo Fine
             End If
 
-            ' Unlike ScontrinoXonXoff, a non-zero code here is always ECRErroreGenerico; 052 is
+            ' Unlike ScontrinoXonXoff, a non-zero code here is always StampanteInErrore; 052 is
             ' not told apart.
             If Mid(RispostaScontrino, InStr(RispostaScontrino, "9H") + 20, 3) <> "000" Then
                Ret.Esito = ECRErrors.StampanteInErrore
@@ -3231,16 +3231,16 @@ Fine:
       Return Replace(Stringa, "\", "/")
    End Function
 
-    ''' <summary>
-    ''' Device conditions reported in StatoRTStru.IDStato by 3i Fast/Easy and DTR GO.
-    ''' </summary>
-    Enum ECRStati
-        ECRStatoInAttesa = 20
-        ECRStatoFineCorsa = 21
-        ECRStatoPagamentoMisto = 22
-        ECRStatoRequest = 23
-        ECRStatoContanti = 24
-        ECRStatoErrore = 25
-        ECRStatoErroreComunicazione = 26
-    End Enum
+   ''' <summary>
+   ''' Device conditions reported in StatoRTStru.IDStato by 3i Fast/Easy and DTR GO.
+   ''' </summary>
+   Enum ECRStati
+      ECRStatoInAttesa = 20
+      ECRStatoFineCorsa = 21
+      ECRStatoPagamentoMisto = 22
+      ECRStatoRequest = 23
+      ECRStatoContanti = 24
+      ECRStatoErrore = 25
+      ECRStatoErroreComunicazione = 26
+   End Enum
 End Module
