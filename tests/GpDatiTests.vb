@@ -115,6 +115,9 @@ Public Class GpDatiTests
         Assert.StartsWith("-N:0001" & "0001" & Riferimento & "*11" & Matricola & "|00", Giornale().Last)
         ' Without AddContoDett the bill file is the one the print left.
         Assert.Equal({Riga("1", "Caffe", 110, 2, 1), Riga("-2", "Contanti", 220, 1, 1)}, Conto())
+        ' A voided receipt is neither voided again nor refunded.
+        Assert.Equal("KO|Documento annullato 00010001" & Riferimento & "*11" & Matricola, Stampante.sAnnullaScontrino("1", "1", Data, Matricola, False))
+        Assert.Equal("KO|Documento annullato 00010001" & Riferimento, Stampante.sResoScontrino("1", "1", Data, Matricola))
     End Sub
 
     <Fact>
@@ -124,6 +127,9 @@ Public Class GpDatiTests
         Assert.Equal("OK|2|1|" & Oggi & "|" & Matricola, Stampante.sResoScontrino("1", "1", Data, Matricola, True))
         Assert.Equal("-O:0001" & "0001" & Riferimento & "|00" & "0001" & "0002" & Date.Today.ToString("yyyyMMdd") & Matricola & "|totale=110", Giornale().Last)
         Assert.Equal({Riga("1", "Caffe", 110, 1, 1)}, Conto())
+        ' The refund took the rows: the next receipt sends only its own.
+        Scontrino()
+        Assert.Equal({Riga("1", "Caffe", 110, 2, 1), Riga("-2", "Contanti", 220, 1, 1)}, Conto())
     End Sub
 
     <Fact>
@@ -132,13 +138,18 @@ Public Class GpDatiTests
         Assert.True(Stampante.bAddContoDett(1, "Caffe", 2, 1.1, 1))
         Assert.StartsWith("OK|2|1|", Stampante.sAnnullaScontrino("1", "1", Data, Matricola, True))
         Assert.Equal({Riga("1", "Caffe", 110, 2, 1)}, Conto())
+        ' The void took the rows: the next receipt sends only its own.
+        Assert.StartsWith("OK|3|1|", Scontrino())
+        Assert.Equal({Riga("1", "Caffe", 110, 2, 1), Riga("-2", "Contanti", 220, 1, 1)}, Conto())
     End Sub
 
     <Fact>
     Public Sub GpDatiRiferimentiCheLaCassaRifiuta()
         Scontrino()
-        ' A receipt not yet issued, another serial, and an empty serial ("*0").
+        Assert.True(Stampante.bChiusuraFiscale())
+        ' Receipts never issued (no. 2 of the closed day, no. 1 under another date), another serial, and an empty serial ("*0").
         Assert.Equal("KO|Documento inesistente 00010002" & Riferimento & "*11" & Matricola, Stampante.sAnnullaScontrino("2", "1", Data, Matricola, False))
+        Assert.Equal("KO|Documento inesistente 00010001150120", Stampante.sResoScontrino("1", "1", "2020-01-15", Matricola))
         Assert.Equal("KO|Matricola diversa 99CRT000002", Stampante.sAnnullaScontrino("1", "1", Data, "99CRT000002", False))
         Assert.Equal("KO|Matricola diversa ", Stampante.sAnnullaScontrino("1", "1", Data, "", False))
         Assert.Equal("KO|Documento inesistente 00020001" & Riferimento, Stampante.sResoScontrino("1", "2", Data, Matricola))

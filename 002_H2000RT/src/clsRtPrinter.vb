@@ -1026,6 +1026,7 @@ Public Class clsRtPrinter
             Else        'CUSTOM GP_DATI
                 If AddContoDett = True And Not (IsNothing(lstConto)) Then
                     res = ECRGPDATI.sAnullaScontrino(Scontrino, Chiusura, DataScontrino, Matricola, lstConto)
+                    lstConto = Nothing
                 Else
                     res = ECRGPDATI.sAnullaScontrino(Scontrino, Chiusura, DataScontrino, Matricola, Nothing)
                 End If
@@ -1095,6 +1096,7 @@ Public Class clsRtPrinter
             Else        'CUSTOM GP_DATI
                 If AddContoDett = True And Not (IsNothing(lstConto)) Then
                     res = ECRGPDATI.sResoScontrino(Scontrino, Chiusura, DataScontrino, lstConto)
+                    lstConto = Nothing
                 Else
                     res = ECRGPDATI.sResoScontrino(Scontrino, Chiusura, DataScontrino, Nothing)
                 End If

@@ -7,7 +7,8 @@ Imports System.Globalization
 ''' opens the drawer, -K closes the day, -L reads it, -TC reports the state, -N:&lt;reference&gt;
 ''' voids and -O:&lt;reference&gt; refunds a receipt.
 ''' It reads CustomRT.ini from its own folder and CustomRT.txt from DIRDATI, checks both, keeps its
-''' state (serial, last closure, receipt counter) in CustomRT.stato in its own folder and writes its
+''' state (serial, last closure, receipt counter, and one line per receipt issued: its reference
+''' "closure receipt ddMMyy" = Emesso or Annullato) in CustomRT.stato in its own folder and writes its
 ''' answer to Stato.log in the working folder: "00" and the data of the job's layout, or a two-digit
 ''' error code and the message, ended by one line feed. A journal line per job goes to
 ''' CustomRT.log in the ini's PathLog. Test hooks, keys of CustomRT.stato: InServizio=0 (out of
@@ -71,6 +72,8 @@ Public Class CustomRT
                     Stato("Scontrino") = CInt(Stato("Scontrino")) + 1
                     Risposta = "00" & (CInt(Stato("Chiusura")) + 1).ToString("0000") & CInt(Stato("Scontrino")).ToString("0000") &
                         Date.Today.ToString("yyyyMMdd", CultureInfo.InvariantCulture) & Stato("Matricola")
+                    If Comando = "" Then Stato(Risposta.Substring(2, 8) & Date.Today.ToString("ddMMyy", CultureInfo.InvariantCulture)) = "Emesso"
+                    If Comando.StartsWith("-N:") Then Stato(Comando.Substring(3, 14)) = "Annullato"
                 End If
             Else
                 Risposta = "01Comando sconosciuto " & Comando
@@ -114,8 +117,8 @@ Public Class CustomRT
 
     ''' <summary>
     ''' Checks a void (N) or refund (O) reference: closure 4 digits, receipt 4 digits, ddMMyy, then
-    ''' for a void "*", the length and the serial. The receipt must have been issued here. Returns ""
-    ''' or the error answer.
+    ''' for a void "*", the length and the serial. The receipt must have been issued here on that
+    ''' date and not voided. Returns "" or the error answer.
     ''' </summary>
     Private Function Riferimento(Tipo As String, Testo As String) As String
         Dim Chiusura, Numero As Integer, Data As Date
@@ -133,10 +136,8 @@ Public Class CustomRT
         ElseIf Coda <> "" Then
             Return "02Riferimento non valido " & Testo
         End If
-        Dim Corrente As Integer = CInt(Stato("Chiusura")) + 1
-        If Chiusura < 1 OrElse Numero < 1 OrElse Chiusura > Corrente OrElse (Chiusura = Corrente AndAlso Numero > CInt(Stato("Scontrino"))) OrElse Data > Date.Today Then
-            Return "03Documento inesistente " & Testo
-        End If
+        If Not Stato.ContainsKey(Testo.Substring(0, 14)) Then Return "03Documento inesistente " & Testo
+        If Stato(Testo.Substring(0, 14)) = "Annullato" Then Return "03Documento annullato " & Testo
         Return ""
     End Function
 
