@@ -12,7 +12,9 @@ Imports System.Threading
 ''' KO, answers READINFO with "KEY = value" lines from its state (into the file the command names,
 ''' or ahead of the ESITO in a network reply), and keeps serial, closure and document counter: a
 ''' receipt, refund or void advances the counter, a closure (x/7) advances the closure number and
-''' restarts the counter. The journal keeps each command text received.
+''' restarts the counter. It keeps the receipts issued and not voided, by date (DataOra), closure,
+''' number and serial: a refund or a void must name one of them, and a void takes it off. Tickets
+''' are carried out in the order the driver wrote them. The journal keeps each command text received.
 ''' Command line: Stubs.exe Axon [porta [DriverPath TicketsPath]].
 ''' </summary>
 Public Class Axon
@@ -39,6 +41,8 @@ Public Class Axon
     Private ReadOnly Udp As UdpClient
     Private ReadOnly Fermo As New ManualResetEvent(False)
     Private ReadOnly Blocco As New Object
+    ''' <summary>The receipts issued and not voided, as ddMMyyyy/closure/number/serial.</summary>
+    Private ReadOnly Emessi As New HashSet(Of String)
 
     ''' <summary>Serves 127.0.0.1:Porta (0 takes a free one) and, when given, the exchange folders.</summary>
     Public Sub New(Optional Porta As Integer = 0, Optional DriverPath As String = "", Optional TicketsPath As String = "")
@@ -78,12 +82,17 @@ Public Class Axon
     Private Function Carica(Testo As String) As String
         If Muto Then Return Nothing
         Dim Righe() As String = Testo.Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries)
-        Dim Fiscale As Boolean = Righe.Any(Function(r) r.StartsWith("3/") OrElse r.StartsWith("+/"))
+        Dim Annullo As Boolean = Righe.Any(Function(r) r.StartsWith("+/"))
+        Dim Fiscale As Boolean = Annullo OrElse Righe.Any(Function(r) r.StartsWith("3/"))
+        Dim Richiamato As String = Righe.Select(AddressOf Richiamo).FirstOrDefault(Function(r) r IsNot Nothing)
         SyncLock Blocco
-            If Lettura(Testo) Is Nothing AndAlso (Rifiuta OrElse (Fiscale AndAlso Stato <> "IN SERVIZIO") OrElse Righe.Any(Function(r) Not Noti.Any(Function(c) r.StartsWith(c)))) Then
+            If Lettura(Testo) Is Nothing AndAlso (Rifiuta OrElse (Fiscale AndAlso Stato <> "IN SERVIZIO") OrElse Righe.Any(Function(r) Not Noti.Any(Function(c) r.StartsWith(c))) OrElse
+                (Richiamato IsNot Nothing AndAlso Not Emessi.Contains(Richiamato))) Then
                 Return "<ESITO>KO</ESITO>"
             End If
             If Fiscale Then Documento += 1
+            If Fiscale AndAlso Richiamato Is Nothing Then Emessi.Add(Format(DataOra, "ddMMyyyy") & "/" & Chiusura & "/" & Documento & "/" & Matricola)
+            If Annullo Then Emessi.Remove(Richiamato)
             If Righe.Any(Function(r) r.StartsWith("x/7/")) Then
                 Chiusura += 1
                 Documento = 0
@@ -92,10 +101,20 @@ Public Class Axon
         Return "<ESITO>OK</ESITO>"
     End Function
 
+    ''' <summary>
+    ''' The receipt a refund (-/ddMMyyyy/closure/number/serial) or a void (+/1/ddMMyyyy/closure/number/,
+    ''' of this register) names, as ddMMyyyy/closure/number/serial; Nothing for any other line.
+    ''' </summary>
+    Private Function Richiamo(Riga As String) As String
+        If Riga.StartsWith("-/") Then Return Riga.Substring(2)
+        If Riga.StartsWith("+/") Then Return Mid(Riga, 5) & Matricola
+        Return Nothing
+    End Function
+
     ''' <summary>The file a READINFO command names, or Nothing for any other command.</summary>
     Private Shared Function Lettura(Testo As String) As String
         If Not Testo.StartsWith("READINFO:") Then Return Nothing
-        Return Testo.Split(";"c)(1).Replace("\"c, Path.DirectorySeparatorChar)
+        Return Testo.Split(";"c)(1)
     End Function
 
     ''' <summary>The info lines READINFO asks for, from the state.</summary>
@@ -114,11 +133,14 @@ Public Class Axon
         Return Informazioni() & Esito
     End Function
 
-    ''' <summary>Answers each ticket whose size has stayed the same since the last look.</summary>
+    ''' <summary>
+    ''' Answers the tickets in the order the driver wrote them (write time, then name), each once its size
+    ''' has stayed the same since the last look; a ticket waits for the one written before it.
+    ''' </summary>
     Protected Overrides Sub Controlla()
         If CartellaTickets = "" Then Exit Sub
-        For Each Ticket As String In Directory.GetFiles(CartellaTickets, "scontrino??.txt")
-            If Not Pronto(Ticket) Then Continue For
+        For Each Ticket As String In Directory.GetFiles(CartellaTickets, "scontrino??.txt").OrderBy(Function(t) File.GetLastWriteTimeUtc(t)).ThenBy(Function(t) t)
+            If Not Pronto(Ticket) Then Exit For
             Dim Testo As String = File.ReadAllText(Ticket)
             File.Delete(Ticket)
             Dim Esito As String = Esegui(Testo)
@@ -126,14 +148,6 @@ Public Class Axon
             If Lettura(Testo) IsNot Nothing Then Scrivi(Lettura(Testo), Informazioni())
             Scrivi(Path.Combine(CartellaDriver, "Cartella_LOG", "Response_Scontrino" & Path.GetFileName(Ticket).Substring(9, 2) & ".xml"), Esito)
         Next
-    End Sub
-
-    ''' <summary>Writes a reply under a temporary name and renames it, so it is never read half written.</summary>
-    Private Shared Sub Scrivi(Nome As String, Testo As String)
-        Directory.CreateDirectory(Path.GetDirectoryName(Nome))
-        File.WriteAllText(Nome & ".tmp", Testo)
-        File.Delete(Nome)
-        File.Move(Nome & ".tmp", Nome)
     End Sub
 
     Private Sub AscoltaUdp()

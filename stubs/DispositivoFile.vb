@@ -38,6 +38,18 @@ Public MustInherit Class DispositivoFile
         Return True
     End Function
 
+    ''' <summary>
+    ''' Writes a reply (a Windows path as the driver names it) under a temporary name and renames
+    ''' it, so the driver never reads it half written.
+    ''' </summary>
+    Protected Shared Sub Scrivi(Nome As String, Testo As String)
+        Nome = Nome.Replace("\"c, Path.DirectorySeparatorChar)
+        Directory.CreateDirectory(Path.GetDirectoryName(Nome))
+        File.WriteAllText(Nome & ".tmp", Testo)
+        File.Delete(Nome)
+        File.Move(Nome & ".tmp", Nome)
+    End Sub
+
     ''' <summary>Answers every command file found since the last look.</summary>
     Protected MustOverride Sub Controlla()
 

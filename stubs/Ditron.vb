@@ -111,13 +111,4 @@ Public Class Ditron
         Dim Giorno As String = Nothing
         Return Matr = Matricola AndAlso Emessi.TryGetValue(Numero, Giorno) AndAlso Giorno = Data
     End Function
-
-    ''' <summary>Writes a reply under a temporary name and renames it, so it is never read half written.</summary>
-    Private Sub Scrivi(Nome As String, Testo As String)
-        Nome = Nome.Replace("\"c, Path.DirectorySeparatorChar)
-        Dim Tmp = Nome & ".tmp"
-        File.WriteAllText(Tmp, Testo)
-        If File.Exists(Nome) Then File.Delete(Nome)
-        File.Move(Tmp, Nome)
-    End Sub
 End Class

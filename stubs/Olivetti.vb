@@ -44,15 +44,10 @@ Public Class Olivetti
 
     Protected Overrides Sub Controlla()
         For Each Richiesta In Directory.GetFiles(Path.Combine(Cartella, "EE_IN"), "Scontrino??.txt")
-            ' The request is read once the driver has stopped writing it.
-            Dim Info As New FileInfo(Richiesta)
-            If Info.Length = 0 OrElse (DateTime.UtcNow - Info.LastWriteTimeUtc).TotalMilliseconds < 50 Then Continue For
+            If Not Pronto(Richiesta) Then Continue For
             Dim Testo As String = File.ReadAllText(Richiesta)
             File.Delete(Richiesta)
-            Dim Uscita As String = Path.Combine(Cartella, "EE_OUT", Info.Name)
-            File.WriteAllText(Uscita & ".tmp", Rispondi(Testo.Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries)))
-            If File.Exists(Uscita) Then File.Delete(Uscita)
-            File.Move(Uscita & ".tmp", Uscita)
+            Scrivi(Path.Combine(Cartella, "EE_OUT", Path.GetFileName(Richiesta)), Rispondi(Testo.Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries)))
         Next
     End Sub
 

@@ -73,18 +73,32 @@ Public Class AxonTests
     <Theory, MemberData(NameOf(Connessioni))>
     Public Sub ResoScontrinoRichiamaIlDocumentoEPagaSenzaImporto(Connessione As ConnectionType)
         Avvia(Connessione)
-        Cassa.Documento = 4
-        Dim Esito = Driver.ResoScontrino({Riga(1, "Pizza", 8, 1, 10), Riga(-2, "Carta", 8, 3)}, "99AXN012345", Data, 3, 17)
-        Assert.Equal({"-1", Cassa.Matricola, "1", "5"}, {CStr(Esito.Esito), Esito.Matricola, Esito.Chiusura, Esito.nDocumento})
-        Assert.Equal(Righe("-/05032024/3/17/99AXN012345", "3/N/PIZZA//1/8.00/1/10.0/", "5/1/0////"), Giornale(2)(1))
+        Cassa.DataOra = Data
+        Cassa.Chiusura = 3
+        Cassa.Documento = 16
+        Dim Conto() As ContoStru = {Riga(1, "Pizza", 8, 1, 10), Riga(-2, "Carta", 8, 3)}
+        Assert.Equal(0, Driver.ResoScontrino(Conto, "99AXN012345", Data, 3, 17).Esito)
+        Assert.Equal("17", Driver.StampaScontrino(Conto).nDocumento)
+        Dim Esito = Driver.ResoScontrino(Conto, "99AXN012345", Data, 3, 17)
+        Assert.Equal({"-1", Cassa.Matricola, "3", "18"}, {CStr(Esito.Esito), Esito.Matricola, Esito.Chiusura, Esito.nDocumento})
+        Assert.Equal(Righe("-/05032024/3/17/99AXN012345", "3/N/PIZZA//1/8.00/1/10.0/", "5/1/0////"), Giornale(6)(5))
     End Sub
 
     <Theory, MemberData(NameOf(Connessioni))>
     Public Sub AnnullaScontrinoRichiamaDataChiusuraENumero(Connessione As ConnectionType)
         Avvia(Connessione)
+        Cassa.DataOra = Data
+        Cassa.Chiusura = 3
+        Cassa.Documento = 16
+        ' The driver does not wait for the answer to a void: a refused one shows in the next number.
+        ' 3/17 is not issued yet, then it is, then it is voided already.
+        Driver.AnnullaScontrino("99AXN012345", Data, 3, 17)
+        Assert.Equal("17", Driver.StampaScontrino({Riga(1, "Caffe", 1.1), Riga(-2, "Contanti", 1.1)}).nDocumento)
         Assert.Equal(-1, Driver.AnnullaScontrino("99AXN012345", Data, 3, 17).Esito)
-        Assert.Equal({"+/1/05032024/3/17/"}, Giornale(1))
-        Assert.Equal(1, Cassa.Documento)
+        Assert.Equal("+/1/05032024/3/17/", Giornale(4)(3))
+        Assert.Equal(18, Cassa.Documento)
+        Driver.AnnullaScontrino("99AXN012345", Data, 3, 17)
+        Assert.Equal("19", Driver.StampaScontrino({Riga(1, "Caffe", 1.1), Riga(-2, "Contanti", 1.1)}).nDocumento)
     End Sub
 
     <Theory, MemberData(NameOf(Connessioni))>
@@ -114,10 +128,11 @@ Public Class AxonTests
     Public Sub ChiusuraFiscaleApreIlPeriodoSeguente(Connessione As ConnectionType)
         Avvia(Connessione)
         Cassa.Documento = 9
+        ' The receipt follows at once: the closure, sent without waiting, must be carried out first.
         Assert.Equal(-1, Driver.ChiusuraFiscale().Esito)
-        Assert.Equal("x/7///", Giornale(1)(0))
         Dim Esito = Driver.StampaScontrino({Riga(1, "Caffe", 1.1), Riga(-2, "Contanti", 1.1)})
         Assert.Equal({"2", "1"}, {Esito.Chiusura, Esito.nDocumento})
+        Assert.Equal("x/7///", Giornale(3)(0))
     End Sub
 
     <Theory, MemberData(NameOf(Connessioni))>
