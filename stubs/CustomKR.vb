@@ -7,10 +7,13 @@ Imports System.Net.Sockets
 ''' gets NAK; every other one gets ACK and a reply frame STX "000" id data checksum ETX, with the
 ''' data CustomKRMod parses (status 1009 and 1012, serial and RT state 1511, last closure 1104,
 ''' last document 1004, DGFE use 8008, pending files 1510, date and time 1001, the refund or void
-''' reference 7101). A text whose declared length differs from the text is refused with an ERR.
-''' State: serial, last closure, last document and the receipt under way (1012): a sale, payment or
-''' customer row opens it, 3011 closes it and advances the document counter, 3013 ends it; a
-''' closure (2002) advances the closure number and restarts the counter.
+''' reference 7101, the remainder after a payment 3004-3006). A text whose declared length differs
+''' from the text is refused with an ERR.
+''' State: serial, last closure, last document, the documents issued and voided, and the receipt
+''' under way (1012) with its total and what has been paid: a sale, payment or customer row opens
+''' it, 3011 closes it and advances the document counter, 3013 ends it; a closure (2002) advances
+''' the closure number and restarts the counter. A refund or void names a document issued here and
+''' not voided; the void's last step (mode 1) carries it out, and it is a document too.
 ''' Test hooks: Stato (the 1009 answer), StatoRT, OccupazioneDGFE, FilePendenti, DataOra, and
 ''' Rifiuti (commands that start with a key are refused with ERR and the value).
 ''' Command line: Stubs.exe CustomKR [port] [serial].
@@ -47,6 +50,9 @@ Public Class CustomKR
     ''' <summary>The receipt under way, as 1012 reports it: 0 none, 1 open, 5 closed and not yet ended.</summary>
     Public ReadOnly Property Fase As Integer
     Private Aperti As Integer
+    ''' <summary>The documents issued and those voided, as closure(4) number(4) ddMMyy.</summary>
+    Private ReadOnly Emessi As New List(Of String), Annullati As New List(Of String)
+    Private Totale, Pagato As Long
 
     Public Sub New(Optional Porta As Integer = 0, Optional Matricola As String = "KRT00012345")
         MyBase.New(Porta)
@@ -115,17 +121,38 @@ Public Class CustomKR
             Case "8008"
                 Return OccupazioneDGFE.ToString("0000")
             Case "7101"
-                Return If(Riferimento(Comando), "1", "0")
+                ' R (refund) or A (void), closure(4), number(4), ddMMyy, mode.
+                Dim Riferimento As String = Mid(Comando, 6, 14)
+                If Comando.Length <> 20 OrElse Not Emessi.Contains(Riferimento) OrElse Annullati.Contains(Riferimento) Then Return "0"
+                If Comando(4) = "A"c AndAlso Comando(19) = "1"c Then
+                    Annullati.Add(Riferimento)
+                    UltimoDocumento += 1
+                End If
+                Return "1"
+            Case "3101", "3001"
+                ' 3101: kind 1 a sale, 2 a surcharge, 3 a discount; 3001: 2 or 3 the same on the
+                ' subtotal (its F and G rows only mark the VAT). The amount is the last nine digits.
+                Dim Tipo As String = Mid(Comando, 5, 1)
+                If Id = "3101" OrElse Tipo = "2" OrElse Tipo = "3" Then Totale += If(Tipo = "3", -1, 1) * CLng(Val(Right(Comando, 9)))
+            Case "3004", "3005", "3006", "3007"
+                ' A payment without an amount, or of 0, pays the rest. 3004-3006 answer the remainder:
+                ' "-" and what is still due, or "+" and the change.
+                Dim Importo As Long = If(Comando.Length > 7, CLng(Val(Right(Comando, 9))), 0)
+                Pagato += If(Importo > 0, Importo, Math.Max(Totale - Pagato, 0))
+                If Id <> "3007" Then Return If(Pagato > Totale, "+", "-") & Math.Abs(Totale - Pagato).ToString("000000000")
             Case "2002"
                 UltimaChiusura += 1
                 UltimoDocumento = 0
             Case "3011"
                 If Fase = 1 Then
                     UltimoDocumento += 1
+                    Emessi.Add((UltimaChiusura + 1).ToString("0000") & UltimoDocumento.ToString("0000") & DataOra.ToString("ddMMyy"))
                     _Fase = 5
                 End If
             Case "3013"
                 _Fase = 0
+                Totale = 0
+                Pagato = 0
         End Select
         Return ""
     End Function
@@ -139,17 +166,5 @@ Public Class CustomKR
             End If
         Next
         Return True
-    End Function
-
-    ''' <summary>
-    ''' 7101, R (refund) or A (void), closure(4), document(4), ddMMyy, mode: the reference holds
-    ''' when that document was issued, in an earlier closure or in the current one up to the last
-    ''' document, on a date not after today.
-    ''' </summary>
-    Private Function Riferimento(Comando As String) As Boolean
-        Dim Data As Date
-        If Comando.Length <> 20 OrElse Not Date.TryParseExact(Comando.Substring(13, 6), "ddMMyy", Nothing, Globalization.DateTimeStyles.None, Data) Then Return False
-        Dim Chiusura As Integer = Val(Comando.Substring(5, 4)), Documento As Integer = Val(Comando.Substring(9, 4))
-        Return Documento >= 1 AndAlso Chiusura >= 1 AndAlso Data <= DataOra.Date AndAlso (Chiusura <= UltimaChiusura OrElse (Chiusura = UltimaChiusura + 1 AndAlso Documento <= UltimoDocumento))
     End Function
 End Class

@@ -1,14 +1,17 @@
-' Stand-in for an RCH Print! F fiscal printer on the network (ECRType.RCHPrintF, RCHMod in ECRDriver),
-' written from what RCHMod sends and parses. It replaces the printer on 127.0.0.1: it reads the
-' frames STX "01" LLL "N" payload seq CC ETX, answers NAK to a frame whose length or XOR checksum
-' is wrong, and otherwise ACK plus a reply frame: empty, an inquiry answer, or "E " and a state code
-' when it refuses the command. It keeps the serial number, the last closure, the document counter
-' of the day, the mode (C1 R, C2 X, C3 Z), the open document and the documents it issued, so the
-' answers come from what it was sent; and the journal of the payloads it received.
 Imports System.Globalization
 Imports System.Net.Sockets
 Imports System.Text.RegularExpressions
 
+''' <summary>
+''' Stand-in for an RCH Print! F fiscal printer on the network (ECRType.RCHPrintF, RCHMod in ECRDriver),
+''' written from what RCHMod sends and parses. It replaces the printer on 127.0.0.1: it reads the
+''' frames STX "01" LLL "N" payload seq CC ETX, answers NAK to a frame whose length or XOR checksum
+''' is wrong, and otherwise ACK plus a reply frame: empty, an inquiry answer, or "E " and a state code
+''' when it refuses the command. It keeps the serial number, the last closure, the document counter
+''' of the day, the mode (C1 R, C2 X, C3 Z), the open document and the documents it issued, so the
+''' answers come from what it was sent; its own clock (DataOra) answers the date query and dates the
+''' documents; and the journal of the payloads it received.
+''' </summary>
 Public Class RCH
     Inherits DispositivoTcp
 
@@ -92,7 +95,7 @@ Public Class RCH
             Case "<</?7"
                 Return "7" & UltimaChiusura.ToString("0000")
             Case "<</?d"
-                Return "d" & Now.ToString("dd/MM/yyyy HH:mm:ss", CultureInfo.InvariantCulture)
+                Return "d" & DataOra.ToString("dd/MM/yyyy HH:mm:ss", CultureInfo.InvariantCulture)
             Case "<</?i/*5"
                 Return "i0 " & FilePendenti.ToString("00")
             Case "=C1", "=C2", "=C3"
@@ -165,6 +168,6 @@ Public Class RCH
     Private Sub Chiudi()
         Documento = ""
         UltimoDocumento += 1
-        Emessi.Add(Now.ToString("ddMMyy") & "/" & (UltimaChiusura + 1) & "/" & UltimoDocumento)
+        Emessi.Add(DataOra.ToString("ddMMyy") & "/" & (UltimaChiusura + 1) & "/" & UltimoDocumento)
     End Sub
 End Class

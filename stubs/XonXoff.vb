@@ -9,7 +9,9 @@ Imports System.Threading
 ''' the text commands the driver writes, keeps them in the journal, sends nothing to commands that
 ''' are not queries and answers the queries of its model in the layouts the driver parses. Its
 ''' state: serial number, last closure, document counter, the documents issued (for the refund and
-''' void references) and the receipt in progress.
+''' void references), the receipt in progress, DGFE use, pending files and paper end. A refund
+''' (104M, 51F) or void (105M, 52F) must name a document issued here and not voided; the DTR GO
+''' answers a refused 104M with NAK and carries out none of that refund's rows.
 ''' Command line: Stubs.exe XonXoff MODEL [port]
 ''' </summary>
 Public Class XonXoff
@@ -39,10 +41,16 @@ Public Class XonXoff
     Public Rifiuta As String
     ''' <summary>The DTR GO answers 2X late: the driver throws away what it reads in the first ~200 ms.</summary>
     Public Ritardo2X As Integer = 400
+    ''' <summary>DGFE use in percent, files not yet sent and paper end, as the status replies report them.</summary>
+    Public OccupazioneDGFE As Integer
+    Public FilesPendenti As Integer
+    Public FineCarta As Boolean
+    ''' <summary>The 3i's phase after its 3C mark in 88F and 89F: PF, IS, SA or AM.</summary>
+    Public Fase As String = "PF"
 
     Private ReadOnly Emessi As New List(Of String)      ' "CCCC-NNNN-ddMMyyyy" of each fiscal document
     Private ReadOnly Annullati As New List(Of String)
-    Private Aperto As Boolean, NonFiscale As Boolean
+    Private Aperto As Boolean, NonFiscale As Boolean, Respinto As Boolean
     Private Totale As Long, Pagato As Long
     Private Precedente As String = ""
 
@@ -103,6 +111,11 @@ Public Class XonXoff
         Dim Codice As String = If(m.Groups(2).Success, m.Groups(2).Value, m.Groups(6).Value)
         Dim Prima As String = Precedente
         Precedente = Codice
+        If Respinto AndAlso Codice <> "X" AndAlso Codice <> "?" Then
+            ' The rows of a refused refund are not carried out; its payment or k ends it.
+            Respinto = Codice <> "T" AndAlso Codice <> "k"
+            Return NAK
+        End If
         Dim Tre As Boolean = Modello = Modelli.TreiFast_Easy, DTR As Boolean = Modello = Modelli.DTR_GO
         Select Case Codice
             Case "R"
@@ -113,7 +126,14 @@ Public Class XonXoff
                 Select Case If(H <> "", H, Numero)
                     Case "3", "4" : Totale -= CLng(Val(Numero))
                     Case "7", "8" : Totale += CLng(Val(Numero))
-                    Case "104" : Aperto = True
+                    Case "104"
+                        ' "CCCC-NNNN-ddMMyyyy-serial": a document issued here, on this register.
+                        Dim Doc As String = Trovato(Left(Testo, 18))
+                        If Doc = "" OrElse Testo <> Doc & "-" & Matricola Then
+                            Respinto = True
+                            Return NAK
+                        End If
+                        Aperto = True
                     Case "105" : Annulla(Testo)
                 End Select
             Case "T"
@@ -134,9 +154,12 @@ Public Class XonXoff
             Case "?"
                 If DTR Then
                     Select Case Numero
-                        Case "" : Return "[ 0 0 0 0 0 ]"
-                        Case "1" : Return "[00]"
-                        Case "2" : Return "[000000000]"
+                        ' Document open, non-fiscal open, error, paper end, and the document's phase
+                        ' (1 open, 2 in payment: k no longer cancels it).
+                        Case "" : Return "[ " & String.Join(" ", Bit(Aperto), Bit(NonFiscale), Bit(ErroreDTR), Bit(FineCarta), If(Not Aperto, 0, If(Pagato > 0, 2, 1))) & " ]"
+                        Case "1" : Return "[" & Bit(OccupazioneDGFE >= 95) & Bit(OccupazioneDGFE >= 100) & "]"
+                        ' Flags 4 paper end and 5 error, then the pending files in one digit.
+                        Case "2" : Return "[000" & Bit(FineCarta) & Bit(ErroreDTR) & "000" & Math.Min(FilesPendenti, 9) & "]"
                     End Select
                 End If
             Case "F"
@@ -148,8 +171,8 @@ Public Class XonXoff
                             Documento = 0
                         End If
                         If Tre Then Return Numero & "F"
-                    Case "88" : If Tre Then Return Matricola & "#0#0#" & Format(Documento, "0000") & "#" & Format(Chiusura + 1, "0000") & "#0#3C#PF"
-                    Case "89" : If Tre Then Return String.Join(NUL, {"3C", "PF", "-", "0" & If(Aperto, "A", "C") & "0" & Format(Documento, "000000") & "000000" & "000", "-", "N"})
+                    Case "88" : If Tre Then Return String.Join("#", Matricola, Bit(Aperto), Bit(NonFiscale), Format(Documento, "0000"), Format(Chiusura + 1, "0000"), FilesPendenti, "3C", Fase)
+                    Case "89" : If Tre Then Return String.Join(NUL, {"3C", Fase, "-", "0" & If(Aperto, "A", "C") & "0" & Format(Documento, "000000") & "000000" & Format(OccupazioneDGFE, "000"), "-", If(FineCarta, "O", "N")})
                     Case "50" : If Tre Then Return If(Trovato(Testo) <> "", "0@@", "1@@")
                     Case "51"
                         If Tre AndAlso Trovato(Testo) <> "" Then
@@ -165,7 +188,7 @@ Public Class XonXoff
     ''' <summary>Closes the document in progress: the counter goes up and the reference is kept.</summary>
     Private Sub Emetti()
         Documento += 1
-        Emessi.Add(Format(Chiusura + 1, "0000") & "-" & Format(Documento, "0000") & "-" & Format(Today, "ddMMyyyy"))
+        Emessi.Add(Format(Chiusura + 1, "0000") & "-" & Format(Documento, "0000") & "-" & Format(DataOra, "ddMMyyyy"))
         Aperto = False : Totale = 0 : Pagato = 0
     End Sub
 
@@ -190,5 +213,9 @@ Public Class XonXoff
     Private Function Stato2X() As String
         Return "9H" & Left(Matricola & Space(11), 11) & "." & If(Aperto, "1", "0") & "." & If(NonFiscale, "1", "0") & "..." &
             StatoDTR & "." & If(ErroreDTR, "1", "0") & New String("."c, 13) & Format(Documento, "0000") & "." & Format(Chiusura, "0000")
+    End Function
+
+    Private Shared Function Bit(Vero As Boolean) As String
+        Return If(Vero, "1", "0")
     End Function
 End Class

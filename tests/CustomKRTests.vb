@@ -32,7 +32,7 @@ Public Class CustomKRTests
     End Sub
 
     <Fact>
-    Public Sub StampaScontrino_StampaRigheSconti_CfPagamentiAppendiceBarcodeELotteria()
+    Public Sub StampaScontrinoStampaRigheScontiCfPagamentiAppendiceBarcodeELotteria()
         Using Cassa As New CustomKR()
             Dim Conto() As ContoStru = {
                 Riga(1, "Caffe", 1.1), Riga(1, "Pane integrale", 5, 2, 2, 1), Riga(2, "senza glutine", 0),
@@ -55,7 +55,7 @@ Public Class CustomKRTests
     End Sub
 
     <Fact>
-    Public Sub StampaScontrinoStringa_StampaLeRigheDellaStringa()
+    Public Sub StampaScontrinoStringaStampaLeRigheDellaStringa()
         Using Cassa As New CustomKR()
             Dim Esito = Avvia(Cassa).StampaScontrinoStringa("1:Caffe:2:1.10:2.20:1:22;-2::1:2.20:2.20:1:0;")
 
@@ -65,32 +65,44 @@ Public Class CustomKRTests
         End Using
     End Sub
 
+    ''' <summary>The refund of the receipt just printed (124/46).</summary>
     <Fact>
-    Public Sub ResoScontrino_RichiamaIlDocumentoEStampaIlReso()
+    Public Sub ResoScontrinoRichiamaIlDocumentoEStampaIlReso()
         Using Cassa As New CustomKR()
             Dim Conto() As ContoStru = {Riga(1, "Caffe", 1.1), Riga(-2, "", 1.1)}
-            Dim Riferimento As String = "7101R01240045" & Format(Today, "ddMMyy")
-            Dim Esito = Avvia(Cassa).ResoScontrino(Conto, Matricola, Today, 124, 45)
+            Dim Riferimento As String = "7101R01240046" & Format(Today, "ddMMyy")
+            Dim Driver = Avvia(Cassa)
+            Assert.Equal(-1, Driver.StampaScontrino(Conto).Esito)
+            Dim Prima As Integer = Cassa.Comandi().Count
+            Dim Esito = Driver.ResoScontrino(Conto, Matricola, Today, 124, 46)
 
             Assert.Equal(-1, Esito.Esito)
-            Assert.Equal({Matricola, "124", "46"}, {Esito.Matricola, Esito.Chiusura, Esito.nDocumento})
-            Assert.Equal({"1511", Riferimento & "9", Riferimento & "0", Riferimento & "1", "310110118" & Campo("CAFFE", 18) & "000000110", "300410 ", "3011", "3013"}, Cassa.Comandi().Skip(6))
+            Assert.Equal({Matricola, "124", "47"}, {Esito.Matricola, Esito.Chiusura, Esito.nDocumento})
+            Assert.Equal({"1511", Riferimento & "9", Riferimento & "0", Riferimento & "1", "310110118" & Campo("CAFFE", 18) & "000000110", "300410 ", "3011", "3013"}, Cassa.Comandi().Skip(Prima + 6))
         End Using
     End Sub
 
+    ''' <summary>The void of the receipt just printed (124/46) is a document too; the same void again is refused.</summary>
     <Fact>
-    Public Sub AnnullaScontrino_AnnullaIlDocumentoIndicato()
+    Public Sub AnnullaScontrinoAnnullaIlDocumentoIndicato()
         Using Cassa As New CustomKR()
-            Dim Riferimento As String = "7101A01240045" & Format(Today, "ddMMyy")
-            Dim Esito = Avvia(Cassa).AnnullaScontrino(Matricola, Today, 124, 45)
+            Dim Riferimento As String = "7101A01240046" & Format(Today, "ddMMyy")
+            Dim Driver = Avvia(Cassa)
+            Assert.Equal(-1, Driver.StampaScontrino({Riga(1, "Caffe", 1.1), Riga(-2, "", 1.1)}).Esito)
+            Dim Prima As Integer = Cassa.Comandi().Count
+            Dim Esito = Driver.AnnullaScontrino(Matricola, Today, 124, 46)
 
             Assert.Equal(-1, Esito.Esito)
-            Assert.Equal({"1511", Riferimento & "9", Riferimento & "0", Riferimento & "1"}, Cassa.Comandi())
+            Assert.Equal({"1511", Riferimento & "9", Riferimento & "0", Riferimento & "1"}, Cassa.Comandi().Skip(Prima))
+            Assert.Equal(47, Cassa.UltimoDocumento)
+            Assert.Equal(0, Driver.AnnullaScontrino(Matricola, Today, 124, 46).Esito)
+            Assert.Equal({"1511", Riferimento & "9"}, Cassa.Comandi().Skip(Prima + 4))
+            Assert.Equal(47, Cassa.UltimoDocumento)
         End Using
     End Sub
 
     <Fact>
-    Public Sub StampaNONFiscale_StampaUnaRigaPerRigaDelTesto()
+    Public Sub StampaNONFiscaleStampaUnaRigaPerRigaDelTesto()
         Using Cassa As New CustomKR()
             Dim Esito = Avvia(Cassa).StampaNONFiscale("Riga uno" & vbCrLf & "Totale 10", "40", "")
 
@@ -102,7 +114,7 @@ Public Class CustomKRTests
     End Sub
 
     <Fact>
-    Public Sub StampaComandoLibero_InviaIlTestoTaleQuale()
+    Public Sub StampaComandoLiberoInviaIlTestoTaleQuale()
         Using Cassa As New CustomKR()
             Assert.Equal(-1, Avvia(Cassa).StampaComandoLibero("70081").Esito)
             Assert.Equal({"70081"}, Cassa.Comandi())
@@ -110,7 +122,7 @@ Public Class CustomKRTests
     End Sub
 
     <Fact>
-    Public Sub LetturaFiscale_StampaLaLetturaXSemplice_OPrecedutaDa2103()
+    Public Sub LetturaFiscaleStampaLaLetturaXSempliceOPrecedutaDa2103()
         Using Cassa As New CustomKR()
             Dim Driver = Avvia(Cassa)
             Assert.Equal(-1, Driver.LetturaFiscale(0).Esito)
@@ -121,7 +133,7 @@ Public Class CustomKRTests
     End Sub
 
     <Fact>
-    Public Sub ChiusuraFiscale_AvanzaLaChiusuraEAzzeraIDocumenti()
+    Public Sub ChiusuraFiscaleAvanzaLaChiusuraEAzzeraIDocumenti()
         Using Cassa As New CustomKR()
             Dim Driver = Avvia(Cassa)
             Assert.Equal(-1, Driver.ChiusuraFiscale(0).Esito)
@@ -133,7 +145,7 @@ Public Class CustomKRTests
     End Sub
 
     <Fact>
-    Public Sub StampaMemoriaFiscale_InviaIlPeriodo()
+    Public Sub StampaMemoriaFiscaleInviaIlPeriodo()
         Using Cassa As New CustomKR()
             Assert.Equal(-1, Avvia(Cassa).StampaMemoriaFiscale(#3/1/2026#, #3/31/2026#).Esito)
             Assert.Equal({"1009", "1012", "5002010326310326"}, Cassa.Comandi())
@@ -141,7 +153,7 @@ Public Class CustomKRTests
     End Sub
 
     <Fact>
-    Public Sub StampaGiornaleDiFondo_InviaIlPeriodo()
+    Public Sub StampaGiornaleDiFondoInviaIlPeriodo()
         Using Cassa As New CustomKR()
             Assert.Equal(-1, Avvia(Cassa).StampaGiornaleDiFondo(#3/1/2026#, #3/31/2026#).Esito)
             Assert.Equal({"1009", "1012", "80010103263103260"}, Cassa.Comandi())
@@ -149,7 +161,7 @@ Public Class CustomKRTests
     End Sub
 
     <Fact>
-    Public Sub LeggiDataOraCassa_RendeLOrologioDellaCassa()
+    Public Sub LeggiDataOraCassaRendeLOrologioDellaCassa()
         Using Cassa As New CustomKR()
             Cassa.DataOra = #3/5/2026 14:30:00#
             Dim Esito = Avvia(Cassa).LeggiDataOraCassa()
@@ -161,7 +173,7 @@ Public Class CustomKRTests
     End Sub
 
     <Fact>
-    Public Sub ScriviDisplay_InviaLeDueRighe()
+    Public Sub ScriviDisplayInviaLeDueRighe()
         Using Cassa As New CustomKR()
             Assert.Equal(-1, Avvia(Cassa).ScriviDisplay("Benvenuti", "Totale 12,50").Esito)
             Attendi(Function() Cassa.Comandi().Count > 0)
@@ -170,7 +182,7 @@ Public Class CustomKRTests
     End Sub
 
     <Fact>
-    Public Sub ApriCassetto_InviaIlComandoDelCassetto()
+    Public Sub ApriCassettoInviaIlComandoDelCassetto()
         Using Cassa As New CustomKR()
             Assert.Equal(-1, Avvia(Cassa).ApriCassetto().Esito)
             Assert.Equal({"70081"}, Cassa.Comandi())
@@ -178,7 +190,7 @@ Public Class CustomKRTests
     End Sub
 
     <Fact>
-    Public Sub GetStatoCassa_RendeMatricolaStatoDgfeFileEContatori()
+    Public Sub GetStatoCassaRendeMatricolaStatoDgfeFileEContatori()
         Using Cassa As New CustomKR()
             Cassa.OccupazioneDGFE = 455
             Cassa.FilePendenti = True
@@ -195,7 +207,7 @@ End Class
 ''' <summary>The rules and error paths the Custom KR jobs rest on.</summary>
 Public Class CustomKRRegoleTests
     <Fact>
-    Public Sub UnComandoRifiutato_FermaIlLavoroConIlSuoEsito()
+    Public Sub UnComandoRifiutatoFermaIlLavoroConIlSuoEsito()
         Dim Conto() As ContoStru = {CustomKRTests.Riga(1, "Caffe", 1.1), CustomKRTests.Riga(-2, "", 1.1)}
         ' An ERR other than 16 on a row: UnknownError (3), nothing after the row.
         Using Cassa As New CustomKR()
@@ -221,7 +233,7 @@ Public Class CustomKRRegoleTests
     End Sub
 
     <Fact>
-    Public Sub LoStatoDellaCassa_BloccaLoScontrino_OLoChiudePrimaDiStampare()
+    Public Sub LoStatoDellaCassaBloccaLoScontrinoOLoChiudePrimaDiStampare()
         Dim Conto() As ContoStru = {CustomKRTests.Riga(1, "Caffe", 1.1), CustomKRTests.Riga(-2, "", 1.1)}
         Using Cassa As New CustomKR()
             Dim Driver = CustomKRTests.Avvia(Cassa)
@@ -246,7 +258,7 @@ Public Class CustomKRRegoleTests
     End Sub
 
     <Fact>
-    Public Sub LeRighe_SeguonoIlLoroTipo()
+    Public Sub LeRigheSeguonoIlLoroTipo()
         ' Width option 24, no drawer. A menu (3) turns the discounts into 3001 rows without
         ' department; 7 and 9 send nothing; a CF/PIVA that is not 11 or 16 long is dropped.
         Using Cassa As New CustomKR()
@@ -264,7 +276,7 @@ Public Class CustomKRRegoleTests
     End Sub
 
     <Fact>
-    Public Sub IPagamenti_SeguonoIlRepartoCassa()
+    Public Sub IPagamentiSeguonoIlRepartoCassa()
         Using Cassa As New CustomKR()
             Dim Conto() As ContoStru = {CustomKRTests.Riga(1, "Cena", 40),
                 CustomKRTests.Riga(-2, "Contanti", 1, 1), CustomKRTests.Riga(-2, "Credito", 2, 2), CustomKRTests.Riga(-2, "Carta", 3, 3),
@@ -278,7 +290,7 @@ Public Class CustomKRRegoleTests
     End Sub
 
     <Fact>
-    Public Sub IRiferimenti_DiResoEAnnullo_VengonoVerificati()
+    Public Sub IRiferimentiDiResoEAnnulloVengonoVerificati()
         Using Cassa As New CustomKR()
             Dim Driver = CustomKRTests.Avvia(Cassa)
             ' Another register's serial: nothing is voided or refunded, NONEseguito.
@@ -287,15 +299,15 @@ Public Class CustomKRRegoleTests
             Assert.Equal(0, Reso.Esito)
             Assert.Equal("", Reso.nDocumento)
             Assert.Equal({"1511", "1009", "1012", "1511", "1104", "1004", "70081", "1511"}, Cassa.Comandi())
-            ' A document not issued yet (46 of closure 124): the register refuses the reference.
-            Assert.Equal(0, Driver.AnnullaScontrino(CustomKRTests.Matricola, Today, 124, 46).Esito)
-            Assert.Equal({"1511", "7101A01240046" & Format(Today, "ddMMyy") & "9"}, Cassa.Comandi().Skip(8))
+            ' A document this register never issued (45 of closure 124, within its counter): refused.
+            Assert.Equal(0, Driver.AnnullaScontrino(CustomKRTests.Matricola, Today, 124, 45).Esito)
+            Assert.Equal({"1511", "7101A01240045" & Format(Today, "ddMMyy") & "9"}, Cassa.Comandi().Skip(8))
             Assert.Equal(45, Cassa.UltimoDocumento)
         End Using
     End Sub
 
     <Fact>
-    Public Sub IlTestoNonFiscale_VuotoChiudeIlCollegamento_EStrettoRiempieLaRiga()
+    Public Sub IlTestoNonFiscaleVuotoChiudeIlCollegamentoEStrettoRiempieLaRiga()
         Using Cassa As New CustomKR()
             Dim Driver = CustomKRTests.Avvia(Cassa)
             Assert.Equal(0, Driver.StampaNONFiscale(vbCrLf, "40", "").Esito)

@@ -77,12 +77,14 @@ Public Class RCHTests
         Assert.Equal(18, Cassa.UltimoDocumento)
     End Sub
 
+    ''' <summary>The receipt is dated by the register's clock, here 5 March 2026, and the void names that day.</summary>
     <Fact>
     Public Sub RCHAnnullaScontrino()
+        Cassa.DataOra = #3/5/2026 10:00:00#
         Dim Vendita = Caffe()
         Dim N = Cassa.Comandi().Count
-        Assert.Equal(-1, Driver.AnnullaScontrino(Vendita.Matricola, Today, CInt(Vendita.Chiusura), CInt(Vendita.nDocumento)).Esito)
-        Assert.Equal({"<</?m", "=k/&" & Oggi & "/[42/]17", "=C1"}, Dopo(N))
+        Assert.Equal(-1, Driver.AnnullaScontrino(Vendita.Matricola, #3/5/2026#, CInt(Vendita.Chiusura), CInt(Vendita.nDocumento)).Esito)
+        Assert.Equal({"<</?m", "=k/&050326/[42/]17", "=C1"}, Dopo(N))
         Assert.Equal(18, Cassa.UltimoDocumento)
     End Sub
 
@@ -124,9 +126,10 @@ Public Class RCHTests
         Dim Cultura = Thread.CurrentThread.CurrentCulture
         Thread.CurrentThread.CurrentCulture = New CultureInfo("it-IT")
         Try
+            Cassa.DataOra = #3/5/2026 14:30:00#
             Dim Esito = Driver.LeggiDataOraCassa()
             Assert.Equal(-1, Esito.Esito)
-            Assert.InRange(DateTime.ParseExact(Esito.Dati, "dd/MM/yyyy HH:mm:ss", CultureInfo.InvariantCulture), Now.AddMinutes(-1), Now)
+            Assert.InRange(DateTime.ParseExact(Esito.Dati, "dd/MM/yyyy HH:mm:ss", CultureInfo.InvariantCulture), #3/5/2026 14:30:00#, #3/5/2026 14:31:00#)
             Assert.Equal({"<</?d"}, Dopo(0))
         Finally
             Thread.CurrentThread.CurrentCulture = Cultura

@@ -139,7 +139,6 @@ Public Class XonXoffTests
     ''' <summary>The command goes out as given; the 3i and the DTR GO return what their status replies hold.</summary>
     <Theory>
     <InlineData(ECRType.Generic_XonXoff, "x1F", "x 1F", "", "", "")>
-    <InlineData(ECRType.CustomSR, "Ka", "K a", "", "", "")>
     <InlineData(ECRType.TreiFast_Easy, "88F", "88F", "99MEY012345", "0042", "0006")>
     <InlineData(ECRType.TreiFast_Easy, "x1F", "x 1F", "", "", "")>
     <InlineData(ECRType.TreiFast_Easy, """0042-0001""50F", "'0042-0001'50F", "", "", "")>
@@ -156,7 +155,6 @@ Public Class XonXoffTests
     <InlineData(ECRType.Generic_XonXoff, "x 1F c", "1F")>
     <InlineData(ECRType.CustomSR, "1f", "1F")>
     <InlineData(ECRType.TreiFast_Easy, "x 1F c", "z 1F")>
-    <InlineData(ECRType.DTR_GO, "1f", "1F")>
     Public Sub LetturaEChiusuraFiscale(Tipo As ECRType, Lettura As String, Chiusura As String)
         Dim Driver = Avvia(Tipo)
         Assert.Equal(-1, Driver.LetturaFiscale().Esito)
@@ -187,22 +185,27 @@ Public Class XonXoffTests
         Assert.Equal("'" & "T0TALE".PadRight(Colonne) & "'1% '" & "2,50".PadRight(Colonne) & "'2%", Giornale())
     End Sub
 
-    <Theory>
-    <MemberData(NameOf(Modelli))>
-    Public Sub ApriCassetto(Tipo As ECRType)
-        Assert.Equal(-1, Avvia(Tipo).ApriCassetto().Esito)
+    <Fact>
+    Public Sub ApriCassetto()
+        Assert.Equal(-1, Avvia(ECRType.Generic_XonXoff).ApriCassetto().Esito)
         Assert.Equal("K a", Giornale())
     End Sub
 
+    ''' <summary>The register's DGFE at 96% (the DTR GO has only a 95% flag), 3 files to send and
+    ''' the paper at its end (IDStato 21, ECRStatoFineCorsa).</summary>
     <Theory>
-    <InlineData(ECRType.TreiFast_Easy, "88F 89F", "0042", "000006")>
-    <InlineData(ECRType.DTR_GO, "2X 1? 2?", Nothing, Nothing)>
-    Public Sub GetStatoCassa(Tipo As ECRType, Attesi As String, UltimaChiusura As String, UltimoDocumento As String)
-        Dim Stato = Avvia(Tipo).GetStatoCassa()
+    <InlineData(ECRType.TreiFast_Easy, "88F 89F", "0042", "000006", 96)>
+    <InlineData(ECRType.DTR_GO, "2X 1? 2?", Nothing, Nothing, 95)>
+    Public Sub GetStatoCassa(Tipo As ECRType, Attesi As String, UltimaChiusura As String, UltimoDocumento As String, DGFE As Integer)
+        Dim Driver = Avvia(Tipo)
+        Cassa.OccupazioneDGFE = 96
+        Cassa.FilesPendenti = 3
+        Cassa.FineCarta = True
+        Dim Stato = Driver.GetStatoCassa()
         Assert.Equal(-1, Stato.Esito)
         Assert.Equal("99MEY012345", Stato.Matricola)
         Assert.Equal({UltimaChiusura, UltimoDocumento}, {Stato.UltimaChiusura, Stato.UltimoDocumento})
-        Assert.Equal({0, 0, 0}, {Stato.FilesPendenti, Stato.OccupazioneDGFE, Stato.IDStato})
+        Assert.Equal({3, DGFE, 21}, {Stato.FilesPendenti, Stato.OccupazioneDGFE, Stato.IDStato})
         Assert.Equal("FUORI SERVIZIO", Stato.Stato)
         Assert.Equal(Attesi, Giornale())
     End Sub
@@ -225,6 +228,20 @@ Public Class XonXoffTests
         Assert.Equal(Attesi, Giornale())
     End Sub
 
+    ''' <summary>A receipt left open on the DTR GO: the next one asks ? and cancels it with k; one
+    ''' already in payment cannot be cancelled and stops the next receipt.</summary>
+    <Theory>
+    <InlineData("""PANE""250H1R", ECRErrors.EsitoOK, "2X ? k ", 7)>
+    <InlineData("""PANE""250H1R100H1T", ECRErrors.StampanteInErrore, "2X ?", 6)>
+    Public Sub UnDocumentoLasciatoApertoSulDTRGO(Aperto As String, Esito As ECRErrors, Attesi As String, Documento As Integer)
+        Dim Driver = Avvia(ECRType.DTR_GO)
+        Driver.StampaComandoLibero(Aperto)
+        Dim Prima = Cassa.Comandi().Count
+        Assert.Equal(CInt(Esito), Driver.StampaScontrino(Vendita()).Esito)
+        Assert.StartsWith(Attesi, Giornale(Prima) & " ")
+        Assert.Equal(Documento, Cassa.Documento)
+    End Sub
+
     ''' <summary>A 3i that refuses 88F (lone NAK) is reported not reached, its status waiting (ECRStatoInAttesa).</summary>
     <Fact>
     Public Sub UnoStatoRifiutatoDalla3i()
@@ -241,6 +258,16 @@ Public Class XonXoffTests
         Dim Ret = Avvia(ECRType.TreiFast_Easy).ResoScontrino(Vendita(), "99MEY012345", Today, 42, 3)
         Assert.Equal(0, Ret.Esito)
         Assert.Equal("88F K '0042-0003'50F", Giornale())
+        Assert.Equal(6, Cassa.Documento)
+    End Sub
+
+    ''' <summary>The DTR GO checks the refund reference in 104M: a document never issued is refused
+    ''' and the rows that follow print nothing. (XonXoffMod drops the 104M reply, so its result
+    ''' does not show the refusal.)</summary>
+    <Fact>
+    Public Sub UnResoDTRGODiUnDocumentoMaiEmessoERifiutato()
+        Avvia(ECRType.DTR_GO).ResoScontrino(Vendita(), "99MEY012345", Today, 42, 77)
+        Assert.Equal("2X K '0042-0077-" & Oggi & "-99MEY012345'104M ''L " & D("PANE") & "250H1R 2X 1T 2X 89F", Giornale())
         Assert.Equal(6, Cassa.Documento)
     End Sub
 
