@@ -49,7 +49,6 @@ Public Class CustomKR
     Public ReadOnly Rifiuti As New Dictionary(Of String, String)
     ''' <summary>The receipt under way, as 1012 reports it: 0 none, 1 open, 5 closed and not yet ended.</summary>
     Public ReadOnly Property Fase As Integer
-    Private Aperti As Integer
     ''' <summary>The documents issued and those voided, as closure(4) number(4) ddMMyy.</summary>
     Private ReadOnly Emessi As New List(Of String), Annullati As New List(Of String)
     Private Totale, Pagato As Long
@@ -63,20 +62,8 @@ Public Class CustomKR
         Return New CustomKR(If(args.Length > 0, CInt(args(0)), 0), If(args.Length > 1, args(1), "KRT00012345"))
     End Function
 
-    ''' <summary>The links the driver holds open.</summary>
-    Public ReadOnly Property Collegamenti As Integer
-        Get
-            Return Aperti
-        End Get
-    End Property
-
     Protected Overrides Sub Servi(Flusso As NetworkStream)
-        Threading.Interlocked.Increment(Aperti)
-        Try
-            ServiFrame(Flusso, Latino, AddressOf Rispondi)
-        Finally
-            Threading.Interlocked.Decrement(Aperti)
-        End Try
+        ServiFrame(Flusso, Latino, AddressOf Rispondi)
     End Sub
 
     ''' <summary>Testo is what lies between STX and ETX: counter, "0", command, checksum.</summary>

@@ -14,6 +14,7 @@ Public MustInherit Class DispositivoTcp
     Private ReadOnly Ascolto As TcpListener
     Private ReadOnly Connessioni As New List(Of TcpClient)
     Private Chiuso As Boolean
+    Private Aperti As Integer
 
     Protected Sub New(Porta As Integer)
         Ascolto = New TcpListener(IPAddress.Loopback, Porta)
@@ -25,6 +26,13 @@ Public MustInherit Class DispositivoTcp
     Public ReadOnly Property Porta As Integer
         Get
             Return CType(Ascolto.LocalEndpoint, IPEndPoint).Port
+        End Get
+    End Property
+
+    ''' <summary>The links the driver holds open.</summary>
+    Public ReadOnly Property Collegamenti As Integer
+        Get
+            Return Aperti
         End Get
     End Property
 
@@ -70,11 +78,13 @@ Public MustInherit Class DispositivoTcp
                 Connessioni.Add(Client)
             End SyncLock
             Dim Lavoro As New Thread(Sub()
+                                         Interlocked.Increment(Aperti)
                                          Try
                                              Servi(Client.GetStream())
                                          Catch ex As Exception
                                          Finally
                                              Client.Close()
+                                             Interlocked.Decrement(Aperti)
                                          End Try
                                      End Sub) With {.IsBackground = True}
             Lavoro.Start()

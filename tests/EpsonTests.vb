@@ -102,6 +102,14 @@ Public Class EpsonTests
     End Sub
 
     <Fact>
+    Public Sub StampaNONFiscaleVuotaChiudeIlCollegamento()
+        Assert.Equal(0, Driver.StampaNONFiscale(vbCrLf & " ", "40", "").Esito)
+        Assert.Equal({"108801", "107401", "102801"}, Cassa.Comandi())
+        CustomKRTests.Attendi(Function() Cassa.Collegamenti = 0)
+        Assert.Equal(0, Cassa.Collegamenti)
+    End Sub
+
+    <Fact>
     Public Sub StampaComandoLiberoRestituisceLaRisposta()
         Dim Esito = Driver.StampaComandoLibero("107001")
         Eseguito(Esito, "107001")

@@ -96,6 +96,14 @@ Public Class RCHTests
     End Sub
 
     <Fact>
+    Public Sub RCHStampaNONFiscaleVuotaChiudeIlCollegamento()
+        Assert.Equal(0, Driver.StampaNONFiscale(vbCrLf & " ", "40", "").Esito)
+        Assert.Equal({"=K", "<</?s"}, Dopo(0))
+        CustomKRTests.Attendi(Function() Cassa.Collegamenti = 0)
+        Assert.Equal(0, Cassa.Collegamenti)
+    End Sub
+
+    <Fact>
     Public Sub RCHStampaComandoLibero()
         Assert.Equal(-1, Driver.StampaComandoLibero("=""/(TESTO LIBERO)").Esito)
         Assert.Equal({"=""/(TESTO LIBERO)"}, Dopo(0))
