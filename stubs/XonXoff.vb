@@ -211,8 +211,8 @@ Public Class XonXoff
 
     ''' <summary>The DTR GO status block, offsets from the 9 of 9H.</summary>
     Private Function Stato2X() As String
-        Return "9H" & Left(Matricola & Space(11), 11) & "." & If(Aperto, "1", "0") & "." & If(NonFiscale, "1", "0") & "..." &
-            StatoDTR & "." & If(ErroreDTR, "1", "0") & New String("."c, 13) & Format(Documento, "0000") & "." & Format(Chiusura, "0000")
+        Return "9H" & Left(Matricola & Space(11), 11) & "." & Bit(Aperto) & "." & Bit(NonFiscale) & "..." &
+            StatoDTR & "." & Bit(ErroreDTR) & New String("."c, 13) & Format(Documento, "0000") & "." & Format(Chiusura, "0000")
     End Function
 
     Private Shared Function Bit(Vero As Boolean) As String

@@ -23,14 +23,6 @@ Public Class CustomKRTests
         Return Left(Testo & Space(n), n)
     End Function
 
-    ''' <summary>Waits for what the stand-in sees after the driver has already returned.</summary>
-    Friend Shared Sub Attendi(Condizione As Func(Of Boolean))
-        Dim Fine As Date = Now.AddSeconds(3)
-        Do Until Condizione() OrElse Now > Fine
-            Threading.Thread.Sleep(20)
-        Loop
-    End Sub
-
     <Fact>
     Public Sub StampaScontrinoStampaRigheScontiCfPagamentiAppendiceBarcodeELotteria()
         Using Cassa As New CustomKR()
@@ -311,7 +303,7 @@ Public Class CustomKRRegoleTests
         Using Cassa As New CustomKR()
             Dim Driver = CustomKRTests.Avvia(Cassa)
             Assert.Equal(0, Driver.StampaNONFiscale(vbCrLf, "40", "").Esito)
-            CustomKRTests.Attendi(Function() Cassa.Collegamenti = 0)
+            Attendi(Function() Cassa.Collegamenti = 0)
             Assert.Equal(0, Cassa.Collegamenti)
             Assert.Equal(-1, Driver.StampaNONFiscale("Conto tavolo numero dodici", "24", "").Esito)
             Assert.Equal({"1009", "1012", "1009", "1012", "40011", "4003132" & CustomKRTests.Campo("CONTO TAVOLO NUMERO DODI", 32), "4004"}, Cassa.Comandi())

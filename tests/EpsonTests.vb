@@ -105,7 +105,7 @@ Public Class EpsonTests
     Public Sub StampaNONFiscaleVuotaChiudeIlCollegamento()
         Assert.Equal(0, Driver.StampaNONFiscale(vbCrLf & " ", "40", "").Esito)
         Assert.Equal({"108801", "107401", "102801"}, Cassa.Comandi())
-        CustomKRTests.Attendi(Function() Cassa.Collegamenti = 0)
+        Attendi(Function() Cassa.Collegamenti = 0)
         Assert.Equal(0, Cassa.Collegamenti)
     End Sub
 

@@ -99,7 +99,7 @@ Public Class RCHTests
     Public Sub RCHStampaNONFiscaleVuotaChiudeIlCollegamento()
         Assert.Equal(0, Driver.StampaNONFiscale(vbCrLf & " ", "40", "").Esito)
         Assert.Equal({"=K", "<</?s"}, Dopo(0))
-        CustomKRTests.Attendi(Function() Cassa.Collegamenti = 0)
+        Attendi(Function() Cassa.Collegamenti = 0)
         Assert.Equal(0, Cassa.Collegamenti)
     End Sub
 
