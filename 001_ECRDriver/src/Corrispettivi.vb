@@ -214,7 +214,7 @@ Public Class Corrispettivi
                                 Dim procInfo As New System.Diagnostics.ProcessStartInfo()
                                 With procInfo
                                     .FileName = "iexplore.exe"
-                                    .Arguments = Percorso & "HTML\" & Replace(NomeFile, ".xml", ".html")
+                                    .Arguments = Chr(34) & Percorso & "HTML\" & Replace(NomeFile, ".xml", ".html") & Chr(34)
                                     ' The runas verb asks for elevation and needs
                                     ' UseShellExecute. A refusal or launch error is swallowed.
                                     .Verb = "runas"

@@ -88,10 +88,10 @@ Public Class ECRDriver
     ''' </summary>
     Public Sub Inizializza(Registratore As ECRStructure)
         Call Inizializza_In(Registratore)
-        If Registratore.TicketsPath <> "" Then
-            TmpDir = Registratore.TicketsPath + "\Temp"
-        ElseIf Registratore.DriverPath <> "" Then
-            TmpDir = Registratore.DriverPath & "\Temp"
+        If _Registratore.TicketsPath <> "" Then
+            TmpDir = _Registratore.TicketsPath + "\Temp"
+        ElseIf _Registratore.DriverPath <> "" Then
+            TmpDir = _Registratore.DriverPath & "\Temp"
         Else
             Dim winpath As String = System.Environment.SystemDirectory
             TmpDir = winpath & "\TmpECRD"

@@ -64,6 +64,7 @@ Friend Module FunzioniMod
         Dim wrp As HttpWebResponse
         Try
             wrp = wrq.GetResponse()
+            wrp.Close()
         Catch
         End Try
         Return Nothing
