@@ -177,6 +177,28 @@ Public Class XonXoffTests
         Assert.Equal(Attesi, Giornale())
     End Sub
 
+    ''' <summary>A serial port that does not exist: the jobs that open it themselves report it (PortaNONValida) instead of success.</summary>
+    <Theory>
+    <InlineData(ECRType.CustomSR)>
+    <InlineData(ECRType.TreiFast_Easy)>
+    <InlineData(ECRType.DTR_GO)>
+    Public Sub UnaPortaSerialeCheNonCe(Tipo As ECRType)
+        Dim Driver = AvviaDriver(New ECRStructure With {.Tipo = Tipo, .RT = 1, .Connessione = ConnectionType.Seriale, .PortaSeriale = Path.Combine(CartellaTemp(), "ttyS9"),
+                                                        .BaudaRate = 9600, .DataBits = 8, .StopBits = IO.Ports.StopBits.One, .TicketsPath = CartellaTemp(), .Options = ""})
+        Dim Esiti = {Driver.StampaMemoriaFiscale(Today, Today).Esito, Driver.StampaGiornaleDiFondo(Today, Today).Esito, Driver.LetturaFiscale().Esito, Driver.ChiusuraFiscale().Esito, Driver.ApriCassetto().Esito}
+        Assert.All(Esiti, Sub(Esito) Assert.Equal(CInt(ECRErrors.PortaNONValida), Esito))
+    End Sub
+
+    ''' <summary>The DTR GO reprint (8w), which no ECRDriver job reaches, reports success.</summary>
+    <Fact>
+    Public Sub LaRistampaDTRGORiesce()
+        Avvia(ECRType.DTR_GO)
+        Dim Registratore As New ECRStructure With {.Tipo = ECRType.DTR_GO, .Connessione = ConnectionType.Ethernet, .IPAddress = "127.0.0.1", .SocketPort = Cassa.Porta}
+        Dim Ristampa = GetType(ECRDriver.ECRDriver).Assembly.GetType("ECRDriver.XonXoffMod").GetMethod("RistampaUltimoScontrinoSarema")
+        Assert.Equal(-1, CType(Ristampa.Invoke(Nothing, New Object() {Registratore, 3S, 0S, 0S}), ErroriECRStru).Esito)
+        Assert.Equal("8w", Giornale())
+    End Sub
+
     <Theory>
     <InlineData(ECRType.CustomSR, 20)>
     <InlineData(ECRType.TreiFast_Easy, 16)>

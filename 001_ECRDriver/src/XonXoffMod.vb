@@ -152,8 +152,7 @@ Module XonXoffMod
                   End If
                End If
             Else
-               ' An empty IPAddress skips connecting and continues to the command section with On
-               ' Error Resume Next still active.
+               ' An empty IPAddress skips connecting and ends the call with ECRNONinRete.
                GoTo Saremas1
             End If
          End While
@@ -162,6 +161,8 @@ Module XonXoffMod
          GoTo Tombe
 Saremas1:
          Application.DoEvents()
+         Ret.Esito = ECRErrors.ECRNONinRete
+         GoTo Tombe
 Saremas:
       End If
 
@@ -287,7 +288,7 @@ Saremas:
                End While
 
                ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " <- Risposta Comando:" & RispostaScontrino)
-               If InStr(RispostaScontrino, "3C") > 0 AndAlso InStr(RispostaScontrino, "PF") > 0 OrElse InStr(RispostaScontrino, "SA") > 0 OrElse InStr(RispostaScontrino, "AM") > 0 Then
+               If InStr(RispostaScontrino, "3C") > 0 AndAlso (InStr(RispostaScontrino, "PF") > 0 OrElse InStr(RispostaScontrino, "SA") > 0 OrElse InStr(RispostaScontrino, "AM") > 0) Then
                   Dim RisposteRitornoS As String()
                   RisposteRitornoS = RispostaScontrino.Replace(Chr(6), "").Split("")
                   Ret.nDocumento = Mid(RisposteRitornoS(3), 4, 6)
@@ -518,6 +519,8 @@ Tombe:
 
 Saremas1:
          Application.DoEvents()
+         Ret.Esito = ECRErrors.ECRNONinRete
+         GoTo Tombe
 Saremas:
       End If
       ' Options is a semicolon list: fast print, drawer, buffered print (0-2), description length,
@@ -563,10 +566,9 @@ Saremas:
                   Case "0"
                      LunghezzaDescrizione = 0
                   Case Else
-                     ' Integer.Parse throws on non-numeric text. After a successful connect, error
-                     ' trapping is off, so the exception reaches the caller with the port still
-                     ' open.
-                     LunghezzaDescrizione = Integer.Parse(CmdUP(3))
+                     ' Val reads non-numeric text as 0. Error trapping is off after the connect,
+                     ' and an exception here would leave the port open.
+                     LunghezzaDescrizione = CInt(Val(CmdUP(3)))
                End Select
             End If
          End If
@@ -576,7 +578,7 @@ Saremas:
                   Case "0"
                      AttesaScontrino = 0
                   Case Else
-                     AttesaScontrino = Integer.Parse(CmdUP(4))
+                     AttesaScontrino = CInt(Val(CmdUP(4)))
                End Select
             End If
          End If
@@ -589,10 +591,10 @@ Saremas:
                   Case Else
                      ' Timeouts below 2000 ms are raised to 2000. For example, 1500 becomes 2000,
                      ' and 3000 is kept.
-                     If Integer.Parse(CmdUP(5)) < 2000 Then
+                     If Val(CmdUP(5)) < 2000 Then
                         TimeoutScontrino = 2000
                      Else
-                        TimeoutScontrino = Integer.Parse(CmdUP(5))
+                        TimeoutScontrino = CInt(Val(CmdUP(5)))
                      End If
                End Select
             End If
@@ -1609,10 +1611,6 @@ Fine:
       On Error GoTo 0
 
 FineSeriale:
-      If NumeroErrore <> 0 Then
-         Ret.Esito = ECRErrors.PortaNONValida
-      End If
-
       StringaNF = ""
       Aspetta(SupSTR * 20)
 
@@ -1646,8 +1644,12 @@ FineSeriale:
                .DataBits = Registratore.DataBits
                .Handshake = Registratore.HadShaking
                .StopBits = Registratore.StopBits
-
+               Err.Clear()
                .Open()
+               If Err.Number <> 0 Then
+                  Ret.Esito = EsitoApertura(Err.Number)
+                  GoTo Fine
+               End If
             End With
          End If
       Else
@@ -1737,8 +1739,12 @@ Fine:
                .DataBits = Registratore.DataBits
                .Handshake = Registratore.HadShaking
                .StopBits = Registratore.StopBits
-
+               Err.Clear()
                .Open()
+               If Err.Number <> 0 Then
+                  Ret.Esito = EsitoApertura(Err.Number)
+                  GoTo Fine
+               End If
             End With
          End If
       Else
@@ -1825,7 +1831,12 @@ Fine:
                .DataBits = Registratore.DataBits
                .Handshake = Registratore.HadShaking
                .StopBits = Registratore.StopBits
+               Err.Clear()
                .Open()
+               If Err.Number <> 0 Then
+                  Ret.Esito = EsitoApertura(Err.Number)
+                  GoTo Fine
+               End If
             End If
          End With
       Else
@@ -1961,7 +1972,12 @@ Fine:
                .DataBits = Registratore.DataBits
                .Handshake = Registratore.HadShaking
                .StopBits = Registratore.StopBits
+               Err.Clear()
                .Open()
+               If Err.Number <> 0 Then
+                  Ret.Esito = EsitoApertura(Err.Number)
+                  GoTo Fine
+               End If
             End With
          End If
       Else
@@ -2073,7 +2089,12 @@ Fine:
                .DataBits = Registratore.DataBits
                .Handshake = Registratore.HadShaking
                .StopBits = Registratore.StopBits
+               Err.Clear()
                .Open()
+               If Err.Number <> 0 Then
+                  Ret.Esito = EsitoApertura(Err.Number)
+                  GoTo Fine
+               End If
             End With
          End If
       Else
@@ -2161,7 +2182,12 @@ Fine:
                .DataBits = Registratore.DataBits
                .Handshake = Registratore.HadShaking
                .StopBits = Registratore.StopBits
+               Err.Clear()
                .Open()
+               If Err.Number <> 0 Then
+                  Ret.Esito = EsitoApertura(Err.Number)
+                  GoTo Fine
+               End If
             End With
          End If
       Else
@@ -2219,7 +2245,7 @@ Fine:
             End If
          End If
       End While
-      If InStr(RisultatoStampa, "3C") > 0 AndAlso InStr(RisultatoStampa, "PF") > 0 OrElse InStr(RisultatoStampa, "SA") > 0 OrElse InStr(RisultatoStampa, "AM") > 0 Then
+      If InStr(RisultatoStampa, "3C") > 0 AndAlso (InStr(RisultatoStampa, "PF") > 0 OrElse InStr(RisultatoStampa, "IS") > 0 OrElse InStr(RisultatoStampa, "SA") > 0 OrElse InStr(RisultatoStampa, "AM") > 0) Then
          Dim RisposteRitornoS As String()
          RisposteRitornoS = RisultatoStampa.Replace(Chr(6), "").Split("#")
          Ret.Matricola = RisposteRitornoS(0)
@@ -2327,7 +2353,12 @@ Fine:
                .DataBits = Registratore.DataBits
                .Handshake = Registratore.HadShaking
                .StopBits = Registratore.StopBits
+               Err.Clear()
                .Open()
+               If Err.Number <> 0 Then
+                  Ret.Esito = EsitoApertura(Err.Number)
+                  GoTo Fine
+               End If
             End With
          End If
       Else
@@ -2450,7 +2481,12 @@ Fine:
                .DataBits = Registratore.DataBits
                .Handshake = Registratore.HadShaking
                .StopBits = Registratore.StopBits
+               Err.Clear()
                .Open()
+               If Err.Number <> 0 Then
+                  Ret.Esito = EsitoApertura(Err.Number)
+                  GoTo Fine
+               End If
             End With
          End If
       Else
@@ -2609,7 +2645,12 @@ Fine:
                .DataBits = Registratore.DataBits
                .Handshake = Registratore.HadShaking
                .StopBits = Registratore.StopBits
+               Err.Clear()
                .Open()
+               If Err.Number <> 0 Then
+                  Ret.Esito = EsitoApertura(Err.Number)
+                  GoTo Fine
+               End If
             End With
          End If
       Else
@@ -2787,7 +2828,12 @@ Fine:
                .DataBits = Registratore.DataBits
                .Handshake = Registratore.HadShaking
                .StopBits = Registratore.StopBits
+               Err.Clear()
                .Open()
+               If Err.Number <> 0 Then
+                  Ret.Esito = EsitoApertura(Err.Number)
+                  GoTo Fine
+               End If
             End With
          End If
       Else
@@ -2912,7 +2958,12 @@ Fine:
                .DataBits = Registratore.DataBits
                .Handshake = Registratore.HadShaking
                .StopBits = Registratore.StopBits
+               Err.Clear()
                .Open()
+               If Err.Number <> 0 Then
+                  Ret.Esito = EsitoApertura(Err.Number)
+                  GoTo Fine
+               End If
             End With
          End If
       Else
@@ -2992,8 +3043,12 @@ Fine:
                .DataBits = Registratore.DataBits
                .Handshake = Registratore.HadShaking
                .StopBits = Registratore.StopBits
-
+               Err.Clear()
                .Open()
+               If Err.Number <> 0 Then
+                  Ret.Esito = EsitoApertura(Err.Number)
+                  GoTo Fine
+               End If
             End With
          End If
       Else
@@ -3085,8 +3140,12 @@ Fine:
                .DataBits = Registratore.DataBits
                .Handshake = Registratore.HadShaking
                .StopBits = Registratore.StopBits
-
+               Err.Clear()
                .Open()
+               If Err.Number <> 0 Then
+                  Ret.Esito = EsitoApertura(Err.Number)
+                  GoTo Fine
+               End If
             End With
          End If
       Else
@@ -3143,6 +3202,7 @@ Saremas:
 
             ControllaSarema(Tipo, False)
       End Select
+      Ret.Esito = -1
 
       Comm.Close()
 
@@ -3154,6 +3214,21 @@ Fine:
       End If
       On Error GoTo 0
       Return Ret
+   End Function
+
+   ''' <summary>
+   ''' The result of a serial Open that failed, as ScontrinoXonXoff gives it: Err 5 (port busy or
+   ''' denied) PortaGiaAperta, Err 57 (no such port) PortaNONValida, any other StampanteInErrore.
+   ''' </summary>
+   Private Function EsitoApertura(ByVal Numero As Integer) As Integer
+      Select Case Numero
+         Case 5
+            Return ECRErrors.PortaGiaAperta
+         Case 57
+            Return ECRErrors.PortaNONValida
+         Case Else
+            Return ECRErrors.StampanteInErrore
+      End Select
    End Function
 
    ''' <summary>
