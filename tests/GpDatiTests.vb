@@ -74,6 +74,17 @@ Public Class GpDatiTests
     End Sub
 
     <Fact>
+    Public Sub GpDatiScontrinoConLoSpazioNelPercorsoDelProgramma()
+        Dim Programma As String = Path.Combine(Cartella, "Custom RT", "CustomRT.exe")
+        Directory.CreateDirectory(Path.GetDirectoryName(Programma))
+        File.Copy(Path.Combine(Cartella, "CustomRT.exe"), Programma)
+        ' Beside the folder, a program named as the path up to the space: the print runs the one given.
+        File.Copy(Path.Combine(Cartella, "CustomRT.exe"), Path.Combine(Cartella, "Custom"))
+        Assert.True(Stampante.bInitPrinter("127.0.0.1", "9100", 4, Cartella, Cartella, "", "", Programma, bLog:=False, sSemaphorePath:=Cartella))
+        Assert.Equal("OK|1|1|" & Oggi & "|" & Matricola, Scontrino())
+    End Sub
+
+    <Fact>
     Public Sub GpDatiCassettoApreConMenoS()
         Assert.True(Stampante.bApriCassetto())
         Assert.Equal({"-S|00"}, Giornale())

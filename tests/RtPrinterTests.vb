@@ -448,6 +448,58 @@ Public Class RtPrinterTests
                      {0, 1, 4, 5, 10, 12, 13, 14}.Select(Function(i) Rt.sFindPrinter(i)))
     End Sub
 
+    <Theory>
+    <InlineData(4)>
+    <InlineData(12)>
+    Public Sub RtPrinterSenzaCartellaDelLog(Tipo As Integer)
+        ' Without a log folder the log goes to the working folder.
+        Assert.Equal("True", Entro(Function() CStr(Rt.bInitPrinter("127.0.0.1", "", Tipo, Cartella, Cartella, Cartella, Cartella, sLogPath:=Nothing, sSemaphorePath:=Cartella, bUsePing:=False)), 10))
+        Assert.Contains("INIZIALIZZAZIONE - RTTYPE: " & Tipo, Registro())
+    End Sub
+
+    <Fact>
+    Public Sub RtPrinterInizializzazioneFallitaPrimaDellaConfigurazione()
+        ' The log folder cannot be made where a file is: the job shows the error and answers False.
+        File.WriteAllText(Path.Combine(Cartella, "log"), "")
+        Dim Esito As Boolean = True, Errore As Exception = Nothing
+        Dim Filo As New Thread(Sub()
+                                   Try
+                                       Esito = Rt.bInitPrinter("127.0.0.1", "", 12, Cartella, Cartella, Cartella, Cartella, sLogPath:=Path.Combine(Cartella, "log", "rt"), sSemaphorePath:=Cartella, bUsePing:=False)
+                                   Catch ex As Exception
+                                       Errore = ex
+                                   End Try
+                               End Sub) With {.IsBackground = True}
+        Filo.Start()
+        Attendi(Function() Windows.Forms.Application.OpenForms.Count > 0)
+        For Each Finestra As Windows.Forms.Form In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).ToList()
+            Finestra.Invoke(Sub() Finestra.Close())
+        Next
+        Assert.True(Filo.Join(10000), "The job did not end: a modal box is open.")
+        Assert.Null(Errore)
+        Assert.False(Esito)
+    End Sub
+
+    <Fact>
+    Public Sub RtPrinterLogXmlConUnVecchioFileNonCancellabile()
+        Avvia(2, Attivo:=False)
+        ' An old daily log that cannot be deleted (immutable here; on Windows, held open by another
+        ' program): both entries are written all the same.
+        Dim Vecchio As String = Path.Combine(Cartella, "XmlRT", "EcrDriver_H2000_20000101.log")
+        Directory.CreateDirectory(Path.GetDirectoryName(Vecchio))
+        File.WriteAllText(Vecchio, "")
+        File.SetLastWriteTime(Vecchio, Now.AddDays(-30))
+        Diagnostics.Process.Start("chattr", "+i " & Vecchio).WaitForExit()
+        Try
+            For Each Piatto In {"Pranzo", "Cena"}
+                Rt.bAddContoDett(1, Piatto, 1, 20, 1)
+                Rt.sStampaScontrino("", False, "")
+            Next
+        Finally
+            Diagnostics.Process.Start("chattr", "-i " & Vecchio).WaitForExit()
+        End Try
+        Assert.Equal(2, Regex.Matches(File.ReadAllText(Path.Combine(Cartella, "XmlRT", String.Format("EcrDriver_H2000_{0:yyyyMMdd}.log", Now))), "<Operazione").Count)
+    End Sub
+
     <Fact>
     Public Sub RtPrinterPingRT()
         Dim Ascolto As New TcpListener(IPAddress.Loopback, 0)

@@ -35,7 +35,7 @@ Public Class clsCustomGpDati
                     If IO.File.Exists(m_objConfig.GetPrinterGpDatiExePath) Then
                         ' Shell with Wait = True blocks until the helper program exits, so the
                         ' reply file is complete before it is read.
-                        Shell(m_objConfig.GetPrinterGpDatiExePath, AppWinStyle.Hide, True)
+                        Shell($"""{m_objConfig.GetPrinterGpDatiExePath}""", AppWinStyle.Hide, True)
                         sOut = sReadOut()
                         sOut = sFormatPrinterOut(sOut, "B")
                     Else
@@ -44,7 +44,7 @@ Public Class clsCustomGpDati
                 End If
             End If
         Catch ex As Exception
-            sFormatPrinterOut(ex.Message, "", True)
+            sOut = sFormatPrinterOut(ex.Message, "", True)
         End Try
         Return sOut
     End Function
@@ -142,7 +142,7 @@ Public Class clsCustomGpDati
                 End If
             End If
         Catch ex As Exception
-            sFormatPrinterOut(ex.Message, "", True)
+            sOut = sFormatPrinterOut(ex.Message, "", True)
         End Try
         Return sOut
     End Function
@@ -172,7 +172,7 @@ Public Class clsCustomGpDati
                 End If
             End If
         Catch ex As Exception
-            sFormatPrinterOut(ex.Message, "", True)
+            sOut = sFormatPrinterOut(ex.Message, "", True)
         End Try
         Return sOut
     End Function

@@ -107,9 +107,8 @@ Public Class clsLockRtPrinter
                     Else
                         xml = "<?xml version=""1.0"" encoding=""UTF-8"" standalone=""no"" ?>"
                         xml += "<RTPrinters>"
-                        ' Values are not escaped, so a quote, < or & in them makes LoadXml throw
-                        ' and the call return Nothing.
-                        xml += "<RTPrinter WorkingPath = """ & sWorkingPath & """ IP = """ & Ip & """ PORT = """ & Port & """ PrnType = """ & PrnType & """ /> "
+                        ' Values are escaped, so a quote, < or & in them stays text.
+                        xml += "<RTPrinter WorkingPath = """ & Security.SecurityElement.Escape(sWorkingPath) & """ IP = """ & Security.SecurityElement.Escape(Ip) & """ PORT = """ & Security.SecurityElement.Escape(Port) & """ PrnType = """ & PrnType & """ /> "
                         xml += "</RTPrinters>"
                         xmlRtPrinters.LoadXml(xml)
                     End If
@@ -131,10 +130,10 @@ Public Class clsLockRtPrinter
                     End If
                 End If
                 Try
-                    ' A failed save is ignored, so the result reflects only the in-memory check.
+                    ' A failed save gives Nothing, as a failed update does.
                     xmlRtPrinters.Save(filePath)
                 Catch ex As Exception
-
+                    blnResult = Nothing
                 End Try
             Catch ex As Exception
                 UnlockFile()

@@ -219,7 +219,7 @@ Public Class clsRtPrinter
                 ECRStru.RT = 1
                 'Fine inizializzazione check temporale
                 If String.IsNullOrEmpty(sLogEcrDriverPath) Then     'se c'è una specifica per il log dell'ecr driver usa quella, altrimenti mette il log nell'ecrdriver dentro il log
-                    If sLogPath.Length > 0 Then
+                    If Len(sLogPath) > 0 Then
                         sLogEcrDriverPath = sLogPath
                     Else
                         sLogEcrDriverPath = sWorkingPath
@@ -269,7 +269,8 @@ Public Class clsRtPrinter
             bInitPrinter = True
         Catch ex As Exception
             ShowErrMsg(ex.Message)
-            If m_bLog Then WriteLog(m_objConfig.GetPrinterLogPath, "ERRORE INIZIALIZZAZIONE - " & ex.Message)
+            ' The config may not be built yet when the failure came before it.
+            If m_bLog And Not IsNothing(m_objConfig) Then WriteLog(m_objConfig.GetPrinterLogPath, "ERRORE INIZIALIZZAZIONE - " & ex.Message)
             bInitPrinter = False
         End Try
     End Function

@@ -256,9 +256,9 @@ Public Class clsRtPrinterConfig
 
     Public ReadOnly Property GetPrinterLogPath() As String
         Get
-            ' m_sPathLog is Nothing after the parameterless constructor, and reading Length then
-            ' throws. An empty path falls back to the working path.
-            If m_sPathLog.Length > 0 Then
+            ' A Nothing or empty path (as after the parameterless constructor) falls back to the
+            ' working path.
+            If Len(m_sPathLog) > 0 Then
                 Return m_sPathLog
             Else
                 Return m_sWorkingPath

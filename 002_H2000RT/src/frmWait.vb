@@ -28,6 +28,8 @@ Public Class frmWait
     ''' </summary>
     Private Sub frmWait_Shown(sender As Object, e As EventArgs) Handles Me.Shown
         thrTherad = New Thread(AddressOf WaitLockFile)
+        ' A background thread does not keep the application from exiting.
+        thrTherad.IsBackground = True
         thrTherad.Start()
     End Sub
 
@@ -44,10 +46,11 @@ Public Class frmWait
     Private Sub WaitLockFile()
         Dim bSuccess As Boolean
 
-        ' The lock is retried every 100 ms, and the loop ends only when LockRtPrinter returns
-        ' True.
+        ' The lock is retried every 100 ms, and the loop ends when LockRtPrinter returns True,
+        ' or without a try once the form has been closed and disposed.
         Do
             Thread.Sleep(100)
+            If Me.IsDisposed Then Exit Sub
             bSuccess = objLock.LockRtPrinter(Lock, False, False)
         Loop Until bSuccess
 

@@ -40,14 +40,17 @@ Module modLog
 
         Dim currentDir As New IO.DirectoryInfo(sDir)
         ' Only pruning and writing are silenced here. Failures creating the folder or opening the
-        ' file reach the caller.
+        ' file reach the caller. A failed pruning still lets the entry be written and the file closed.
         Try
-            For Each fi2 As IO.FileInfo In currentDir.EnumerateFiles("EcrDriver_H2000_*.log")
-                ' Days > 7 deletes files whose creation time is at least eight whole days old.
-                If (Date.Now - fi2.CreationTime).Days > 7 Then
-                    fi2.Delete()
-                End If
-            Next
+            Try
+                For Each fi2 As IO.FileInfo In currentDir.EnumerateFiles("EcrDriver_H2000_*.log")
+                    ' Days > 7 deletes files whose creation time is at least eight whole days old.
+                    If (Date.Now - fi2.CreationTime).Days > 7 Then
+                        fi2.Delete()
+                    End If
+                Next
+            Catch ex As Exception
+            End Try
 
 
             If bAppend Then
