@@ -35,6 +35,11 @@ Public Class RCH
     Private ReadOnly Annullati As New List(Of String)
     Private Rifiuto As String = ""
     Private CodiceRifiuto As String
+    Private RifiutoDopo As Integer
+    Private RifiutiRestanti As Integer
+    Private Silenzio As String = ""
+    Private Stacco As String = ""
+    Private Staccare As Boolean
 
     Public Sub New(Porta As Integer, Optional Matricola As String = "99RCH000001")
         MyBase.New(Porta)
@@ -46,16 +51,39 @@ Public Class RCH
         Return New RCH(If(args.Length > 0, CInt(args(0)), 0), If(args.Length > 1, args(1), "99RCH000001"))
     End Function
 
-    ''' <summary>Test hook: the next command starting with Prefisso is refused with the state Codice.</summary>
-    Public Sub Rifiuta(Prefisso As String, Optional Codice As String = "0001")
+    ''' <summary>Test hook: after Dopo commands starting with Prefisso, the next Volte such commands are refused with the state Codice.</summary>
+    Public Sub Rifiuta(Prefisso As String, Optional Codice As String = "0001", Optional Dopo As Integer = 0, Optional Volte As Integer = 1)
         SyncLock Me
             Rifiuto = Prefisso
             CodiceRifiuto = Codice
+            RifiutoDopo = Dopo
+            RifiutiRestanti = Volte
+        End SyncLock
+    End Sub
+
+    ''' <summary>Test hook: the next command starting with Prefisso gets no answer, as from a printer that is off.</summary>
+    Public Sub Tace(Prefisso As String)
+        SyncLock Me
+            Silenzio = Prefisso
+        End SyncLock
+    End Sub
+
+    ''' <summary>Test hook: the next command starting with Prefisso is answered, then the printer drops the link.</summary>
+    Public Sub Stacca(Prefisso As String)
+        SyncLock Me
+            Stacco = Prefisso
         End SyncLock
     End Sub
 
     Protected Overrides Sub Servi(Flusso As NetworkStream)
-        ServiFrame(Flusso, Encoding.Default, Function(Corpo) Encoding.Default.GetBytes(Rispondi(Chr(2) & Corpo & Chr(3))))
+        ServiFrame(Flusso, Encoding.Default, Function(Corpo)
+                                                 Dim Risposta As Byte() = Encoding.Default.GetBytes(Rispondi(Chr(2) & Corpo & Chr(3)))
+                                                 If Not Staccare Then Return Risposta
+                                                 Staccare = False
+                                                 Flusso.Write(Risposta, 0, Risposta.Length)
+                                                 Flusso.Close()
+                                                 Return Nothing
+                                             End Function)
     End Sub
 
     Private Function Rispondi(Frame As String) As String
@@ -69,6 +97,7 @@ Public Class RCH
         SyncLock Me
             Testo = Esegui(Payload)
         End SyncLock
+        If Testo Is Nothing Then Return ""
         Dim Cornice As String = Chr(2) & "01" & Len(Testo).ToString("000") & "N" & Testo & Seq
         Return Chr(6) & Cornice & Somma(Cornice) & Chr(3)
     End Function
@@ -82,9 +111,21 @@ Public Class RCH
     End Function
 
     Private Function Esegui(C As String) As String
+        If Silenzio <> "" AndAlso C.StartsWith(Silenzio) Then
+            Silenzio = ""
+            Return Nothing
+        End If
+        If Stacco <> "" AndAlso C.StartsWith(Stacco) Then
+            Stacco = ""
+            Staccare = True
+        End If
         If Rifiuto <> "" AndAlso C.StartsWith(Rifiuto) Then
-            Rifiuto = ""
-            Return "E " & CodiceRifiuto
+            If RifiutoDopo = 0 Then
+                RifiutiRestanti -= 1
+                If RifiutiRestanti = 0 Then Rifiuto = ""
+                Return "E " & CodiceRifiuto
+            End If
+            RifiutoDopo -= 1
         End If
         Select Case C
             Case "<</?s"

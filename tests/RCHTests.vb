@@ -245,4 +245,40 @@ Public Class RCHTests
         Assert.Equal({"<</?m", "<</?m", "=k/&" & Oggi & "/[42/]18"}, Dopo(N))
         Assert.Equal(17, Cassa.UltimoDocumento)
     End Sub
+
+    <Fact>
+    Public Sub RCHVoceConIva3UnaVolta()
+        Documento(Driver.StampaScontrino({Riga(1, "Pane", 3, NoIva:=3)}), "99RCH000001", "42", "17")
+        Assert.Equal(Ricevuta("=R1/$300/(" & Left("PANE" & Space(35), 35) & ")", "=T1/(CONTANTI)"), Dopo(0))
+    End Sub
+
+    <Fact>
+    Public Sub RCHUnaStampanteMutaNonStampa()
+        ' No answer to the payment: the receipt was not closed and is not reported as printed.
+        Cassa.Tace("=T")
+        Rifiutato(Caffe(), 2)
+        Assert.Equal(16, Cassa.UltimoDocumento)
+    End Sub
+
+    <Fact>
+    Public Sub RCHLetturaDelNumeroRifiutataNonBlocca()
+        ' After the first status read, the printer refuses every one; the read for the document
+        ' number gives up and the receipt goes on.
+        Cassa.Rifiuta("<</?s", Dopo:=1, Volte:=100)
+        Dim Esito As ErroriECRStru
+        Dim Filo As New Thread(Sub() Esito = Caffe()) With {.IsBackground = True}
+        Filo.Start()
+        Assert.True(Filo.Join(10000), "The receipt did not end.")
+        Assert.Equal(-1, Esito.Esito)
+        Assert.Equal(17, Cassa.UltimoDocumento)
+    End Sub
+
+    <Fact>
+    Public Sub RCHUnCollegamentoCadutoChiudeLoScontrino()
+        ' The printer drops the link after the item: the payment cannot be sent, the receipt fails
+        ' and its link is closed, so the next job opens its own.
+        Cassa.Stacca("=R")
+        Rifiutato(Caffe(), 2)
+        Assert.Equal(-1, Driver.StampaComandoLibero("=""/(TESTO)").Esito)
+    End Sub
 End Class

@@ -209,8 +209,8 @@ CopriLan:
 
                     GoTo Tronca
             End Select
-            ' From here on runtime errors are no longer skipped and propagate to the caller.
-            On Error GoTo 0
+            ' From here on a runtime error fails the receipt at Errore, which still closes the link.
+            On Error GoTo Errore
         Else
             While True
 
@@ -257,7 +257,7 @@ Connetti1:
                             End If
 
                         End If
-                        On Error GoTo 0
+                        On Error GoTo Errore
                         GoTo Connesso1
                     Else
                         ' A failed ping waits 1 s and pings again, up to five pings, before
@@ -326,6 +326,8 @@ Connesso1:
                 ' On Ethernet a status other than -1, 1 or 2 drops the socket and starts again
                 ' from CopriLan, at most two more times, 2 s apart.
                 If Tentativi < 2 Then
+                    ' Errors are skipped again until the new link is up, as on the first attempt.
+                    On Error Resume Next
                     Connected = False
                     LanECR.Disconnect(True)
                     LanECR.Close()
@@ -380,11 +382,11 @@ Connesso1:
             End If
 
             ' This loop has no attempt limit. It repeats every 500 ms until the reply contains
-            ' "RE" or comes back empty.
+            ' "RE", comes back empty or is an error code.
             Do
                 Stringa = "<</?s"
                 RispostaRT = Replace(InviaStringaRCH(Stringa, Tipo, True), Chr(3), "")
-                If RispostaRT <> "" Then
+                If RispostaRT <> "" AndAlso Not IsNumeric(RispostaRT) Then
                     If InStr(RispostaRT, "RE") > 0 Then
                         ' Four characters after "RE", plus one; "0017" gives 18.
                         ScontrinoRCH.nDocumento = Val(Mid(RispostaRT, InStr(RispostaRT, "RE") + 2, 4)) + 1
@@ -493,9 +495,8 @@ Connesso1:
                 Case 1          'VOCE NORMALE
                     Sconto = False
                     Stringa = ""
-                    ' With NoIva 3 the item is sent twice. The first send, here, pads the
-                    ' description to 35 characters and has no VAT prefix. The second send, below,
-                    ' carries "&3/".
+                    ' With NoIva 3 the item is sent once, here: the description is padded to 35
+                    ' characters and has no VAT prefix. The send below is for the other codes.
                     If ContoStampa(Counter).NoIva = 3 Then
                         'CASO DI IVA INCLUSA
                         If QtaEsplicita = False Then
@@ -549,6 +550,7 @@ Connesso1:
                             ScontrinoRCH.Esito = ECRErrors.StampanteInErrore
                             GoTo Tronca
                         End If
+                        Exit Select
                     End If
 
                     Stringa = ""
@@ -939,6 +941,12 @@ Connesso1:
                 Risposta = InviaStringaRCH(Stringa, 3)
             End If
         End If
+        GoTo Tronca
+
+Errore:
+        ' A runtime error after connecting, such as a failed send, fails the receipt.
+        ScontrinoRCH.Esito = ECRErrors.StampanteInErrore
+        Resume Tronca
 
 Tronca:
 
@@ -1159,14 +1167,13 @@ Tronca:
         ' Both dates go out as ddMMyy, six digits each.
         Stringa = "=C401/&" + Format(DataDal, "ddMMyy") + "/[" + Format(DataAl, "ddMMyy")
         Risposta = InviaStringaRCH(Stringa, Tipo)
+        ' EsitoOK only when the printer accepts the range; the status check and "=C1" follow anyway.
+        If Risposta = -1 Then StampaMemoriaFiscaleRCH.Esito = ECRErrors.EsitoOK
         'ASPETTO CHE SIA TERMINATA LA STAMPA
         Risposta = VerificaStato(Tipo)
 
         Stringa = "=C1"
         Risposta = InviaStringaRCH(Stringa, Tipo)
-
-        ' EsitoOK is set once "=C3" succeeds, whatever "=C401" and the status check return.
-        StampaMemoriaFiscaleRCH.Esito = ECRErrors.EsitoOK
 
 Fine:
         If wasOpen = False Then
@@ -1259,13 +1266,13 @@ Tronca:
 
         Stringa = "=C451/$1/&" + Format(DataDal, "ddMMyy") + "/[" + Format(DataAl, "ddMMyy")
         Risposta = InviaStringaRCH(Stringa, Tipo)
+        ' EsitoOK only when the printer accepts the range; the status check and "=C1" follow anyway.
+        If Risposta = -1 Then StampaGiornaleDiFondoRCH.Esito = ECRErrors.EsitoOK
         'ASPETTO CHE SIA TERMINATA LA STAMPA
         Risposta = VerificaStato(Tipo)
 
         Stringa = "=C1"
         Risposta = InviaStringaRCH(Stringa, Tipo)
-
-        StampaGiornaleDiFondoRCH.Esito = ECRErrors.EsitoOK
 
 Fine:
         If wasOpen = False Then
@@ -1808,9 +1815,10 @@ Tronca:
     ''' <summary>
     ''' Sends one command and waits for the reply. The frame is STX, "01", a three-digit length,
     ''' "N", the payload, a sequence digit, a two-digit checksum and ETX. The result is -1 when the
-    ''' command went through with nothing to report, or the echo text when Inquiry is True. When the
-    ''' printer answers ACK with "E" as the seventh character of the echo, the result is one of the
-    ''' status codes 49, 22, 100 or 0. Callers compare this String result with numbers.
+    ''' command went through with nothing to report, or the echo text when Inquiry is True; 0, or an
+    ''' empty echo for an inquiry, when neither ACK nor NAK arrives. When the printer answers ACK
+    ''' with "E" as the seventh character of the echo, the result is one of the status codes 49, 22,
+    ''' 100 or 0. Callers compare this String result with numbers.
     ''' </summary>
     Private Function InviaStringaRCH(ByVal Stringa As String, ByVal Tipo As Integer, Optional ByVal Inquiry As Boolean = False) As String
 
@@ -1838,10 +1846,10 @@ Tronca:
             End If
         Else
             Try
-                If LanECR.Available > 0 Then
+                Do While LanECR.Available > 0
                     LanECR.Receive(TempByte)
                     ComRisposta = ComRisposta & System.Text.Encoding.Default.GetString(TempByte)
-                End If
+                Loop
             Catch
             End Try
         End If
@@ -1904,7 +1912,7 @@ Tronca:
             ' responsive but lets other UI code run inside this loop. A second call into this
             ' module must not start while one is running, because all calls share Comm, LanECR,
             ' Counter and PrimaRiga.
-            Do While (Tempo + 3000 + TempoAttesaFatt) Mod 86400000 > TimeGet
+            Do While (TimeGet() - Tempo + 86400000) Mod 86400000 < 3000 + TempoAttesaFatt
                 If Registratore.Connessione = ConnectionType.Seriale Then
                     If Comm.BytesToRead > 0 Then
                         ComRisposta = ComRisposta + New String(Comm.ReadExisting().ToCharArray())
@@ -2005,9 +2013,14 @@ Tronca:
                     InviaStringaRCH = 0
                     GoTo Fine
                 End If
+            Else
+                ' Neither ACK nor NAK before the deadline, as from a printer that is off: the
+                ' command failed, 0, or an empty echo for an inquiry.
+                InviaStringaRCH = IIf(Inquiry, "", 0)
+                GoTo Fine
             End If
-            ' A reply with neither ACK nor NAK ends the loop here and is reported below as -1, or
-            ' as the echo for an inquiry. This includes no reply at all before the deadline.
+            ' An ACK without an error ends the loop here and is reported below as -1, or as the
+            ' echo for an inquiry.
             Exit While
         End While
 
@@ -2372,7 +2385,8 @@ Connetti2:
 
         GoTo StampaDoc
 Connesso2:
-        On Error GoTo 0
+        ' From here on a runtime error fails the print at Errore, which still closes the link.
+        On Error GoTo Errore
 
         GoTo StampaDoc
 NonRaggiungibile2:
@@ -2534,6 +2548,12 @@ StampaDoc:
         End If
 
         StampaSuECRRCH.Esito = ECRErrors.EsitoOK
+        GoTo Tronca
+
+Errore:
+        ' A runtime error after connecting, such as a failed send, fails the print.
+        StampaSuECRRCH.Esito = ECRErrors.StampanteInErrore
+        Resume Tronca
 
 Tronca:
         On Error Resume Next
