@@ -34,6 +34,8 @@ Public Class Axon
     Public Rifiuta As Boolean
     ''' <summary>Test hook: commands are journaled and never answered.</summary>
     Public Muto As Boolean
+    ''' <summary>Test hook: the milliseconds the driver program takes to carry out each ticket.</summary>
+    Public Ritardo As Integer
 
     Private Shared ReadOnly Noti() As String = {"q/", "I/", "-/", "3/", "7/", "U/", "4/", "[/", "5/", "+/", "x/", "m/", "REPRINT:", "READINFO:"}
     Private ReadOnly CartellaDriver, CartellaTickets As String
@@ -143,6 +145,7 @@ Public Class Axon
             If Not Pronto(Ticket) Then Exit For
             Dim Testo As String = File.ReadAllText(Ticket)
             File.Delete(Ticket)
+            Thread.Sleep(Ritardo)
             Dim Esito As String = Esegui(Testo)
             If Esito Is Nothing Then Continue For
             If Lettura(Testo) IsNot Nothing Then Scrivi(Lettura(Testo), Informazioni())

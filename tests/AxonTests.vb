@@ -12,7 +12,7 @@ Public Class AxonTests
     Private Shared ReadOnly Data As New Date(2024, 3, 5)
     Public Shared ReadOnly Connessioni As New TheoryData(Of ConnectionType) From {ConnectionType.File, ConnectionType.Ethernet, ConnectionType.EthernetUDP}
 
-    Private Sub Avvia(Connessione As ConnectionType, Optional RT As Integer = 1)
+    Private Sub Avvia(Connessione As ConnectionType, Optional RT As Integer = 1, Optional Opzioni As String = ";;;;100;2000")
         Dim Cartella As String = CartellaTemp()
         Dim DriverPath As String = Path.Combine(Cartella, "driver")
         Dim TicketsPath As String = Path.Combine(Cartella, "tickets")
@@ -23,7 +23,7 @@ Public Class AxonTests
             DriverPath = ""
         End If
         Driver = AvviaDriver(New ECRStructure With {.Tipo = ECRType.AxonFP, .RT = RT, .Connessione = Connessione, .DriverPath = DriverPath, .TicketsPath = TicketsPath,
-                                                    .IPAddress = "127.0.0.1", .SocketPort = Cassa.Porta, .Options = ";;;;100;2000"})
+                                                    .IPAddress = "127.0.0.1", .SocketPort = Cassa.Porta, .Options = Opzioni})
     End Sub
 
     ''' <summary>The journal once it holds n commands: the sends that do not wait return before the stand-in reads them.</summary>
@@ -58,6 +58,21 @@ Public Class AxonTests
         Dim G = Giornale(2)
         Assert.StartsWith("READINFO:S;", G(0))
         Assert.Equal(Righe("I/LOTT1234/0/", "3/S/CAFFE//1/1.10/1/10.0/", "5/1/1.10////"), G(1))
+    End Sub
+
+    <Fact>
+    Public Sub SenzaAttesaNelleOpzioniIDatiRTArrivanoLoStesso()
+        Avvia(ConnectionType.File, Opzioni:=";;;;0;2000")
+        Cassa.Ritardo = 500
+        Dim Esito = Driver.StampaScontrino({Riga(1, "Caffe", 1.1), Riga(-2, "Contanti", 1.1)})
+        Assert.Equal({"-1", Cassa.Matricola, "1", "1"}, {CStr(Esito.Esito), Esito.Matricola, Esito.Chiusura, Esito.nDocumento})
+    End Sub
+
+    <Fact>
+    Public Sub LaBarraNellaDescrizioneNonSpezzaIlCampo()
+        Avvia(ConnectionType.Ethernet, RT:=0)
+        Assert.Equal(-1, Driver.StampaScontrino({Riga(1, "Acqua 1/2", 1), Riga(2, "Menu a/r", 0)}).Esito)
+        Assert.Equal(Righe("3/S/ACQUA 1_2//1/1.00/1/0.0/", "7/1/1/    MENU A_R/"), Giornale(1).Single())
     End Sub
 
     <Theory, MemberData(NameOf(Connessioni))>

@@ -85,6 +85,12 @@ Public Class DitronTests
     End Sub
 
     <Fact>
+    Public Sub LApostrofoNonChiudeIlCampoTraApici()
+        Documento(Driver.StampaScontrino({Riga(1, "Caffe d'orzo", 1.2), Riga(2, "All'anno prossimo", 0), Riga(-2, "Contanti", 1.2)}), "0001", "0001")
+        FineGiornale("vend rep=1, pre=1.20, des='CAFFE D ORZO'", "prmsg riga='ALL ANNO PROSSIMO'", "chius T=1, imp=1.20")
+    End Sub
+
+    <Fact>
     Public Sub PagamentiPerRepartoCassaConAllegati()
         Dim Conto = {Riga(1, "Pane", 6), Riga(-2, "Carta", 5, Reparto:=2), Riga(-2, "Contanti", 0, Reparto:=0)}
         Documento(Driver.StampaScontrino(Conto, "Grazie" & vbCrLf & "a presto", "abc123"), "0001", "0001")

@@ -75,6 +75,12 @@ Public Class OlivettiTests
     End Sub
 
     <Fact>
+    Public Sub LaDescrizioneDellArticoloEPulita()
+        Assert.Equal(-1, Driver(0).StampaScontrino({Riga(1, "Menu totale; bis" & vbCrLf & "vino", 9)}).Esito)
+        Giornale(0, "1322;2", "1325;9,00;Menu T0TALE  bis  vino;1;;0", "5329;;1", "1323")
+    End Sub
+
+    <Fact>
     Public Sub StampaNONFiscaleApreStampaEChiude()
         Assert.Equal(-1, Driver().StampaNONFiscale("Conto tavolo 4" & vbCrLf & "Totale 12,00", "40", "").Esito)
         Giornale(0, "1320;1;", "112;CONTO TAVOLO 4;0;1;1", "112;TOT.   12,00;0;1;1", "1321")

@@ -170,8 +170,9 @@ ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
 
                 Aspetta(AttesaScontrino)
 
-                ' Polls up to 15 times, waiting AttesaScontrino before each retry. If the file
-                ' never appears, Matricola stays empty.
+                ' Polls up to 15 times, waiting AttesaScontrino before each retry, or a second
+                ' when it is 0, as the status read does. If the file never appears, Matricola
+                ' stays empty.
                 While 1 = 1
                     If IO.File.Exists(TmpDir & "\AxonInfo.txt") = True Then
                         Dim Buf As String = ""
@@ -192,7 +193,7 @@ ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
                         MyFile.Close()
                         Exit While
                     End If
-                    Aspetta(AttesaScontrino)
+                    Aspetta(If(AttesaScontrino > 0, AttesaScontrino, 1000))
                     SecondiCiclo = SecondiCiclo - 1
                     If SecondiCiclo = 0 Then
                         Exit While
@@ -253,7 +254,8 @@ ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
             Riga1 = Trim(Replace(UCase(ContoStampa(i).Descrizione), "TOTALE", "T0TALE"))
             descrCorr = 20
             Dim descrVoce As Int16 = 30
-            Riga1 = PulisciStr(Riga1)
+            ' A slash would end the field early, so it becomes "_" as in the non-fiscal lines.
+            Riga1 = Replace(PulisciStr(Riga1), "/", "_")
             Rep = ContoStampa(i).RepartoCassa
             ' A department below 1 is sent as department 1.
             If Rep < 1 Then Rep = 1
@@ -427,9 +429,9 @@ ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
 
                     Dim Pos As Int32 = InStrRev(TxT, " ")
                     If Pos = 0 Then
-                        Pos = Larghezza
+                        Pos = Larghezza + 1
                     End If
-                    RigaFissa1 = RTrim(Left(TxT, Pos))
+                    RigaFissa1 = RTrim(Left(TxT, Pos - 1))
                     RigaFissa2 = Mid(TxT, Pos)
                     If RigaFissa2 = "---" Then RigaFissa2 = ""
 

@@ -67,9 +67,10 @@ Module OlivettiMod
             If IsNothing(ContoStampa(i)) OrElse ContoStampa(i).Tipo = 0 Then Exit For
             ' The digit zero replaces the letter O, so no description carries the literal word
             ' TOTALE.
-            DescCliente = Trim(Replace(UCase(ContoStampa(i).Descrizione), "TOTALE", "T0TALE"))
+            DescCliente = Trim(Replace(ContoStampa(i).Descrizione, "TOTALE", "T0TALE", Compare:=CompareMethod.Text))
             DimDesc = 20
-            DescCliente = PulisciStr(DescCliente)
+            ' Semicolons and line breaks would split the command fields and lines.
+            DescCliente = PulisciStr(Replace(Replace(Replace(DescCliente, ";", " "), vbCr, " "), vbLf, " "))
 
             Dim Rep As Short = CShort(ContoStampa(i).RepartoCassa)
             If Rep < 1 Then Rep = 1
@@ -87,9 +88,9 @@ Module OlivettiMod
                         If QtaEsplicita Then
                             ' Amounts use a comma decimal separator: 12.5 becomes "12,50". The
                             ' unit price in the quantity text is not rounded to two decimals.
-                            Stringa = Stringa & "1325;" & Replace(Format(ContoStampa(i).Importo, "0.00"), ".", ",") & ";" & ContoStampa(i).Descrizione & ";" & CStr(Iva) & ";" & Replace(ContoStampa(i).Quantita & " X " & ContoStampa(i).Importo / ContoStampa(i).Quantita, ".", ",") & ";0" & vbCrLf
+                            Stringa = Stringa & "1325;" & Replace(Format(ContoStampa(i).Importo, "0.00"), ".", ",") & ";" & DescCliente & ";" & CStr(Iva) & ";" & Replace(ContoStampa(i).Quantita & " X " & ContoStampa(i).Importo / ContoStampa(i).Quantita, ".", ",") & ";0" & vbCrLf
                         Else
-                            Stringa = Stringa & "1325;" & Replace(Format(ContoStampa(i).Importo, "0.00"), ".", ",") & ";" & ContoStampa(i).Descrizione & ";" & CStr(Iva) & ";;0" & vbCrLf
+                            Stringa = Stringa & "1325;" & Replace(Format(ContoStampa(i).Importo, "0.00"), ".", ",") & ";" & DescCliente & ";" & CStr(Iva) & ";;0" & vbCrLf
                         End If
                     End If
                     If ContoStampa(i).NoIva = 3 Then
@@ -245,7 +246,7 @@ Module OlivettiMod
                 For Cont = 0 To UBound(Dati)
                     ' The replacement "TOT.  " has the same length as TOTALE, so column layout is
                     ' kept.
-                    NonFiscale = RTrim(Replace(UCase(Funzioni.PulisciStrECR(Dati(Cont))), "TOTALE", "TOT.  "))
+                    NonFiscale = RTrim(Replace(UCase(Funzioni.PulisciStrECR(Replace(Dati(Cont), ";", " "))), "TOTALE", "TOT.  "))
                     otempStr = NonFiscale
                     ' Lines longer than 20 characters are split at the last space. If both parts
                     ' fit, they share one line with padding between them. Otherwise the first part
@@ -253,8 +254,8 @@ Module OlivettiMod
                     ' its last 20 characters.
                     If Len(NonFiscale) > dimDesc Then
                         Pos = InStrRev(NonFiscale, " ")
-                        If Pos = 0 Then Pos = dimDesc
-                        StrC1 = RTrim(Left(NonFiscale, Pos))
+                        If Pos = 0 Then Pos = dimDesc + 1
+                        StrC1 = RTrim(Left(NonFiscale, Pos - 1))
                         StrC2 = Mid(NonFiscale, Pos)
                         If Len(StrC1) + Len(StrC2) <= dimDesc Then
                             otempStr = StrC1 & Space(dimDesc - Len(StrC1) - Len(StrC2)) & StrC2

@@ -178,7 +178,7 @@ Module WinEcrComMod
             If IsNothing(ContoStampa(Riga)) OrElse ContoStampa(Riga).Tipo = 0 Then Exit For
             desc = Trim(Replace(UCase(ContoStampa(Riga).Descrizione), "TOTALE", "T0TALE")) 'In caso di sconto globale segnato come TOTALE...
             Contatore = 20
-            desc = PulisciStr(desc)
+            desc = Replace(PulisciStr(desc), "'", " ") ' an apostrophe would end the quoted field, as in nofis rows
 
             'Carica reparto di cassa
             aliq = ContoStampa(Riga).RepartoCassa '--> Dato meS x poter testerARE dati ric.
@@ -208,8 +208,8 @@ Module WinEcrComMod
                         strTmp &= ", pre=" & Replace(Format(CDbl(ContoStampa(Riga).Importo), "0.00"), ",", ".")
                     End If
                     ' The description here is the raw Descrizione, uppercased and cut to lx
-                    ' characters, not the cleaned desc.
-                    strTmp = strTmp & ", des='" & Left(UCase(ContoStampa(Riga).Descrizione), CInt(lx)) & "'"
+                    ' characters, not the cleaned desc; only an apostrophe becomes a space.
+                    strTmp = strTmp & ", des='" & Left(Replace(UCase(ContoStampa(Riga).Descrizione), "'", " "), CInt(lx)) & "'"
                     If ContoStampa(Riga).NoIva = 2 Then
                         strTmp &= ",STOACC"
                     End If
@@ -219,13 +219,13 @@ Module WinEcrComMod
                     ' vend line. That line repeats the sale with the description replaced and a
                     ' flag appended.
                     If ContoStampa(Riga).NoIva = 1 Then
-                        strTmp = Replace(strTmp, UCase(ContoStampa(Riga).Descrizione), "OMAGGIO")
+                        strTmp = Replace(strTmp, Replace(UCase(ContoStampa(Riga).Descrizione), "'", " "), "OMAGGIO")
                         Stringa &= strTmp & ",OMAGGIO"
                         Stringa &= vbCrLf
                     End If
 
                     If ContoStampa(Riga).NoIva = 3 Then
-                        strTmp = Replace(strTmp, UCase(ContoStampa(Riga).Descrizione), "BUONO MONOUSO")
+                        strTmp = Replace(strTmp, Replace(UCase(ContoStampa(Riga).Descrizione), "'", " "), "BUONO MONOUSO")
                         Stringa &= strTmp & ",BUOMON"
                         Stringa &= vbCrLf
                     End If
@@ -333,7 +333,7 @@ Module WinEcrComMod
                     ' Each CRLF-separated line of Appendice becomes one attachment row.
                     Dim arrApp() As String = Split(Appendice, vbCrLf)
                     For Each rig As String In arrApp
-                        Stringa &= "alleg riga='" & rig & "'" & vbCrLf
+                        Stringa &= "alleg riga='" & Replace(rig, "'", " ") & "'" & vbCrLf
                     Next
                 End If
                 If Barcode <> "" Then
@@ -403,9 +403,9 @@ Module WinEcrComMod
             If Len(Appo) > LMax Then
                 pTot = InStrRev(Appo, " ") ' Ultimo spazio!!!
                 If pTot = 0 Then 'Non ci sono spazi. Tronca secco
-                    pTot = LMax
+                    pTot = LMax + 1
                 End If
-                strA = RTrim$(Left$(Appo, pTot))
+                strA = RTrim$(Left$(Appo, pTot - 1))
                 strB = Mid(Appo, pTot)
                 If strB = "---" Then strB = ""
                 If Len(strA) + Len(strB) <= LMax Then
