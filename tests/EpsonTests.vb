@@ -245,6 +245,11 @@ Public Class EpsonTests
         Assert.Equal(-1, Esito.Esito)
         Assert.Equal(Apertura.Concat({Voce("CAFFE", 110), "1075019011008000091ABC-123", "10780130101" & Testo("Grazie", 40),
                      "10780130201" & Testo("Arrivederci", 40), "113501LOTT1234" & Space(12), Pagamento("CONTANTI", 110, "0001")}), Cassa.Comandi())
+        ' A refused barcode stops the receipt: no appendix, no payment.
+        Cassa.Rifiuta = "1075"
+        Cassa.CodiceErrore = "01"
+        Assert.Equal(CInt(ECRErrors.StampanteInErrore), Driver.StampaScontrino({Riga(1, "Caffe", 1.1), Riga(-2, "Contanti", 1.1)}, "Grazie", "ABC-123").Esito)
+        Assert.Equal("1075019011008000091ABC-123", Cassa.Comandi().Last())
     End Sub
 
     <Fact>

@@ -296,9 +296,10 @@ Prova:
             Case Else
                 ' Status 0 over Ethernet reconnects from Prova, using the same Tentativi budget as
                 ' the connect retries. Over serial, or once that budget is spent, the result is
-                ' UnknownError.
+                ' UnknownError. Errors are trapped again, as on the first connect.
                 If Registratore.Connessione = ConnectionType.Ethernet And Esito = 0 Then
                     If Tentativi < 4 Then
+                        On Error Resume Next
                         LanECR.Disconnect(True)
                         LanECR.Close()
                         Aspetta(1000)
@@ -1139,6 +1140,7 @@ ProvaLan:
             Case Else
                 If Registratore.Connessione = ConnectionType.Ethernet And ESito = 0 Then
                     If Tentativi < 4 Then
+                        On Error Resume Next
                         LanECR.Disconnect(True)
                         LanECR.Close()
                         Aspetta(1000)
@@ -1795,7 +1797,7 @@ EndIt:
             Descrizione = Mid(Descrizione, InStr(Descrizione, "1001") + 4, 10)
         End If
 
-        If Len(Descrizione = 10) Then
+        If Len(Descrizione) = 10 Then
             ' The date is built as dd/MM/yyyy HH:mm with the year as 2000 + yy. A text that IsDate
             ' rejects becomes empty, with UnknownError.
             RitornoDaFunzione.Dati = Mid(Descrizione, 1, 2) & "/" & Mid(Descrizione, 3, 2) & "/" & 2000 + Val(Mid(Descrizione, 5, 2)) & " " & Mid(Descrizione, 7, 2) & ":" & Mid(Descrizione, 9, 2)
@@ -1851,8 +1853,8 @@ EndIt:
         Select Case ritorno
             Case 0, 7
                 StatoFisc = -1
-            ' After these sends StatoFisc stays 0 even when all of them succeed, so the caller
-            ' does not go on in this pass. Over Ethernet the receipt and document functions then
+            ' After these sends StatoFisc keeps the 1009 result: -1 after "00" lets the caller go
+            ' on, otherwise it stays 0 and over Ethernet the receipt and document functions
             ' reconnect and check again; over serial they report UnknownError.
             Case 1 To 4
 

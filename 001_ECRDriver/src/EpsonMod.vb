@@ -388,7 +388,7 @@ ComandoLiberoEpson_Error:
                     End Select
                     GoTo ScontrinoEpsonFP_Error
                 End If
-                On Error GoTo 0
+                On Error GoTo ScontrinoEpsonFP_Error
             End With
         Else
             ' Same connect sequence as in ComandoLiberoEpson.
@@ -426,7 +426,7 @@ ComandoLiberoEpson_Error:
                             End If
                         End If
                         ' Gestione degli Errori *
-                        On Error GoTo 0
+                        On Error GoTo ScontrinoEpsonFP_Error
                         GoTo connect
                     Else
                         If counterConnessione < 4 Then
@@ -884,12 +884,12 @@ connectionOK2:
                         ChiusuraEsplicita = True
                         Dim W_DescPagamento As String = UCase(ContoStampa(i).Descrizione)
                         Dim WReparoPag As Short = ContoStampa(i).RepartoCassa
-                        StringaCassa = Left(W_DescPagamento & Space(25), 25)
-                        StringaCassa = StringaCassa & Right("000000000" & Format(ContoStampa(i).Importo * 100, "0"), 9)
-                        StringaCassa = "108401" & StringaCassa & "0001"
                         If W_DescPagamento = "" Then
                             W_DescPagamento = "CONTANTI"
                         End If
+                        StringaCassa = Left(W_DescPagamento & Space(25), 25)
+                        StringaCassa = StringaCassa & Right("000000000" & Format(ContoStampa(i).Importo * 100, "0"), 9)
+                        StringaCassa = "108401" & StringaCassa & "0001"
                         res = InviaEpson(StringaCassa, False)
                         If res = 22 Then
                             ScontrinoEpsonFP.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
@@ -980,6 +980,8 @@ connectionOK2:
                                     W_DescPagamento = "CONTANTI"
                                 End If
                         End Select
+                        ' A blank description takes the default set above.
+                        If Trim(Mid(StringaCassa, 7, 25)) = "" Then Mid(StringaCassa, 7, 25) = Left(W_DescPagamento & Space(25), 25)
 
 
                         res = InviaEpson(StringaCassa, False)
@@ -1495,7 +1497,12 @@ ConnectionError:
                     .StopBits = Registratore.StopBits
 
 
+                    Err.Clear()
                     .Open()
+                    If Err.Number <> 0 Then
+                        ScriviDisplayEpsonFP.Esito = ECRErrors.PortaNONValida
+                        GoTo ScriviDisplayEpsonFP_Error
+                    End If
                 End With
             End If
         Else
@@ -2287,7 +2294,7 @@ StampaGiornaleDiFondoEpsonFP_Error:
         End If
 
 
-        If Len(StringaEco = 10) <> 0 Then
+        If Len(StringaEco) = 10 Then
             LeggiDataCassaEpsonFP.Dati = Mid(StringaEco, 1, 2) & "/" & Mid(StringaEco, 3, 2) & "/" & 2000 + Val(Mid(StringaEco, 5, 2)) & " " & Mid(StringaEco, 7, 2) & ":" & Mid(StringaEco, 9, 2)
             If IsDate(LeggiDataCassaEpsonFP.Dati) Then
                 LeggiDataCassaEpsonFP.Esito = ECRErrors.EsitoOK
