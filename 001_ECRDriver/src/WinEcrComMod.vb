@@ -245,7 +245,7 @@ Module WinEcrComMod
                     ' The sign of Importo is dropped; only its absolute value is sent.
                     Stringa &= "sconto val=" & Replace(Format(Math.Abs(ContoStampa(Riga).Importo), "0.00"), ",", ".") & vbCrLf
 
-                Case 5 'Sovrapprezzo
+                Case 5 'Sconto a importo
                     If CkSubt Then Stringa &= "subt" & vbCrLf
                     Stringa &= "sconto val=" & Replace(Format(Math.Abs(ContoStampa(Riga).Importo), "0.00"), ",", ".") & vbCrLf
 
