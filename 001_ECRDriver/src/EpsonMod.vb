@@ -388,7 +388,7 @@ ComandoLiberoEpson_Error:
                     End Select
                     GoTo ScontrinoEpsonFP_Error
                 End If
-                On Error GoTo ScontrinoEpsonFP_Error
+                On Error GoTo Errore
             End With
         Else
             ' Same connect sequence as in ComandoLiberoEpson.
@@ -426,7 +426,7 @@ ComandoLiberoEpson_Error:
                             End If
                         End If
                         ' Gestione degli Errori *
-                        On Error GoTo ScontrinoEpsonFP_Error
+                        On Error GoTo Errore
                         GoTo connect
                     Else
                         If counterConnessione < 4 Then
@@ -1115,6 +1115,12 @@ connectionOK2:
 
             GDFE = False
         End If
+        GoTo ScontrinoEpsonFP_Error
+
+Errore:
+        ' A runtime error after connecting, such as a failed send, ends the handler and closes
+        ' the link below.
+        Resume ScontrinoEpsonFP_Error
 
 ScontrinoEpsonFP_Error:
         ' Disabilito la gestione degli errori
