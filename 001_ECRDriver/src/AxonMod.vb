@@ -1,5 +1,3 @@
-Imports ECRDriver.ECRStructure
-
 Module AxonMod
     Private Registratore As ECRStructure
     Public Declare Function ShellExecute Lib "shell32.dll" _
@@ -407,7 +405,7 @@ ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
         TxT = Replace(StringaNF, vbLf, "")
         Dim Righe() As String
 
-        Dim i As Integer, y As Integer
+        Dim i As Integer
         Dim Riga1 As String = ""
 
         Dim Larghezza As Int16 = 40
