@@ -519,7 +519,7 @@ Module WinEcrComMod
     Public Function InviaWinECRCom(ByVal Stringa As String, Optional ByVal PerTest As Boolean = False) As Short
         Dim Ritorno As Short = -1  'Gestione errori
 
-        Dim aExt, SendFile As String
+        Dim aExt As String
         aExt = ".dat"
         Dim DirSend As String = Registratore.TicketsPath
         If MyRight(DirSend, 1) <> "\" Then DirSend = DirSend & "\"
