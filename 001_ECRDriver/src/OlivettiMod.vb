@@ -1,5 +1,3 @@
-Imports System.Windows.Forms
-
 Module OlivettiMod
     Dim Registratore As ECRStructure
 
