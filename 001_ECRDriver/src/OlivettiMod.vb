@@ -8,11 +8,11 @@ Module OlivettiMod
 
         Dim ris As ErroriECRStru
         ris = Nothing
-        ris.Esito = -1
+        ris.Esito = ECRErrors.EsitoOK
 
         ' Test mode keeps the raw reply in the exchange, but only Esito is returned to the caller.
         Dim Esito As ErroriECRStru = InviaElaExecute(ComandoLibero & vbCrLf, True)
-        If Esito.Esito = -1 Then
+        If Esito.Esito = ECRErrors.EsitoOK Then
         End If
         ris.Esito = Esito.Esito
 
@@ -35,10 +35,10 @@ Module OlivettiMod
             ' after the ;4 one succeeds, and it is also repeated at the top of the receipt batch.
             mStr = "5369;4;" & MyRight("0000" & Val(ResoRT_Chiusura), 4) & MyRight("0000" & Val(ResoRT_nScontrino), 4) & ";" & Format(ResoRT_Data, "ddMMyyyy") & ";;1;;Merce resa, prego;8" & vbCrLf
             ris = InviaElaExecute(mStr)
-            If ris.Esito = -1 Then
+            If ris.Esito = ECRErrors.EsitoOK Then
                 mStr = "5369;1;" & MyRight("0000" & Val(ResoRT_Chiusura), 4) & MyRight("0000" & Val(ResoRT_nScontrino), 4) & ";" & Format(ResoRT_Data, "ddMMyyyy") & ";;1;;Merce resa, prego;8" & vbCrLf
                 ris = InviaElaExecute(mStr)
-                If ris.Esito <> -1 Then Return ris
+                If ris.Esito <> ECRErrors.EsitoOK Then Return ris
                 Stringa = Stringa & mStr
             Else
                 Return ris
@@ -175,7 +175,7 @@ Module OlivettiMod
 
         ' The closure number, receipt number and serial are filled in only on success with RT = 1.
         ' Reading the serial takes a second exchange with the device.
-        If Registratore.RT = 1 AndAlso ris.Esito = -1 Then
+        If Registratore.RT = 1 AndAlso ris.Esito = ECRErrors.EsitoOK Then
             ris.Chiusura = esito.Chiusura
             ris.nDocumento = esito.nDocumento
             ris.Matricola = GetMatricola_Olivetti()
@@ -190,7 +190,7 @@ Module OlivettiMod
     Public Function Annullo_Olivetti(ByRef Registratoreset As ECRStructure, ByVal DataAnnullo As Date, ByVal Chiusura As Integer, ByVal nScontrino As Integer) As ErroriECRStru
         Dim ris As ErroriECRStru
         ris = Nothing
-        ris.Esito = 0
+        ris.Esito = ECRErrors.NONEseguito
 
         Registratore = Registratoreset
 
@@ -198,7 +198,7 @@ Module OlivettiMod
         ' Esito stays 0.
         Dim Stringa As String = "5368;4;1;;" & MyRight("0000" & Val(Chiusura), 4) & MyRight("0000" & Val(nScontrino), 4) & ";" & Format(DataAnnullo, "ddMMyyyy") & ";;Scontrino annullato;8" & vbCrLf
 
-        If InviaElaExecute(Stringa).Esito = -1 Then
+        If InviaElaExecute(Stringa).Esito = ECRErrors.EsitoOK Then
             Stringa = "5368;1;1;;" & MyRight("0000" & Val(Chiusura), 4) & MyRight("0000" & Val(nScontrino), 4) & ";" & Format(DataAnnullo, "ddMMyyyy") & ";;Scontrino annullato;8" & vbCrLf
             ris = InviaElaExecute(Stringa)
         End If
@@ -219,7 +219,7 @@ Module OlivettiMod
 
         ' Text that is blank after removing line breaks counts as success, and nothing is sent.
         If Trim(Replace(NonFiscale, vbCr, "")) = "" Then
-            ris.Esito = -1
+            ris.Esito = ECRErrors.EsitoOK
         Else
             '*******************************************
             '*********** Apro NON FISCALE **************
@@ -339,7 +339,7 @@ Module OlivettiMod
 
         Dim Esito As ErroriECRStru = InviaElaExecute("5300;1" & vbCrLf, True)
         ris.Esito = Esito.Esito
-        If Esito.Esito = -1 Then
+        If Esito.Esito = ECRErrors.EsitoOK Then
             '*** Stato ***
             Dim Righe() As String, Dati() As String, Riga As String
             Righe = Split(Esito.Dati, vbCrLf)
@@ -374,7 +374,7 @@ Module OlivettiMod
         ' The serial number is read with a separate query. It comes from the same field position
         ' of the reply.
         Esito = InviaElaExecute("5300;2" & vbCrLf, True)
-        If Esito.Esito = -1 Then
+        If Esito.Esito = ECRErrors.EsitoOK Then
             '*** Stato ***
             Dim Righe() As String, Dati() As String, Riga As String
             Righe = Split(Esito.Dati, vbCrLf)
@@ -399,7 +399,7 @@ Module OlivettiMod
         ' Unlike the other entry points, this one does not set Registratore. It relies on the
         ' DriverPath from the previous call.
         Dim Esito As ErroriECRStru = InviaElaExecute("5300;2" & vbCrLf, True)
-        If Esito.Esito = -1 Then
+        If Esito.Esito = ECRErrors.EsitoOK Then
             '*** Stato ***
             Dim Righe() As String, Dati() As String, riga As String
             Righe = Split(Esito.Dati, vbCrLf)
@@ -418,7 +418,7 @@ Module OlivettiMod
     Public Function InviaElaExecute(Stringa As String, Optional Test As Boolean = False) As ErroriECRStru
         Dim ris As ErroriECRStru
         ris = Nothing
-        ris.Esito = 0
+        ris.Esito = ECRErrors.NONEseguito
 
 
         ' If DriverPath does not exist, nothing is sent and Esito stays 0.
@@ -488,7 +488,7 @@ Module OlivettiMod
                             'Uso un controllo veloce per capire se il file contiene l'esito OK e nel caso faccio una ricerca attenta
                             Dim Risp As String = IO.File.ReadAllText(Pathout)
                             If InStr(Risp, "ESITO : OK") > 0 Then
-                                ris.Esito = -1
+                                ris.Esito = ECRErrors.EsitoOK
                                 If Not Test Then
                                     If InStr(Risp, "Numero Scontrino :") > 0 Then
                                         ' InStr points at the start of the 18-character label, so
@@ -508,7 +508,7 @@ Module OlivettiMod
                                     ris.Dati = Risp
                                 End If
                             Else
-                                ris.Esito = 0
+                                ris.Esito = ECRErrors.NONEseguito
                             End If
                             Exit While
                         End If
