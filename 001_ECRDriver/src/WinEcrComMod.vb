@@ -31,10 +31,10 @@ Module WinEcrComMod
         Stringa = ComandoLibero & vbCrLf
         Errore.Esito = InviaWinECRCom(Stringa)
         ' InviaWinECRCom returns only -1 or 5, so this mapping keeps its result unchanged.
-        If Errore.Esito <> -1 Then
-            Errore.Esito = 5
+        If Errore.Esito <> ECRErrors.EsitoOK Then
+            Errore.Esito = ECRErrors.ECRinErrore
         Else
-            Errore.Esito = -1
+            Errore.Esito = ECRErrors.EsitoOK
         End If
         Return Errore
     End Function
@@ -94,7 +94,7 @@ Module WinEcrComMod
                 Stringa &= "Chiave Reg" & vbCrLf
                 ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Comando:" & Environment.NewLine & Stringa)
                 Esito = InviaWinECRCom(Stringa, True)
-                If Esito = -1 Then
+                If Esito = ECRErrors.EsitoOK Then
                     stsf = Environment.TickCount
                     ' Each reply file is awaited for at most 1000 ms of TickCount. If it does not
                     ' appear, the related Errore fields stay unset.
@@ -353,7 +353,7 @@ Module WinEcrComMod
             Errore.Esito = InviaWinECRCom(Stringa)
             ' On failure the queried serial, closure and document are cleared, so the caller never
             ' gets values from a receipt that was not confirmed.
-            If Errore.Esito <> -1 Then
+            If Errore.Esito <> ECRErrors.EsitoOK Then
                 Errore.Matricola = ""
                 Errore.Chiusura = ""
                 Errore.nDocumento = ""
@@ -384,7 +384,7 @@ Module WinEcrComMod
         Appo = Replace(StringaNF, vbLf, "")
         ' Text that is empty or only line breaks and spaces returns Esito 0 and sends nothing.
         If Trim(Replace(Appo, vbCr, "")) = "" Then
-            Errore.Esito = 0
+            Errore.Esito = ECRErrors.NONEseguito
             Return Errore
         End If
 
@@ -517,7 +517,7 @@ Module WinEcrComMod
     ''' function sets Registratore before calling here, because the paths are read from it.
     ''' </summary>
     Public Function InviaWinECRCom(ByVal Stringa As String, Optional ByVal PerTest As Boolean = False) As Short
-        Dim Ritorno As Short = -1  'Gestione errori
+        Dim Ritorno As Short = ECRErrors.EsitoOK  'Gestione errori
 
         Dim aExt As String
         aExt = ".dat"
@@ -602,9 +602,9 @@ Module WinEcrComMod
                             l = StreamTmp.BaseStream.Length
                             StreamTmp.Close()
                             If l <> 0 Then
-                                Ritorno = 5 'Errore di protocollo...
+                                Ritorno = ECRErrors.ECRinErrore 'Errore di protocollo...
                             Else
-                                Ritorno = -1 'Tutto OK
+                                Ritorno = ECRErrors.EsitoOK 'Tutto OK
                             End If
                             Exit While
                         Catch
@@ -619,7 +619,7 @@ Module WinEcrComMod
 
                     'controlla errore di timeout
                     If stsf + dTime < TimeGet() Then
-                        Ritorno = 5
+                        Ritorno = ECRErrors.ECRinErrore
                         Exit While
                     End If
                 End While
@@ -627,7 +627,7 @@ Module WinEcrComMod
             End If
 
         Catch
-            Ritorno = 5 'Scambio file fallito (cartelle mancanti o non scrivibili)
+            Ritorno = ECRErrors.ECRinErrore 'Scambio file fallito (cartelle mancanti o non scrivibili)
         End Try
 
         InviaWinECRCom = Ritorno
@@ -646,7 +646,7 @@ Module WinEcrComMod
         Registratore = Registratoreset
 
         '---------------------------------------------------------
-        Ritorno.Esito = -1
+        Ritorno.Esito = ECRErrors.EsitoOK
         If File.Exists(TmpDir & "\RetDitron.TXT") Then
             Try
                 File.Delete(TmpDir & "\RetDitron.TXT")
@@ -677,7 +677,7 @@ Module WinEcrComMod
 
         ' Status checks continue only if the first query's command was accepted. An empty serial
         ' number then gives Esito 5.
-        If Esito = -1 Then
+        If Esito = ECRErrors.EsitoOK Then
             Stsf = Environment.TickCount
             While (Stsf + 1000 > Environment.TickCount)
                 Try
@@ -730,7 +730,7 @@ Module WinEcrComMod
                 ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Comando:" & Environment.NewLine & Stringa)
                 Esito = InviaWinECRCom(Stringa, True)
 
-                If Esito = -1 Then
+                If Esito = ECRErrors.EsitoOK Then
                     'Attende la risposta dal Ditron...
                     Stsf = Environment.TickCount
                     While (Stsf + 1000 > Environment.TickCount)
@@ -761,7 +761,7 @@ Module WinEcrComMod
                     ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Comando:" & Environment.NewLine & Stringa)
                     Esito = InviaWinECRCom(Stringa, True)
 
-                    If Esito = -1 Then
+                    If Esito = ECRErrors.EsitoOK Then
                         'Attende la risposta dal Ditron...
                         Stsf = Environment.TickCount
                         ' Pending files are read at most once without waiting. Only an exception
@@ -790,7 +790,7 @@ Module WinEcrComMod
                     Ritorno.Esito = Esito
                 End If
             Else
-                Ritorno.Esito = 5 'non ho ricevuto risposta
+                Ritorno.Esito = ECRErrors.ECRinErrore 'non ho ricevuto risposta
             End If
         Else
             Ritorno.Esito = Esito
@@ -807,7 +807,7 @@ Module WinEcrComMod
         Dim ComandoC As String
         Dim StreamTmp As StreamReader
 
-        Ritorno.Esito = 0
+        Ritorno.Esito = ECRErrors.NONEseguito
         Registratore = Registratoreset
 
         Dim Esito As Short, TmpReadStr As String
@@ -826,7 +826,7 @@ Module WinEcrComMod
 
         Dim stsf As Long
         TmpReadStr = ""
-        If Esito = -1 Then
+        If Esito = ECRErrors.EsitoOK Then
             'Attende la risposta dal Ditron...
             stsf = Environment.TickCount
             While (stsf + 1000 > Environment.TickCount)
@@ -857,8 +857,8 @@ Module WinEcrComMod
                 ' The void itself uses the full wait, not the short query wait.
                 Esito = InviaWinECRCom(ComandoC)
 
-                If Esito = -1 Then
-                    Ritorno.Esito = -1
+                If Esito = ECRErrors.EsitoOK Then
+                    Ritorno.Esito = ECRErrors.EsitoOK
                 End If
 
             End If
@@ -872,7 +872,7 @@ Module WinEcrComMod
         Dim ComandoC As String
         Dim Esito As Short
 
-        Ritorno.Esito = 0
+        Ritorno.Esito = ECRErrors.NONEseguito
 
         Registratore = Registratoreset
 
@@ -892,8 +892,8 @@ Module WinEcrComMod
         ComandoC &= "CHIUS" & vbCrLf
 
         Esito = InviaWinECRCom(ComandoC)
-        If Esito = -1 Then
-            Ritorno.Esito = -1
+        If Esito = ECRErrors.EsitoOK Then
+            Ritorno.Esito = ECRErrors.EsitoOK
         End If
         'Lo posso fare solo se ricevevo .err!! Nello scontrino RT gli dico che è annullo e non wagerro lo scontrino nel file scontrino.DAT
         Return Ritorno
