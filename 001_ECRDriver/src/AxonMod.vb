@@ -517,7 +517,7 @@ ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
 
     Public Function InviaAxon(ByVal Stringa As String, Optional ByVal AspettaRisposta As Boolean = False) As Int16
 
-        InviaAxon = 0
+        InviaAxon = ECRErrors.NONEseguito
 
         ' For Ethernet connections the library is tried first. If it throws, execution falls
         ' through to the file exchange below rather than returning an error.
