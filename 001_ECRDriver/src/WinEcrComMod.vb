@@ -137,16 +137,16 @@ Module WinEcrComMod
 
             If ResoRT Then
 
-                Dim Chiusura As String = Format(ResoRT_Data, "ddMMyy")
+                Dim Data As String = Format(ResoRT_Data, "ddMMyy")
 
-                Dim Matricola As String = Right("0000" & CStr(ResoRT_Chiusura), 4)
+                Dim Chiusura As String = Right("0000" & CStr(ResoRT_Chiusura), 4)
                 Dim Documento As String = Right("0000" & CStr(ResoRT_nScontrino), 4)
 
                 Stringa &= "INP TERM=180" & vbCrLf
                 Stringa &= "INP TERM=145" & vbCrLf
                 Stringa &= "INP ALFA='" & ResoRT_Matricola & "', TERM=145" & vbCrLf
-                Stringa &= "INP ALFA='" & Matricola & Documento & "', TERM=145" & vbCrLf
-                Stringa &= "INP NUM=" & Chiusura & ", TERM=145" & vbCrLf
+                Stringa &= "INP ALFA='" & Chiusura & Documento & "', TERM=145" & vbCrLf
+                Stringa &= "INP NUM=" & Data & ", TERM=145" & vbCrLf
                 Stringa &= "CLEAR" & vbCrLf
             End If
 
