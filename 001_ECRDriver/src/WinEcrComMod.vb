@@ -50,7 +50,7 @@ Module WinEcrComMod
 
         Dim nr As Integer
         Dim Desc1 As String
-        Dim aliq As Short, Esito As Short
+        Dim Rep As Short, Esito As Short
         Dim IvaAdded As Boolean
         Dim CkSubt As Boolean
         Dim desc As String
@@ -181,17 +181,17 @@ Module WinEcrComMod
             desc = Replace(PulisciStr(desc), "'", " ") ' an apostrophe would end the quoted field, as in nofis rows
 
             'Carica reparto di cassa
-            aliq = ContoStampa(Riga).RepartoCassa '--> Dato meS x poter testerARE dati ric.
+            Rep = ContoStampa(Riga).RepartoCassa '--> Dato meS x poter testerARE dati ric.
             ' A department or payment type below 1 is forced to 1. The same rule is applied to
             ' transport and closure rows.
-            If aliq < 1 Then aliq = 1
+            If Rep < 1 Then Rep = 1
 
             'Identifica riga
             Select Case ContoStampa(Riga).Tipo
                 Case 1 'Articolo
                     CkSubt = False
                     Dim strTmp As String = ""
-                    strTmp = "vend rep=" & aliq
+                    strTmp = "vend rep=" & Rep
                     If QtaEsplicita Then
                         ' The unit price is Importo/Quantita. For example, Importo 7.50 with
                         ' Quantita 3 gives pre=2.50 and qty=3.000. Comma separators from the
@@ -251,9 +251,9 @@ Module WinEcrComMod
 
                 Case 6 'Spese di trasporto...
                     If CkSubt Then Stringa &= "subt" & vbCrLf
-                    aliq = ContoStampa(Riga).RepartoCassa
-                    If aliq < 1 Then aliq = 1
-                    Stringa &= "vend rep=" & aliq
+                    Rep = ContoStampa(Riga).RepartoCassa
+                    If Rep < 1 Then Rep = 1
+                    Stringa &= "vend rep=" & Rep
                     Stringa &= ", pre=" & Replace(Format(CDbl(ContoStampa(Riga).Importo), "0.00"), ",", ".")
                     ' The transport description is prefixed with Quantita followed by "%".
                     Stringa &= ", des='" & CStr(ContoStampa(Riga).Quantita) & "% " & desc & "'"
@@ -293,14 +293,14 @@ Module WinEcrComMod
                             IvaAdded = True
 
                             desc = UCase(ContoStampa(Riga).Descrizione)
-                            aliq = ContoStampa(Riga).RepartoCassa
-                            If aliq < 1 Then aliq = 1
+                            Rep = ContoStampa(Riga).RepartoCassa
+                            If Rep < 1 Then Rep = 1
                             ' Amounts of 0.005 or less close with the payment type alone, without
                             ' an amount.
                             If ContoStampa(Riga).Importo > 0.005 Then
-                                Stringa &= "chius T=" & aliq & ", imp=" & Replace(Format(ContoStampa(Riga).Importo, "0.00"), ",", ".") & vbCrLf
+                                Stringa &= "chius T=" & Rep & ", imp=" & Replace(Format(ContoStampa(Riga).Importo, "0.00"), ",", ".") & vbCrLf
                             Else
-                                Stringa &= "chius T=" & aliq & vbCrLf
+                                Stringa &= "chius T=" & Rep & vbCrLf
                             End If
                         End If
                     Else
