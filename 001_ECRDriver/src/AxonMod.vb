@@ -61,7 +61,7 @@ ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
         Dim Totale1 As String = ""
         Dim TotaleInteri As Integer
         Dim Rep As Int16
-        Dim Metodo As Boolean
+        Dim DopoSubtotale As Boolean
         Dim ABuono As Boolean
 
         ' Options are ';'-separated positions: 0 fast print, 1 drawer, 2 buffered print, 3
@@ -145,7 +145,7 @@ ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
             Totale1 = Totale1 & "q/2" & vbCrLf ''apertura cassetto Ingresso secondo cassetto
         End If
         TotaleInteri = UBound(ContoStampa)
-        Metodo = False
+        DopoSubtotale = False
         ABuono = False
 
         Dim Riga1 As String = ""
@@ -259,7 +259,7 @@ ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
             If Rep < 1 Then Rep = 1
             Select Case ContoStampa(i).Tipo
                 Case 1 'Articolo
-                    Metodo = False
+                    DopoSubtotale = False
                     Dim natura As String = "S"
                     ' The nature is B when NoIva is 2, N on a return, and S otherwise.
                     If ContoStampa(i).NoIva = 2 Then
@@ -305,30 +305,30 @@ ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
                         Totale1 = Totale1 & "/" & Rep & "/" & Replace(Format(ContoStampa(i).Aliquota, "0.0"), ",", ".") & "/" & vbCrLf
                     End If
                 Case 2 'Commento
-                    Metodo = False
+                    DopoSubtotale = False
                     ' Comment lines are indented by four spaces and then cut to Lnf characters.
                     Totale1 = Totale1 & "7/1/1/" & Left(Space(4) & UCase(Riga1), Lnf) & "/" & vbCrLf
                 Case 3 'Subtotale
                     ' After a subtotal, each discount is preceded by "U/" and sent with subtotal
                     ' flag 1. Items, comments and fidelity lines clear this state, but discounts
                     ' do not, so consecutive discounts all apply to the subtotal.
-                    Metodo = True
+                    DopoSubtotale = True
                 Case 4 'Sconto/Maggiorazione a Imorto
-                    If Metodo = True Then
+                    If DopoSubtotale = True Then
                         Totale1 = Totale1 & "U/" & vbCrLf
                         Totale1 = Totale1 & "4/" & Replace(Format(System.Math.Abs(ContoStampa(i).Importo), "0.00"), ",", ".") & "/" & "Abbuono" & "//0/1/1/" & vbCrLf
                     Else
                         Totale1 = Totale1 & "4/" & Replace(Format(System.Math.Abs(ContoStampa(i).Importo), "0.00"), ",", ".") & "/" & "Abbuono" & "//0/0/1/" & vbCrLf
                     End If
                 Case 5 'Sconto a importo
-                    If Metodo = True Then
+                    If DopoSubtotale = True Then
                         Totale1 = Totale1 & "U/" & vbCrLf
                         Totale1 = Totale1 & "4/" & Replace(Format(System.Math.Abs(ContoStampa(i).Importo), "0.00"), ",", ".") & "/" & "Sconto" & "//0/1/1/" & vbCrLf
                     Else
                         Totale1 = Totale1 & "4/" & Replace(Format(System.Math.Abs(ContoStampa(i).Importo), "0.00"), ",", ".") & "/" & "Sconto" & "//0/0/1/" & vbCrLf
                     End If
                 Case 6 'Sconto a percentuale
-                    If Metodo = True Then
+                    If DopoSubtotale = True Then
                         Totale1 = Totale1 & "U/" & vbCrLf
                         ' For percentage discounts, Quantita holds the percentage and Importo the
                         ' amount. The amount is always sent as a positive value.
@@ -343,7 +343,7 @@ ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
                 Case -1
                     Continue For
                 Case -2 'codice fidelity
-                    Metodo = False
+                    DopoSubtotale = False
                     ' The barcode is sent at most once per receipt, and only when it is longer
                     ' than 13 characters. ABuono is set even when the barcode is not sent.
                     If ABuono = False Then
@@ -367,12 +367,12 @@ ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
                         End If
                     End If
                 Case -3 'fine stampa
-                    Metodo = False
+                    DopoSubtotale = False
             End Select
 
         Next
 
-        Metodo = False
+        DopoSubtotale = False
         ' On failure the serial number, closure and document number are cleared, so callers never
         ' pair an error with receipt data.
         ErroriECR_.Esito = InviaAxon(Totale1, True)
