@@ -745,14 +745,14 @@ ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
                                 ErroriECR_.Stato = Replace(Buf, "STATO = ", "")
 
                                 ' Any state other than the two known strings maps to
-                                ' Disconosciuto.
+                                ' Sconosciuto.
                                 Select Case ErroriECR_.Stato
                                     Case "IN SERVIZIO"
                                         ErroriECR_.IDStato = StatiRegistratore.InServizio
                                     Case "DISMESSA"
                                         ErroriECR_.IDStato = StatiRegistratore.Dismessa
                                     Case Else
-                                        ErroriECR_.IDStato = StatiRegistratore.Disconosciuto
+                                        ErroriECR_.IDStato = StatiRegistratore.Sconosciuto
 
                                 End Select
 
@@ -903,7 +903,7 @@ ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
         Dim Risposta As String = ScambioAxon(Reg, "READINFO:C;" & TmpDir & "\AxonInfo.txt;" & vbCrLf, True)
         Stato.Matricola = InfoAxon(Risposta, "MATRICOLA")
         Stato.Stato = InfoAxon(Risposta, "STATO")
-        Stato.IDStato = If(Stato.Stato = "IN SERVIZIO", StatiRegistratore.InServizio, If(Stato.Stato = "DISMESSA", StatiRegistratore.Dismessa, StatiRegistratore.Disconosciuto))
+        Stato.IDStato = If(Stato.Stato = "IN SERVIZIO", StatiRegistratore.InServizio, If(Stato.Stato = "DISMESSA", StatiRegistratore.Dismessa, StatiRegistratore.Sconosciuto))
         Stato.FilesPendenti = Val(InfoAxon(Risposta, "FILE XML PENDENTI"))
         Stato.OccupazioneDGFE = Val(Replace(InfoAxon(Risposta, "OCCUPAZIONE DFGE"), "%", ""))
         If Stato.Matricola <> "" Then Stato.Esito = ECRErrors.EsitoOK
@@ -913,7 +913,7 @@ ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
     ''' RT states read from the info file, as GetDescrizioneStatoRT names them.
     ''' </summary>
     Enum StatiRegistratore
-        Disconosciuto = 0
+        Sconosciuto = 0
         InServizio = 4
         Dismessa = 5
     End Enum
