@@ -149,7 +149,6 @@ ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
         ABuono = False
 
         Dim Riga1 As String = ""
-        Dim descrCorr As Int16 = 20
 
         If Registratore.RT = 1 Then
 
@@ -250,7 +249,6 @@ ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
             If ContoStampa(i).Tipo = 0 Then Exit For
             ' The zero in T0TALE keeps the literal word TOTALE out of item descriptions.
             Riga1 = Trim(Replace(UCase(ContoStampa(i).Descrizione), "TOTALE", "T0TALE"))
-            descrCorr = 20
             Dim descrVoce As Int16 = 30
             ' A slash would end the field early, so it becomes "_" as in the non-fiscal lines.
             Riga1 = Replace(PulisciStr(Riga1), "/", "_")
