@@ -56,7 +56,6 @@ Module OlivettiMod
         Dim ChShow As Boolean = False
         Dim PrimaTotaleScontato As Boolean = False
         Dim DescCliente As String = ""
-        Dim DimDesc As Short = 20
 
 
         For i As Integer = 0 To cont
@@ -66,7 +65,6 @@ Module OlivettiMod
             ' The digit zero replaces the letter O, so no description carries the literal word
             ' TOTALE.
             DescCliente = Trim(Replace(ContoStampa(i).Descrizione, "TOTALE", "T0TALE", Compare:=CompareMethod.Text))
-            DimDesc = 20
             ' Semicolons and line breaks would split the command fields and lines.
             DescCliente = PulisciStr(Replace(Replace(Replace(DescCliente, ";", " "), vbCr, " "), vbLf, " "))
 
