@@ -54,7 +54,6 @@ Module WinEcrComMod
         Dim IvaAdded As Boolean
         Dim CkSubt As Boolean
         Dim desc As String
-        Dim Contatore As Short
         Dim stsf As Long
         Dim StreamTmp2, StreamTmp As StreamReader
 
@@ -173,11 +172,9 @@ Module WinEcrComMod
         IvaAdded = False
         CkSubt = False
         desc = ""
-        Contatore = 20
         For Riga As Integer = 0 To nr
             If IsNothing(ContoStampa(Riga)) OrElse ContoStampa(Riga).Tipo = 0 Then Exit For
             desc = Trim(Replace(UCase(ContoStampa(Riga).Descrizione), "TOTALE", "T0TALE")) 'In caso di sconto globale segnato come TOTALE...
-            Contatore = 20
             desc = Replace(PulisciStr(desc), "'", " ") ' an apostrophe would end the quoted field, as in nofis rows
 
             'Carica reparto di cassa
