@@ -51,7 +51,7 @@ Module WinEcrComMod
         Dim nr As Integer
         Dim Desc1 As String
         Dim Rep As Short, Esito As Short
-        Dim IvaAdded As Boolean
+        Dim ChiusuraAggiunta As Boolean
         Dim CkSubt As Boolean
         Dim desc As String
         Dim stsf As Long
@@ -169,7 +169,7 @@ Module WinEcrComMod
         ' An empty array gives UBound -1, so no rows are processed. Processing stops at the first
         ' Nothing row or Tipo 0, and later rows are ignored.
         nr = UBound(ContoStampa, 1)
-        IvaAdded = False
+        ChiusuraAggiunta = False
         CkSubt = False
         desc = ""
         For Riga As Integer = 0 To nr
@@ -279,15 +279,15 @@ Module WinEcrComMod
                     If Not ResoRT Then
                         If Not SoloStringa Then
                             CkSubt = False
-                            If Not IvaAdded Then
+                            If Not ChiusuraAggiunta Then
                                 ' The attachment section is opened before the first closure only.
-                                ' IvaAdded then stops the end of the function from adding a second
+                                ' ChiusuraAggiunta then stops the end of the function from adding a second
                                 ' closure.
                                 If Appendice <> "" Or Barcode <> "" Then
                                     Stringa &= "alleg on" & vbCrLf
                                 End If
                             End If
-                            IvaAdded = True
+                            ChiusuraAggiunta = True
 
                             desc = UCase(ContoStampa(Riga).Descrizione)
                             Rep = ContoStampa(Riga).RepartoCassa
@@ -302,7 +302,7 @@ Module WinEcrComMod
                         End If
                     Else
                         Stringa &= "chius " & vbCrLf
-                        IvaAdded = True
+                        ChiusuraAggiunta = True
 
                     End If
 
@@ -317,7 +317,7 @@ Module WinEcrComMod
             Errore.Dati = Stringa
         Else
             CkSubt = False
-            If Not IvaAdded Then
+            If Not ChiusuraAggiunta Then
                 If Appendice <> "" Or Barcode <> "" Then
                     Stringa &= "alleg on" & vbCrLf
                 End If
