@@ -546,10 +546,10 @@ Prova:
             End If
         End If
 
-        ' iVARate is the cleaned upper-case description of the current row, and iVARateTot is its
-        ' field width.
-        Dim iVARate As String = ""
-        Dim iVARateTot As Short = 44
+        ' DescrizioneRiga is the cleaned upper-case description of the current row, and
+        ' LarghezzaCampo is its field width.
+        Dim DescrizioneRiga As String = ""
+        Dim LarghezzaCampo As Short = 44
         Dim HaTotali As Boolean = False
         Dim mmRighe As Short = 0
         Dim Variante As Boolean = False
@@ -560,18 +560,18 @@ Prova:
             If IsNothing(ContoStampa(Indice)) OrElse ContoStampa(Indice).Tipo = 0 Then Exit For
             ' TOTALE becomes T0TALE, with a zero, so no item text prints the word TOTALE; the
             ' length is unchanged.
-            iVARate = Trim(Replace(UCase(ContoStampa(Indice).Descrizione), "TOTALE", "T0TALE"))
+            DescrizioneRiga = Trim(Replace(UCase(ContoStampa(Indice).Descrizione), "TOTALE", "T0TALE"))
             ' A nonzero width option sets the field width, raised to at least 18. Example: 12
             ' gives 18, 24 stays 24, and zero keeps 44.
             If LunghezzaDescrizione Then
-                iVARateTot = LunghezzaDescrizione
-                If Not iVARateTot > 18 Then
-                    iVARateTot = 18
+                LarghezzaCampo = LunghezzaDescrizione
+                If Not LarghezzaCampo > 18 Then
+                    LarghezzaCampo = 18
                 End If
             Else
-                iVARateTot = 44
+                LarghezzaCampo = 44
             End If
-            iVARate = PulisciStr(iVARate)
+            DescrizioneRiga = PulisciStr(DescrizioneRiga)
             iRepartoAppoggio = ContoStampa(Indice).RepartoCassa
             ' Department numbers below 1 go to department 1.
             If iRepartoAppoggio < 1 Then iRepartoAppoggio = 1
@@ -590,13 +590,13 @@ Prova:
                     ' before the row.
                     If Not QtaEsplicita Then
                         If ContoStampa(Indice).Quantita = 1 Then
-                            linea = Left(iVARate & Space(iVARateTot), iVARateTot)
+                            linea = Left(DescrizioneRiga & Space(LarghezzaCampo), LarghezzaCampo)
                         Else
-                            linea = Left(ContoStampa(Indice).Quantita & " X " & iVARate & Space(iVARateTot), iVARateTot)
+                            linea = Left(ContoStampa(Indice).Quantita & " X " & DescrizioneRiga & Space(LarghezzaCampo), LarghezzaCampo)
                         End If
                     Else
-                        comando = Left(Space(2) & ContoStampa(Indice).Quantita & " x " & Format(ContoStampa(Indice).Prezzo, "0.00") & Space(iVARateTot), iVARateTot)
-                        linea = Left(iVARate & Space(iVARateTot), iVARateTot)
+                        comando = Left(Space(2) & ContoStampa(Indice).Quantita & " x " & Format(ContoStampa(Indice).Prezzo, "0.00") & Space(LarghezzaCampo), LarghezzaCampo)
+                        linea = Left(DescrizioneRiga & Space(LarghezzaCampo), LarghezzaCampo)
                         comando = "3002128" & comando
                         Esito = InviaCustom(comando)
                         If Esito = 22 Then
@@ -610,17 +610,17 @@ Prova:
                         t0 = Environment.TickCount
                     End If
                     ImpPagato = ContoStampa(Indice).Importo
-                    Dim TmpRepartoppare As Short = iVARateTot
+                    Dim LarghezzaConfigurata As Short = LarghezzaCampo
                     ' A trimmed text of up to 18 characters is sent in an 18-wide field, even when
                     ' the configured width is 44. The configured width is restored after the row.
                     If Trim(linea).Length <= 18 Then
-                        iVARateTot = 18
+                        LarghezzaCampo = 18
                         linea = Left(linea, 18)
                     End If
                     ' Layout: 31011, two-digit department, width, text, then the amount in cents
                     ' padded to nine digits. Example: department 3, width 18 and amount 2.5 give
                     ' "310110318", the text, then "000000250".
-                    comando = "31011" & Right("00" & iRepartoAppoggio, 2) & iVARateTot & linea & Right(New String("0", 9) & Format(ImpPagato * 100, "0"), 9)
+                    comando = "31011" & Right("00" & iRepartoAppoggio, 2) & LarghezzaCampo & linea & Right(New String("0", 9) & Format(ImpPagato * 100, "0"), 9)
                     ' NoIva 2 prints no sale row, only the 3001F line. NoIva 3 prints both. NoIva
                     ' 1 adds a 3001G line after the sale row.
                     If Not ContoStampa(Indice).NoIva = 2 Then
@@ -635,7 +635,7 @@ Prova:
                             GoTo EndIt
                         End If
                     End If
-                    iVARateTot = TmpRepartoppare
+                    LarghezzaCampo = LarghezzaConfigurata
                     If ContoStampa(Indice).NoIva = 3 Or ContoStampa(Indice).NoIva = 2 Then 'FUORI CAMPO
                         ' The out-of-scope and exempt lines pad the amount to 11 digits, not 9.
                         comando = "3001F" & Right(New String("0", 11) & Format(ImpPagato * 100, "0"), 11)
@@ -669,8 +669,8 @@ Prova:
                     RitornoDaFunzione.FaseScontrino = 8
                     Variante = False
                     mmRighe += 1
-                    comando = Left(Space(2) & iVARate & Space(iVARateTot), iVARateTot)
-                    comando = "3002" & "1" & iVARateTot & comando
+                    comando = Left(Space(2) & DescrizioneRiga & Space(LarghezzaCampo), LarghezzaCampo)
+                    comando = "3002" & "1" & LarghezzaCampo & comando
                     Esito = InviaCustom(comando)
                     If Esito = 22 Then
                         RitornoDaFunzione.Esito = ErroriECR.TerminalNeedReadingX
@@ -761,12 +761,12 @@ Prova:
                 Case -1
                     RitornoDaFunzione.FaseScontrino = 9
                     Variante = False
-                    iVARate = UCase(iVARate)
-                    If Not iVARate = "" Then
+                    DescrizioneRiga = UCase(DescrizioneRiga)
+                    If Not DescrizioneRiga = "" Then
                         ' Only codes of exactly 11 or 16 characters are sent, after a CF/PIVA
                         ' heading line; others are dropped without error. Example: an 11-character
                         ' code goes out as 3010F11 followed by the code.
-                        If Len(iVARate) = 11 OrElse Len(iVARate) = 16 Then
+                        If Len(DescrizioneRiga) = 11 OrElse Len(DescrizioneRiga) = 16 Then
                             mmRighe += 3
                             comando = "3002101 "
                             Esito = InviaCustom(comando)
@@ -788,7 +788,7 @@ Prova:
                                 GoTo EndIt
                             End If
 
-                            comando = "3010F" & Len(iVARate) & iVARate
+                            comando = "3010F" & Len(DescrizioneRiga) & DescrizioneRiga
                             Esito = InviaCustom(comando)
                             If Esito = 22 Then
                                 RitornoDaFunzione.Esito = ErroriECR.ErroreRegistrazioneCliente
