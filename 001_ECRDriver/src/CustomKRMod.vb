@@ -1878,8 +1878,8 @@ EndIt:
         If Counter > 99 Then Counter = 0
         Dim CHKSum As String
         Dim myNow As Long
-        Dim Formatto As String = Right("00" & Counter, 2)
-        Stringa = Chr(2) & Formatto & "0" & Stringa
+        Dim DueCifre As String = Right("00" & Counter, 2)
+        Stringa = Chr(2) & DueCifre & "0" & Stringa
         CHKSum = CreaCHKSum(Stringa)
         Stringa = Stringa & CHKSum & Chr(3)
         If Registratore.Connessione = ConnectionType.Seriale Then
@@ -2009,7 +2009,7 @@ EndIt:
     ''' StringaEco.
     ''' </summary>
     Private Function InviaCustom(ByVal Stringa As String, Optional Eco As Boolean = False) As Object
-        Dim CHKSum, Formatto As String
+        Dim CHKSum, DueCifre As String
         Dim t0 As Long
         Dim MyTimeout As Long
         Dim StringaAppoggio As String
@@ -2027,10 +2027,10 @@ Re:
 
         Counter += 1
         If Counter > 99 Then Counter = 0
-        Formatto = Right("00" & Counter, 2)
+        DueCifre = Right("00" & Counter, 2)
         ' Frame layout: STX, the two-digit counter, a literal 0, the command, two checksum digits,
         ' ETX.
-        Stringa = Chr(2) & Formatto & "0" & StringaAppoggio
+        Stringa = Chr(2) & DueCifre & "0" & StringaAppoggio
         CHKSum = CreaCHKSum(Stringa)
         Stringa = Stringa & CHKSum & Chr(3)
         ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - " & "Comando: " & Stringa)
@@ -2092,8 +2092,8 @@ Re:
                 ' An ERR reply is acknowledged first. The two characters after ERR pick the
                 ' result: 16 becomes 22 and anything else becomes 0.
                 If InStr(RispostaECR, "ERR") > 0 Then
-                    Formatto = Mid(RispostaECR, InStr(RispostaECR, "ERR") + 3, 2)
-                    If Formatto = "16" Then
+                    DueCifre = Mid(RispostaECR, InStr(RispostaECR, "ERR") + 3, 2)
+                    If DueCifre = "16" Then
                         InviaCustom = 22
                     Else
                         InviaCustom = 0
@@ -2196,8 +2196,8 @@ Re:
 
 
                 If InStr(RispostaECR, "ERR") > 0 Then
-                    Formatto = Mid(RispostaECR, InStr(RispostaECR, "ERR") + 3, 2)
-                    If Formatto = "16" Then
+                    DueCifre = Mid(RispostaECR, InStr(RispostaECR, "ERR") + 3, 2)
+                    If DueCifre = "16" Then
                         InviaCustom = 22
                     Else
                         InviaCustom = 0
