@@ -97,7 +97,7 @@ Prova:
             If Not Registratore.IPAddress = "" Then
                 ' MyPing failures use the same Tentativi budget as failed connects. After four
                 ' retries, 1000 apart here and 2000 apart after a timed-out connect, the result is
-                ' SocketConnessa.
+                ' SocketNonConnessa.
                 If MyPing(Registratore.IPAddress, 500) Then
                     Connected = False
                     LanECR = New System.Net.Sockets.Socket(Net.Sockets.AddressFamily.InterNetwork, Net.Sockets.SocketType.Stream, Net.Sockets.ProtocolType.Tcp)
@@ -129,7 +129,7 @@ Prova:
                             GoTo Prova
                         Else
                             RitornoFunz = 5
-                            RitornoDaFunzione.Esito = ErroriECR.SocketConnessa
+                            RitornoDaFunzione.Esito = ErroriECR.SocketNonConnessa
                             GoTo EndIt
                         End If
                     End If
@@ -141,7 +141,7 @@ Prova:
                         GoTo Prova
                     Else
                         RitornoFunz = 57
-                        RitornoDaFunzione.Esito = ErroriECR.SocketConnessa
+                        RitornoDaFunzione.Esito = ErroriECR.SocketNonConnessa
                         GoTo EndIt
                     End If
                 End If
@@ -255,7 +255,7 @@ Prova:
                             GoTo Prova
                         Else
                             Esito = 5
-                            RitornoDaFunzione.Esito = ErroriECR.SocketConnessa
+                            RitornoDaFunzione.Esito = ErroriECR.SocketNonConnessa
                             GoTo EndIt
                         End If
                     End If
@@ -267,7 +267,7 @@ Prova:
                         GoTo Prova
                     Else
                         Esito = 57
-                        RitornoDaFunzione.Esito = ErroriECR.SocketConnessa
+                        RitornoDaFunzione.Esito = ErroriECR.SocketNonConnessa
                         GoTo EndIt
                     End If
                 End If
@@ -1715,11 +1715,11 @@ EndIt:
                     End If
                 Loop
                 If Not Connected Then
-                    RitornoDaFunzione.Esito = ErroriECR.SocketConnessa
+                    RitornoDaFunzione.Esito = ErroriECR.SocketNonConnessa
                     GoTo EndIt
                 End If
             Else
-                RitornoDaFunzione.Esito = ErroriECR.SocketConnessa
+                RitornoDaFunzione.Esito = ErroriECR.SocketNonConnessa
                 GoTo EndIt
             End If
         End If
@@ -2632,7 +2632,7 @@ EndIt:
         FiscaleAperto = ECRErrors.StampanteAperta
         NonInAttesa = ECRErrors.StampanteOccupata
         NoIP = ECRErrors.ECRNONinRete
-        SocketConnessa = ECRErrors.ECRNONinRete
+        SocketNonConnessa = ECRErrors.ECRNONinRete
         NoPortaCom = ECRErrors.PortaNONValida
         NoProtocollo = ECRErrors.PortaNONValida
         NoPrinter_DriverNotInstalled = ECRErrors.PortaNONValida
