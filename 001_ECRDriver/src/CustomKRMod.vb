@@ -378,7 +378,7 @@ Prova:
         ' keep the previous setting.
         Dim opzioni() As String
         If Not Registratore.Options = "" Then
-            opzioni = Registratore.Options.ToString().Split(";"c)
+            opzioni = Registratore.Options.Split(";"c)
             If Not opzioni(0) = "" Then
                 Select Case opzioni(0)
                     Case "0"
@@ -1887,12 +1887,12 @@ EndIt:
             Aspetta(20)
             Dim RispostaECR As String = ""
             If Comm.BytesToRead > 0 Then
-                RispostaECR = RispostaECR & Comm.ReadExisting.ToString
+                RispostaECR = RispostaECR & Comm.ReadExisting
             End If
             myNow = TimeGet()
             While (myNow + 2000) Mod 86400000 > TimeGet
                 If Comm.BytesToRead > 0 Then
-                    RispostaECR = RispostaECR & Comm.ReadExisting.ToString
+                    RispostaECR = RispostaECR & Comm.ReadExisting
                 End If
                 If InStr(RispostaECR, Chr(3)) > 0 Or InStr(RispostaECR, Chr(21)) > 0 Then
                     Comm.Write(Chr(6))
@@ -2039,7 +2039,7 @@ Re:
         If Registratore.Connessione = ConnectionType.Seriale Then
             ' Input left over from an earlier exchange is read and dropped so it cannot be taken
             ' as this command's reply.
-            If Comm.BytesToRead > 0 Then RispostaECR = Comm.ReadExisting.ToString
+            If Comm.BytesToRead > 0 Then RispostaECR = Comm.ReadExisting
             RispostaECR = ""
 
             Try
@@ -2065,7 +2065,7 @@ Re:
             MyTimeout = IIf(Left(StringaAppoggio, 1) = "2", 10000, 0)
             While (t0 + 2000 + MyTimeout) Mod 86400000 > TimeGet
 
-                If Comm.BytesToRead > 0 Then RispostaECR = RispostaECR & Comm.ReadExisting.ToString
+                If Comm.BytesToRead > 0 Then RispostaECR = RispostaECR & Comm.ReadExisting
                 ' Reading stops as soon as ETX or NAK has arrived.
                 If InStr(RispostaECR, Chr(3)) > 0 Or InStr(RispostaECR, Chr(21)) > 0 Then
                     Exit While
@@ -2343,7 +2343,7 @@ Re:
 
         If Not Registratore.Options = "" Then
             Dim opzioni() As String
-            opzioni = Registratore.Options.ToString().Split(";"c)
+            opzioni = Registratore.Options.Split(";"c)
             If opzioni.Length > 4 Then
                 If Not opzioni(4) = "" Then
                     Select Case opzioni(4)
