@@ -49,19 +49,12 @@ Module CustomKRMod
         'ComandoLibero=è in formato 4 byte id + dati
         Dim RitornoDaFunzione As ErroriECRStru = New ErroriECRStru
         Registratore = Registratoreset
-        Dim StringaDebug As String
         Dim Tentativi As Short = 0
-        Dim esito As Short = 0
         Dim RitornoFunz As Integer
-        Dim t0 As Int64
-        t0 = Environment.TickCount
         ' Errors are trapped so that an Open failure can be read from Err.Number. Each transport
         ' turns trapping off again once the link is up.
         On Error Resume Next
-        esito = 0
         Tentativi = 0
-        Dim Ritorno As String
-        Dim IDComando As String
 
         If Registratore.Connessione = ConnectionType.Seriale Then
             With Comm
@@ -151,9 +144,6 @@ Prova:
         End If
 
         StringaEco = ""
-        StringaDebug = ""
-        Ritorno = ComandoLibero
-        IDComando = Left(Ritorno, 4)
         RitornoFunz = InviaCustom(ComandoLibero)
 
         If RitornoFunz = -1 OrElse RitornoFunz = 99 Then
@@ -197,7 +187,6 @@ EndIt:
         Dim Esito As Integer
         Dim t0 As Int64
         Dim Tentativi As Short = 0
-        Dim i As Short
         t0 = Environment.TickCount
         On Error Resume Next
         Dim comando As String
@@ -1013,7 +1002,6 @@ EndIt:
     ''' </summary>
     Public Function StampaAppendiceCustomKR(ByVal Appendice As String, ByVal Barcode As String) As Short
         Dim Esito As Short = ErroriECR.AllOK
-        Dim Colonne As Short = 44
         Dim Comando, Linea As String
         Dim Ritorno As Short
         Dim RigheApp() As String
@@ -1613,7 +1601,6 @@ EndIt:
     ''' </summary>
     Public Function ApriCassettoCustomKR(ByRef RegistratoreSet As ECRStructure) As ErroriECRStru
         Dim RitornoDaFunzione As New ErroriECRStru
-        Dim EsitoComando As Short = 0
         Registratore = RegistratoreSet
         On Error Resume Next
         Dim EsisteCollegamento As Boolean
