@@ -953,7 +953,7 @@ Prova:
         If Esito = ErroriECR.TerminalNeedReadingX Then
             RitornoDaFunzione.Esito = ErroriECR.TerminalNeedReadingX
             GoTo EndIt
-        ElseIf Not (Esito = -1 OrElse Esito = 5) Then
+        ElseIf Not (Esito = ErroriECR.AllOK OrElse Esito = 5) Then
             RitornoDaFunzione.Esito = ErroriECR.UnknownError
             GoTo EndIt
         End If
@@ -2472,7 +2472,7 @@ EndIt:
     Public Function Annullo_CustomKR(ByRef Registratoreset As ECRStructure, ByVal MatricolaAnnullo As String, ByVal DataAnnullo As Date, ByVal Chiusura As Integer, ByVal nScontrino As Integer) As ErroriECRStru
         Registratore = Registratoreset
         Dim RitornoDaFunzione As New ErroriECRStru
-        RitornoDaFunzione.Esito = 0
+        RitornoDaFunzione.Esito = ErroriECR.AllOK_withoutAction
         On Error Resume Next
         Dim EsisteCollegamento As Boolean
         If Registratore.Connessione = ConnectionType.Seriale Then
