@@ -1,6 +1,5 @@
 Imports System.IO.Ports
 Imports System.Threading.Thread
-Imports System.Runtime.InteropServices
 ''' <summary>
 ''' All functions share one SerialPort, one socket, StringaEco, Counter and the option fields, and
 ''' each public function overwrites Registratore, so two calls must never run at the same time.
