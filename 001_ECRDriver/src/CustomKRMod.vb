@@ -1,6 +1,5 @@
 Imports System.IO.Ports
 Imports System.Threading.Thread
-Imports System.Runtime.InteropServices
 ''' <summary>
 ''' All functions share one SerialPort, one socket, StringaEco, Counter and the option fields, and
 ''' each public function overwrites Registratore, so two calls must never run at the same time.
@@ -49,19 +48,12 @@ Module CustomKRMod
         'ComandoLibero=è in formato 4 byte id + dati
         Dim RitornoDaFunzione As ErroriECRStru = New ErroriECRStru
         Registratore = Registratoreset
-        Dim StringaDebug As String
         Dim Tentativi As Short = 0
-        Dim esito As Short = 0
         Dim RitornoFunz As Integer
-        Dim t0 As Int64
-        t0 = Environment.TickCount
         ' Errors are trapped so that an Open failure can be read from Err.Number. Each transport
         ' turns trapping off again once the link is up.
         On Error Resume Next
-        esito = 0
         Tentativi = 0
-        Dim Ritorno As String
-        Dim IDComando As String
 
         If Registratore.Connessione = ConnectionType.Seriale Then
             With Comm
@@ -97,7 +89,7 @@ Prova:
             If Not Registratore.IPAddress = "" Then
                 ' MyPing failures use the same Tentativi budget as failed connects. After four
                 ' retries, 1000 apart here and 2000 apart after a timed-out connect, the result is
-                ' SocketConnessa.
+                ' SocketNonConnessa.
                 If MyPing(Registratore.IPAddress, 500) Then
                     Connected = False
                     LanECR = New System.Net.Sockets.Socket(Net.Sockets.AddressFamily.InterNetwork, Net.Sockets.SocketType.Stream, Net.Sockets.ProtocolType.Tcp)
@@ -129,7 +121,7 @@ Prova:
                             GoTo Prova
                         Else
                             RitornoFunz = 5
-                            RitornoDaFunzione.Esito = ErroriECR.SocketConnessa
+                            RitornoDaFunzione.Esito = ErroriECR.SocketNonConnessa
                             GoTo EndIt
                         End If
                     End If
@@ -141,7 +133,7 @@ Prova:
                         GoTo Prova
                     Else
                         RitornoFunz = 57
-                        RitornoDaFunzione.Esito = ErroriECR.SocketConnessa
+                        RitornoDaFunzione.Esito = ErroriECR.SocketNonConnessa
                         GoTo EndIt
                     End If
                 End If
@@ -151,9 +143,6 @@ Prova:
         End If
 
         StringaEco = ""
-        StringaDebug = ""
-        Ritorno = ComandoLibero
-        IDComando = Left(Ritorno, 4)
         RitornoFunz = InviaCustom(ComandoLibero)
 
         If RitornoFunz = -1 OrElse RitornoFunz = 99 Then
@@ -197,7 +186,6 @@ EndIt:
         Dim Esito As Integer
         Dim t0 As Int64
         Dim Tentativi As Short = 0
-        Dim i As Short
         t0 = Environment.TickCount
         On Error Resume Next
         Dim comando As String
@@ -255,7 +243,7 @@ Prova:
                             GoTo Prova
                         Else
                             Esito = 5
-                            RitornoDaFunzione.Esito = ErroriECR.SocketConnessa
+                            RitornoDaFunzione.Esito = ErroriECR.SocketNonConnessa
                             GoTo EndIt
                         End If
                     End If
@@ -267,7 +255,7 @@ Prova:
                         GoTo Prova
                     Else
                         Esito = 57
-                        RitornoDaFunzione.Esito = ErroriECR.SocketConnessa
+                        RitornoDaFunzione.Esito = ErroriECR.SocketNonConnessa
                         GoTo EndIt
                     End If
                 End If
@@ -378,7 +366,7 @@ Prova:
         ' keep the previous setting.
         Dim opzioni() As String
         If Not Registratore.Options = "" Then
-            opzioni = Registratore.Options.ToString().Split(";"c)
+            opzioni = Registratore.Options.Split(";"c)
             If Not opzioni(0) = "" Then
                 Select Case opzioni(0)
                     Case "0"
@@ -546,10 +534,10 @@ Prova:
             End If
         End If
 
-        ' iVARate is the cleaned upper-case description of the current row, and iVARateTot is its
-        ' field width.
-        Dim iVARate As String = ""
-        Dim iVARateTot As Short = 44
+        ' DescrizioneRiga is the cleaned upper-case description of the current row, and
+        ' LarghezzaCampo is its field width.
+        Dim DescrizioneRiga As String = ""
+        Dim LarghezzaCampo As Short = 44
         Dim HaTotali As Boolean = False
         Dim mmRighe As Short = 0
         Dim Variante As Boolean = False
@@ -560,18 +548,18 @@ Prova:
             If IsNothing(ContoStampa(Indice)) OrElse ContoStampa(Indice).Tipo = 0 Then Exit For
             ' TOTALE becomes T0TALE, with a zero, so no item text prints the word TOTALE; the
             ' length is unchanged.
-            iVARate = Trim(Replace(UCase(ContoStampa(Indice).Descrizione), "TOTALE", "T0TALE"))
+            DescrizioneRiga = Trim(Replace(UCase(ContoStampa(Indice).Descrizione), "TOTALE", "T0TALE"))
             ' A nonzero width option sets the field width, raised to at least 18. Example: 12
             ' gives 18, 24 stays 24, and zero keeps 44.
             If LunghezzaDescrizione Then
-                iVARateTot = LunghezzaDescrizione
-                If Not iVARateTot > 18 Then
-                    iVARateTot = 18
+                LarghezzaCampo = LunghezzaDescrizione
+                If Not LarghezzaCampo > 18 Then
+                    LarghezzaCampo = 18
                 End If
             Else
-                iVARateTot = 44
+                LarghezzaCampo = 44
             End If
-            iVARate = PulisciStr(iVARate)
+            DescrizioneRiga = PulisciStr(DescrizioneRiga)
             iRepartoAppoggio = ContoStampa(Indice).RepartoCassa
             ' Department numbers below 1 go to department 1.
             If iRepartoAppoggio < 1 Then iRepartoAppoggio = 1
@@ -590,13 +578,13 @@ Prova:
                     ' before the row.
                     If Not QtaEsplicita Then
                         If ContoStampa(Indice).Quantita = 1 Then
-                            linea = Left(iVARate & Space(iVARateTot), iVARateTot)
+                            linea = Left(DescrizioneRiga & Space(LarghezzaCampo), LarghezzaCampo)
                         Else
-                            linea = Left(ContoStampa(Indice).Quantita & " X " & iVARate & Space(iVARateTot), iVARateTot)
+                            linea = Left(ContoStampa(Indice).Quantita & " X " & DescrizioneRiga & Space(LarghezzaCampo), LarghezzaCampo)
                         End If
                     Else
-                        comando = Left(Space(2) & ContoStampa(Indice).Quantita & " x " & Format(ContoStampa(Indice).Prezzo, "0.00") & Space(iVARateTot), iVARateTot)
-                        linea = Left(iVARate & Space(iVARateTot), iVARateTot)
+                        comando = Left(Space(2) & ContoStampa(Indice).Quantita & " x " & Format(ContoStampa(Indice).Prezzo, "0.00") & Space(LarghezzaCampo), LarghezzaCampo)
+                        linea = Left(DescrizioneRiga & Space(LarghezzaCampo), LarghezzaCampo)
                         comando = "3002128" & comando
                         Esito = InviaCustom(comando)
                         If Esito = 22 Then
@@ -610,17 +598,17 @@ Prova:
                         t0 = Environment.TickCount
                     End If
                     ImpPagato = ContoStampa(Indice).Importo
-                    Dim TmpRepartoppare As Short = iVARateTot
+                    Dim LarghezzaConfigurata As Short = LarghezzaCampo
                     ' A trimmed text of up to 18 characters is sent in an 18-wide field, even when
                     ' the configured width is 44. The configured width is restored after the row.
                     If Trim(linea).Length <= 18 Then
-                        iVARateTot = 18
+                        LarghezzaCampo = 18
                         linea = Left(linea, 18)
                     End If
                     ' Layout: 31011, two-digit department, width, text, then the amount in cents
                     ' padded to nine digits. Example: department 3, width 18 and amount 2.5 give
                     ' "310110318", the text, then "000000250".
-                    comando = "31011" & Right("00" & iRepartoAppoggio, 2) & iVARateTot & linea & Right(New String("0", 9) & Format(ImpPagato * 100, "0"), 9)
+                    comando = "31011" & Right("00" & iRepartoAppoggio, 2) & LarghezzaCampo & linea & Right(New String("0", 9) & Format(ImpPagato * 100, "0"), 9)
                     ' NoIva 2 prints no sale row, only the 3001F line. NoIva 3 prints both. NoIva
                     ' 1 adds a 3001G line after the sale row.
                     If Not ContoStampa(Indice).NoIva = 2 Then
@@ -635,7 +623,7 @@ Prova:
                             GoTo EndIt
                         End If
                     End If
-                    iVARateTot = TmpRepartoppare
+                    LarghezzaCampo = LarghezzaConfigurata
                     If ContoStampa(Indice).NoIva = 3 Or ContoStampa(Indice).NoIva = 2 Then 'FUORI CAMPO
                         ' The out-of-scope and exempt lines pad the amount to 11 digits, not 9.
                         comando = "3001F" & Right(New String("0", 11) & Format(ImpPagato * 100, "0"), 11)
@@ -669,8 +657,8 @@ Prova:
                     RitornoDaFunzione.FaseScontrino = 8
                     Variante = False
                     mmRighe += 1
-                    comando = Left(Space(2) & iVARate & Space(iVARateTot), iVARateTot)
-                    comando = "3002" & "1" & iVARateTot & comando
+                    comando = Left(Space(2) & DescrizioneRiga & Space(LarghezzaCampo), LarghezzaCampo)
+                    comando = "3002" & "1" & LarghezzaCampo & comando
                     Esito = InviaCustom(comando)
                     If Esito = 22 Then
                         RitornoDaFunzione.Esito = ErroriECR.TerminalNeedReadingX
@@ -761,12 +749,12 @@ Prova:
                 Case -1
                     RitornoDaFunzione.FaseScontrino = 9
                     Variante = False
-                    iVARate = UCase(iVARate)
-                    If Not iVARate = "" Then
+                    DescrizioneRiga = UCase(DescrizioneRiga)
+                    If Not DescrizioneRiga = "" Then
                         ' Only codes of exactly 11 or 16 characters are sent, after a CF/PIVA
                         ' heading line; others are dropped without error. Example: an 11-character
                         ' code goes out as 3010F11 followed by the code.
-                        If Len(iVARate) = 11 OrElse Len(iVARate) = 16 Then
+                        If Len(DescrizioneRiga) = 11 OrElse Len(DescrizioneRiga) = 16 Then
                             mmRighe += 3
                             comando = "3002101 "
                             Esito = InviaCustom(comando)
@@ -788,7 +776,7 @@ Prova:
                                 GoTo EndIt
                             End If
 
-                            comando = "3010F" & Len(iVARate) & iVARate
+                            comando = "3010F" & Len(DescrizioneRiga) & DescrizioneRiga
                             Esito = InviaCustom(comando)
                             If Esito = 22 Then
                                 RitornoDaFunzione.Esito = ErroriECR.ErroreRegistrazioneCliente
@@ -964,7 +952,7 @@ Prova:
         If Esito = ErroriECR.TerminalNeedReadingX Then
             RitornoDaFunzione.Esito = ErroriECR.TerminalNeedReadingX
             GoTo EndIt
-        ElseIf Not (Esito = -1 OrElse Esito = 5) Then
+        ElseIf Not (Esito = ErroriECR.AllOK OrElse Esito = 5) Then
             RitornoDaFunzione.Esito = ErroriECR.UnknownError
             GoTo EndIt
         End If
@@ -1013,7 +1001,6 @@ EndIt:
     ''' </summary>
     Public Function StampaAppendiceCustomKR(ByVal Appendice As String, ByVal Barcode As String) As Short
         Dim Esito As Short = ErroriECR.AllOK
-        Dim Colonne As Short = 44
         Dim Comando, Linea As String
         Dim Ritorno As Short
         Dim RigheApp() As String
@@ -1613,7 +1600,6 @@ EndIt:
     ''' </summary>
     Public Function ApriCassettoCustomKR(ByRef RegistratoreSet As ECRStructure) As ErroriECRStru
         Dim RitornoDaFunzione As New ErroriECRStru
-        Dim EsitoComando As Short = 0
         Registratore = RegistratoreSet
         On Error Resume Next
         Dim EsisteCollegamento As Boolean
@@ -1715,11 +1701,11 @@ EndIt:
                     End If
                 Loop
                 If Not Connected Then
-                    RitornoDaFunzione.Esito = ErroriECR.SocketConnessa
+                    RitornoDaFunzione.Esito = ErroriECR.SocketNonConnessa
                     GoTo EndIt
                 End If
             Else
-                RitornoDaFunzione.Esito = ErroriECR.SocketConnessa
+                RitornoDaFunzione.Esito = ErroriECR.SocketNonConnessa
                 GoTo EndIt
             End If
         End If
@@ -1878,8 +1864,8 @@ EndIt:
         If Counter > 99 Then Counter = 0
         Dim CHKSum As String
         Dim myNow As Long
-        Dim Formatto As String = Right("00" & Counter, 2)
-        Stringa = Chr(2) & Formatto & "0" & Stringa
+        Dim DueCifre As String = Right("00" & Counter, 2)
+        Stringa = Chr(2) & DueCifre & "0" & Stringa
         CHKSum = CreaCHKSum(Stringa)
         Stringa = Stringa & CHKSum & Chr(3)
         If Registratore.Connessione = ConnectionType.Seriale Then
@@ -1887,12 +1873,12 @@ EndIt:
             Aspetta(20)
             Dim RispostaECR As String = ""
             If Comm.BytesToRead > 0 Then
-                RispostaECR = RispostaECR & Comm.ReadExisting.ToString
+                RispostaECR = RispostaECR & Comm.ReadExisting
             End If
             myNow = TimeGet()
             While (myNow + 2000) Mod 86400000 > TimeGet
                 If Comm.BytesToRead > 0 Then
-                    RispostaECR = RispostaECR & Comm.ReadExisting.ToString
+                    RispostaECR = RispostaECR & Comm.ReadExisting
                 End If
                 If InStr(RispostaECR, Chr(3)) > 0 Or InStr(RispostaECR, Chr(21)) > 0 Then
                     Comm.Write(Chr(6))
@@ -2009,7 +1995,7 @@ EndIt:
     ''' StringaEco.
     ''' </summary>
     Private Function InviaCustom(ByVal Stringa As String, Optional Eco As Boolean = False) As Object
-        Dim CHKSum, Formatto As String
+        Dim CHKSum, DueCifre As String
         Dim t0 As Long
         Dim MyTimeout As Long
         Dim StringaAppoggio As String
@@ -2027,10 +2013,10 @@ Re:
 
         Counter += 1
         If Counter > 99 Then Counter = 0
-        Formatto = Right("00" & Counter, 2)
+        DueCifre = Right("00" & Counter, 2)
         ' Frame layout: STX, the two-digit counter, a literal 0, the command, two checksum digits,
         ' ETX.
-        Stringa = Chr(2) & Formatto & "0" & StringaAppoggio
+        Stringa = Chr(2) & DueCifre & "0" & StringaAppoggio
         CHKSum = CreaCHKSum(Stringa)
         Stringa = Stringa & CHKSum & Chr(3)
         ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - " & "Comando: " & Stringa)
@@ -2039,7 +2025,7 @@ Re:
         If Registratore.Connessione = ConnectionType.Seriale Then
             ' Input left over from an earlier exchange is read and dropped so it cannot be taken
             ' as this command's reply.
-            If Comm.BytesToRead > 0 Then RispostaECR = Comm.ReadExisting.ToString
+            If Comm.BytesToRead > 0 Then RispostaECR = Comm.ReadExisting
             RispostaECR = ""
 
             Try
@@ -2065,7 +2051,7 @@ Re:
             MyTimeout = IIf(Left(StringaAppoggio, 1) = "2", 10000, 0)
             While (t0 + 2000 + MyTimeout) Mod 86400000 > TimeGet
 
-                If Comm.BytesToRead > 0 Then RispostaECR = RispostaECR & Comm.ReadExisting.ToString
+                If Comm.BytesToRead > 0 Then RispostaECR = RispostaECR & Comm.ReadExisting
                 ' Reading stops as soon as ETX or NAK has arrived.
                 If InStr(RispostaECR, Chr(3)) > 0 Or InStr(RispostaECR, Chr(21)) > 0 Then
                     Exit While
@@ -2092,8 +2078,8 @@ Re:
                 ' An ERR reply is acknowledged first. The two characters after ERR pick the
                 ' result: 16 becomes 22 and anything else becomes 0.
                 If InStr(RispostaECR, "ERR") > 0 Then
-                    Formatto = Mid(RispostaECR, InStr(RispostaECR, "ERR") + 3, 2)
-                    If Formatto = "16" Then
+                    DueCifre = Mid(RispostaECR, InStr(RispostaECR, "ERR") + 3, 2)
+                    If DueCifre = "16" Then
                         InviaCustom = 22
                     Else
                         InviaCustom = 0
@@ -2196,8 +2182,8 @@ Re:
 
 
                 If InStr(RispostaECR, "ERR") > 0 Then
-                    Formatto = Mid(RispostaECR, InStr(RispostaECR, "ERR") + 3, 2)
-                    If Formatto = "16" Then
+                    DueCifre = Mid(RispostaECR, InStr(RispostaECR, "ERR") + 3, 2)
+                    If DueCifre = "16" Then
                         InviaCustom = 22
                     Else
                         InviaCustom = 0
@@ -2343,7 +2329,7 @@ Re:
 
         If Not Registratore.Options = "" Then
             Dim opzioni() As String
-            opzioni = Registratore.Options.ToString().Split(";"c)
+            opzioni = Registratore.Options.Split(";"c)
             If opzioni.Length > 4 Then
                 If Not opzioni(4) = "" Then
                     Select Case opzioni(4)
@@ -2485,7 +2471,7 @@ EndIt:
     Public Function Annullo_CustomKR(ByRef Registratoreset As ECRStructure, ByVal MatricolaAnnullo As String, ByVal DataAnnullo As Date, ByVal Chiusura As Integer, ByVal nScontrino As Integer) As ErroriECRStru
         Registratore = Registratoreset
         Dim RitornoDaFunzione As New ErroriECRStru
-        RitornoDaFunzione.Esito = 0
+        RitornoDaFunzione.Esito = ErroriECR.AllOK_withoutAction
         On Error Resume Next
         Dim EsisteCollegamento As Boolean
         If Registratore.Connessione = ConnectionType.Seriale Then
@@ -2632,7 +2618,7 @@ EndIt:
         FiscaleAperto = ECRErrors.StampanteAperta
         NonInAttesa = ECRErrors.StampanteOccupata
         NoIP = ECRErrors.ECRNONinRete
-        SocketConnessa = ECRErrors.ECRNONinRete
+        SocketNonConnessa = ECRErrors.ECRNONinRete
         NoPortaCom = ECRErrors.PortaNONValida
         NoProtocollo = ECRErrors.PortaNONValida
         NoPrinter_DriverNotInstalled = ECRErrors.PortaNONValida
