@@ -1,10 +1,5 @@
 Option Explicit On
 
-Imports H2000RT.clsEcrAz
-Imports H2000RT.clsEcrAzRepartoRt
-Imports ECRDriver.clsConfiguration
-Imports ECRDriver.clsConnection
-
 ''' <summary>
 ''' Changing these GUIDs breaks existing COM clients registered against them.
 ''' </summary>
