@@ -33,7 +33,7 @@ Public Class clsBillRow
     ''' keeps its enumerations in step with GP_DATI's (PAGTYPE). "" leaves out a row whose Tipo is no
     ''' CONTODETTTYPE member.
     ''' </summary>
-    Public Function GetGetGpDatiRowType() As String
+    Public Function GetGpDatiRowType() As String
         If [Enum].IsDefined(GetType(clsRtPrinter.CONTODETTTYPE), CInt(m_objEcr.Tipo)) Then Return CInt(m_objEcr.Tipo).ToString
         Return ""
     End Function

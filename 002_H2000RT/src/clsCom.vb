@@ -257,7 +257,7 @@ Public Class clsCustomGpDati
                 stWriter = New IO.StreamWriter(sFilePath)
                 For i = 0 To lstContoDett.Count - 1
                     ' Rows with an empty row type are left out of the bill file.
-                    If lstContoDett(i).GetGetGpDatiRowType.Length > 0 Then
+                    If lstContoDett(i).GetGpDatiRowType.Length > 0 Then
                         stWriter.WriteLine(sFormatLine(lstContoDett(i)))
                     End If
 
@@ -290,7 +290,7 @@ Public Class clsCustomGpDati
     Private Function sFormatLine(objRow As clsBillRow) As String
         Dim builder As New System.Text.StringBuilder
         Try
-            builder.Append(objRow.GetGetGpDatiRowType)
+            builder.Append(objRow.GetGpDatiRowType)
             ' The record layout is row type, then description (30, left-aligned), price in cents
             ' (8), quantity (6), "000", department (3), and two spaces.
             builder.Append(sFormatString(objRow.GetObjEcr.Descrizione, 30, True))
