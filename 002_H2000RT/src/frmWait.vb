@@ -5,7 +5,7 @@ Imports System.Threading
 ''' with a result once the lock call succeeds.
 ''' </summary>
 Public Class frmWait
-    Private thrTherad As Thread
+    Private thrThread As Thread
     Private objLock As clsLockRtPrinter
     Private Lock As Boolean
 
@@ -27,10 +27,10 @@ Public Class frmWait
     ''' close.
     ''' </summary>
     Private Sub frmWait_Shown(sender As Object, e As EventArgs) Handles Me.Shown
-        thrTherad = New Thread(AddressOf WaitLockFile)
+        thrThread = New Thread(AddressOf WaitLockFile)
         ' A background thread does not keep the application from exiting.
-        thrTherad.IsBackground = True
-        thrTherad.Start()
+        thrThread.IsBackground = True
+        thrThread.Start()
     End Sub
 
     ''' <summary>
