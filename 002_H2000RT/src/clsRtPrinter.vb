@@ -89,8 +89,7 @@ Public Class clsRtPrinter
             ' every operation must branch to ECRGPDATI for that type.
             If iRtType <> 4 Then
                 Dim iPort As Integer
-                Dim ECRData As New ECRStructure
-                Dim ECRStru As ECRStructure = ECRData
+                Dim ECRStru As New ECRStructure
                 ' The option string has six ';'-separated fields: print-legend flag, drawer flag,
                 ' buffer mode, description length (18 to 44, otherwise 0), wait ms, and timeout ms
                 ' (at least 2000). The defaults give "0;1;0;0;0;2000". An Axon type with defaults
@@ -232,7 +231,7 @@ Public Class clsRtPrinter
                 ECR = New ECRDriver.ECRDriver
                 ' The driver is initialised before the ping and log settings are applied. The
                 ' config then reads those settings back from ECR.
-                ECR.Inizializza(ECRData)
+                ECR.Inizializza(ECRStru)
 
                 'inizializzazione ecr driver
                 ECR.UsaPing = bUsePing
@@ -243,7 +242,7 @@ Public Class clsRtPrinter
                 ECR.LogFile = Path.Combine(sLogEcrDriverPath, "Log_ECRDriver.txt")
 
                 'oggetto per la configurazione della stampante
-                m_objConfig = New clsRtPrinterConfig(iRtType, ECRData, sWorkingPath, sDbPath, sGpDatiExePath, sLogPath, bIgnoreAddZero, ECR.UsaPing, ECR.Log, ECR.LogFile, bPrintLeg, iBuffer, iLenDesc, iWaitFCms, iTOutms)
+                m_objConfig = New clsRtPrinterConfig(iRtType, ECRStru, sWorkingPath, sDbPath, sGpDatiExePath, sLogPath, bIgnoreAddZero, ECR.UsaPing, ECR.Log, ECR.LogFile, bPrintLeg, iBuffer, iLenDesc, iWaitFCms, iTOutms)
             Else        'CUSTOM GP_DATI
 
                 m_objConfig = New clsRtPrinterConfig(sIp, sPort, iRtType, sWorkingPath, sDbPath, sGpDatiExePath, sSerialPort, iBaudRate, iParity, iStopBits, iHandShaking, sLogPath, bIgnoreAddZero)
@@ -325,8 +324,7 @@ Public Class clsRtPrinter
                                  Optional bPagEle As Boolean = False, Optional rtType As Integer = -1,
                                  Optional dblAliq As Double = -1, Optional bNoFormatDesc As Boolean = False, Optional iNoIva As Integer = 0) As Boolean
         Try
-            Dim ECRData As New ContoStru, NewRow As clsBillRow, iRepartoConfig As Integer
-            Dim ECRStru As ContoStru = ECRData
+            Dim ECRStru As New ContoStru, NewRow As clsBillRow, iRepartoConfig As Integer
 
             ECRStru.Tipo = tp
 
