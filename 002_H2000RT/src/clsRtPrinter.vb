@@ -116,9 +116,9 @@ Public Class clsRtPrinter
                         m_sECRConnection = ConnectionType.Seriale.ToString
 
                     Case 2      'EPSON FP
-                        ECRStru.Tipo = ECRType.EPSONFP
+                        ECRStru.Tipo = ECRType.EpsonFP
                         ECRStru.Connessione = ConnectionType.Ethernet
-                        m_sECRType = ECRType.EPSONFP.ToString
+                        m_sECRType = ECRType.EpsonFP.ToString
                         m_sECRConnection = ConnectionType.Ethernet.ToString
 
                     Case 0, 11      'DITRON
@@ -146,9 +146,9 @@ Public Class clsRtPrinter
                         m_sECRConnection = ConnectionType.Seriale.ToString
 
                     Case 7      'EPSON FP SERIALE
-                        ECRStru.Tipo = ECRType.EPSONFP
+                        ECRStru.Tipo = ECRType.EpsonFP
                         ECRStru.Connessione = ConnectionType.Seriale
-                        m_sECRType = ECRType.EPSONFP.ToString
+                        m_sECRType = ECRType.EpsonFP.ToString
                         m_sECRConnection = ConnectionType.Seriale.ToString
 
                     Case 9      'AXON TCP/IP
