@@ -79,7 +79,7 @@ Public Class clsRtPrinter
         If iBuffer <> 0 And iBuffer <> 1 And iBuffer <> 2 Then iBuffer = 0
         ' Axon types answer asynchronously, so their timeout is raised to at least 10000 ms and
         ' their wait to at least 2000 ms. For example, iTOutms 3000 becomes 10000.
-        If iRtType = 6 Or iRtType = 9 Or iRtType = 10 Then      'Axon gestione risposta asincrona
+        If iRtType = RTPRINTERTYPE.AXON Or iRtType = RTPRINTERTYPE.AXONTCP Or iRtType = RTPRINTERTYPE.AXONUDP Then      'Axon gestione risposta asincrona
             iTOutms = CInt(IIf(iTOutms < 10000, 10000, iTOutms))
             iWaitFCms = CInt(IIf(iWaitFCms < 2000, 2000, iWaitFCms))
         End If
@@ -87,7 +87,7 @@ Public Class clsRtPrinter
             m_bLog = bLog
             ' Type 4 (Custom through GP_DATI) never creates the driver. ECR stays Nothing, and
             ' every operation must branch to ECRGPDATI for that type.
-            If iRtType <> 4 Then
+            If iRtType <> RTPRINTERTYPE.CUSTOMGPDATI Then
                 Dim iPort As Integer
                 Dim ECRStru As New ECRStructure
                 ' The option string has six ';'-separated fields: print-legend flag, drawer flag,
@@ -104,72 +104,72 @@ Public Class clsRtPrinter
                 ' Maps the numeric type to a driver model and link; the codes match RTPRINTERTYPE.
                 ' A type not listed here leaves Tipo and Connessione unset.
                 Select Case iRtType
-                    Case 1      'RCH
+                    Case RTPRINTERTYPE.RCH      'RCH
                         ECRStru.Tipo = ECRType.RCHPrintF
                         ECRStru.Connessione = ConnectionType.Ethernet
                         m_sECRType = ECRType.RCHPrintF.ToString
                         m_sECRConnection = ConnectionType.Ethernet.ToString
-                    Case 8      'RCH SERIALE
+                    Case RTPRINTERTYPE.RCHSERIALE      'RCH SERIALE
                         ECRStru.Tipo = ECRType.RCHPrintF
                         ECRStru.Connessione = ConnectionType.Seriale
                         m_sECRType = ECRType.RCHPrintF.ToString
                         m_sECRConnection = ConnectionType.Seriale.ToString
 
-                    Case 2      'EPSON FP
+                    Case RTPRINTERTYPE.EPSON      'EPSON FP
                         ECRStru.Tipo = ECRType.EpsonFP
                         ECRStru.Connessione = ConnectionType.Ethernet
                         m_sECRType = ECRType.EpsonFP.ToString
                         m_sECRConnection = ConnectionType.Ethernet.ToString
 
-                    Case 0, 11      'DITRON
+                    Case RTPRINTERTYPE.DITRON, RTPRINTERTYPE.DITRONNONNATIVA      'DITRON
                         ECRStru.Tipo = ECRType.Ditron_WinECRCom
                         ECRStru.Connessione = ConnectionType.File
                         m_sECRType = ECRType.Ditron_WinECRCom.ToString
                         m_sECRConnection = ConnectionType.File.ToString
 
-                    Case 6      'AXON
+                    Case RTPRINTERTYPE.AXON      'AXON
                         ECRStru.Tipo = ECRType.AxonFP
                         ECRStru.Connessione = ConnectionType.File
                         m_sECRType = ECRType.AxonFP.ToString
                         m_sECRConnection = ConnectionType.File.ToString
 
-                    Case 3      'CUSTOM
+                    Case RTPRINTERTYPE.CUSTOM      'CUSTOM
                         ECRStru.Tipo = ECRType.CustomKR
                         ECRStru.Connessione = ConnectionType.Ethernet
                         m_sECRType = ECRType.CustomKR.ToString
                         m_sECRConnection = ConnectionType.Ethernet.ToString
 
-                    Case 5      'CUSTOM SERIALE
+                    Case RTPRINTERTYPE.CUSTOMSERIALE      'CUSTOM SERIALE
                         ECRStru.Tipo = ECRType.CustomKR
                         ECRStru.Connessione = ConnectionType.Seriale
                         m_sECRType = ECRType.CustomKR.ToString
                         m_sECRConnection = ConnectionType.Seriale.ToString
 
-                    Case 7      'EPSON FP SERIALE
+                    Case RTPRINTERTYPE.EPSONSERIALE      'EPSON FP SERIALE
                         ECRStru.Tipo = ECRType.EpsonFP
                         ECRStru.Connessione = ConnectionType.Seriale
                         m_sECRType = ECRType.EpsonFP.ToString
                         m_sECRConnection = ConnectionType.Seriale.ToString
 
-                    Case 9      'AXON TCP/IP
+                    Case RTPRINTERTYPE.AXONTCP      'AXON TCP/IP
                         ECRStru.Tipo = ECRType.AxonFP
                         ECRStru.Connessione = ConnectionType.Ethernet
                         m_sECRType = ECRType.AxonFP.ToString
                         m_sECRConnection = ConnectionType.Ethernet.ToString
 
-                    Case 10     'AXON UDP
+                    Case RTPRINTERTYPE.AXONUDP     'AXON UDP
                         ECRStru.Tipo = ECRType.AxonFP
                         ECRStru.Connessione = ConnectionType.EthernetUDP
                         m_sECRType = ECRType.AxonFP.ToString
                         m_sECRConnection = ConnectionType.EthernetUDP.ToString
 
-                    Case 12     'OLIVETTI
+                    Case RTPRINTERTYPE.OLIVETTI     'OLIVETTI
                         ECRStru.Tipo = ECRType.Olivetti_ELA
                         ECRStru.Connessione = ConnectionType.File
                         m_sECRType = ECRType.Olivetti_ELA.ToString
                         m_sECRConnection = ConnectionType.File.ToString
 
-                    Case 13     'DTR GO
+                    Case RTPRINTERTYPE.DTRGO     'DTR GO
                         ECRStru.Tipo = ECRType.DTR_GO
                         ECRStru.Connessione = ConnectionType.Ethernet
                         m_sECRType = ECRType.DTR_GO.ToString
@@ -491,7 +491,7 @@ Public Class clsRtPrinter
             ' failing release does not replace the reply built from the original error.
             objLock.LockRtPrinter(True, True, False)
 
-            If Not (m_objConfig.GetPrinterType = 4) Then
+            If Not (m_objConfig.GetPrinterType = RTPRINTERTYPE.CUSTOMGPDATI) Then
                 ECRData = ECR.LeggiDataOraCassa()
                 dataCassa = sFormatResEcr(ECRData, "sDataCassa", bDataCassa:=True)
             Else
@@ -524,7 +524,7 @@ Public Class clsRtPrinter
             objLock.LockRtPrinter(True, True, False)
 
             If Fiscale Then
-                If Not (m_objConfig.GetPrinterType = 4) Then
+                If Not (m_objConfig.GetPrinterType = RTPRINTERTYPE.CUSTOMGPDATI) Then
 
 #Region "Fiscale"
                     Try
@@ -561,7 +561,7 @@ Public Class clsRtPrinter
                     Else
                         ' With no charge rows, the Axon types 6, 9 and 10 get Esito 81, as does a
                         ' caller asking for zero-bill handling. All other types get Esito 80.
-                        If m_objConfig.GetPrinterType = 6 Or m_objConfig.GetPrinterType = 10 Or m_objConfig.GetPrinterType = 9 Or bGestisciContoZero Then
+                        If m_objConfig.GetPrinterType = RTPRINTERTYPE.AXON Or m_objConfig.GetPrinterType = RTPRINTERTYPE.AXONUDP Or m_objConfig.GetPrinterType = RTPRINTERTYPE.AXONTCP Or bGestisciContoZero Then
                             ECRData = New ErroriECRStru
                             ECRData.Esito = 81
                             ECRData.Dati = "Nessun documento commerciale stampato!"
@@ -775,19 +775,19 @@ Public Class clsRtPrinter
         Dim maxdesc As Integer
         If Not (IsNothing(objPrinterConfig)) Then
             Select Case objPrinterConfig.GetPrinterType
-                Case 3, 4, 5      'CUSTOM, CUSTOMGPDATI, CUSTOMSERIALE
+                Case RTPRINTERTYPE.CUSTOM, RTPRINTERTYPE.CUSTOMGPDATI, RTPRINTERTYPE.CUSTOMSERIALE      'CUSTOM, CUSTOMGPDATI, CUSTOMSERIALE
                     maxdesc = 32
-                Case 6, 9, 10      'AXON, AXONTCP, AXONUDP
+                Case RTPRINTERTYPE.AXON, RTPRINTERTYPE.AXONTCP, RTPRINTERTYPE.AXONUDP      'AXON, AXONTCP, AXONUDP
                     maxdesc = 48
-                Case 0, 11      'DITRON, DITRONNONNATIVA
+                Case RTPRINTERTYPE.DITRON, RTPRINTERTYPE.DITRONNONNATIVA      'DITRON, DITRONNONNATIVA
                     maxdesc = 36
-                Case 2, 7      'EPSON FP, EPSON FP SERIALE
+                Case RTPRINTERTYPE.EPSON, RTPRINTERTYPE.EPSONSERIALE      'EPSON FP, EPSON FP SERIALE
                     maxdesc = 40
-                Case 1, 8      'RCH, RCH SERIALE
+                Case RTPRINTERTYPE.RCH, RTPRINTERTYPE.RCHSERIALE      'RCH, RCH SERIALE
                     maxdesc = 32
-                Case 12     'OLIVETTI
+                Case RTPRINTERTYPE.OLIVETTI     'OLIVETTI
                     maxdesc = 32
-                Case 13     'DTR GO
+                Case RTPRINTERTYPE.DTRGO     'DTR GO
                     maxdesc = 38
             End Select
         End If
@@ -921,7 +921,7 @@ Public Class clsRtPrinter
         Try
             objLock.LockRtPrinter(True, True, False)
 
-            If Not (m_objConfig.GetPrinterType = 4) Then
+            If Not (m_objConfig.GetPrinterType = RTPRINTERTYPE.CUSTOMGPDATI) Then
 
 #Region "Fiscale"
                 ECRData = ECR.ApriCassetto()
@@ -970,7 +970,7 @@ Public Class clsRtPrinter
             objLock.LockRtPrinter(True, True, False)
 
             'non fiscale apri cassetto non deve leggere, ma scrive solo su RTUSE
-            If Not (m_objConfig.GetPrinterType = 4) Then
+            If Not (m_objConfig.GetPrinterType = RTPRINTERTYPE.CUSTOMGPDATI) Then
 
 #Region "Fiscale"
                 Integer.TryParse(Scontrino, iScontrino)
@@ -979,7 +979,7 @@ Public Class clsRtPrinter
                 bAddCntOk = True
 
                 'verifica se ha passato un contodett
-                If AddContoDett = True Or m_objConfig.GetPrinterType = 11 Then
+                If AddContoDett = True Or m_objConfig.GetPrinterType = RTPRINTERTYPE.DITRONNONNATIVA Then
                     If Not (lstConto Is Nothing) Then
                         lstConto2 = (From x In lstConto Select x.GetObjEcr).ToList
                     End If
@@ -996,7 +996,7 @@ Public Class clsRtPrinter
                     Select Case m_objConfig.GetPrinterType
                         ' Type 11 needs at least one pending row and sends the rows with the
                         ' manual void. All other types void by reference only and send no rows.
-                        Case 11     'Ditron non nativa ha la stampa di annullo scontrino tutta manuale (come reso)
+                        Case RTPRINTERTYPE.DITRONNONNATIVA     'Ditron non nativa ha la stampa di annullo scontrino tutta manuale (come reso)
                             'Messo qui invece dove riscontra il tipo di rt del Dll messo nativo ed ecr type 11
                             bAddCntOk = False
                             If Not IsNothing(lstConto2) Then
@@ -1062,7 +1062,7 @@ Public Class clsRtPrinter
             objLock.LockRtPrinter(True, True, False)
 
             'non fiscale apri cassetto non deve leggere, ma scrive solo su RTUSE
-            If Not (m_objConfig.GetPrinterType = 4) Then
+            If Not (m_objConfig.GetPrinterType = RTPRINTERTYPE.CUSTOMGPDATI) Then
 
 #Region "Fiscale"
                 Integer.TryParse(Scontrino, iScontrino)
@@ -1132,11 +1132,11 @@ Public Class clsRtPrinter
             objLock.LockRtPrinter(True, True, False)
 
             'non fiscale apri cassetto non deve leggere, ma scrive solo su RTUSE
-            If Not (m_objConfig.GetPrinterType = 4) Then
+            If Not (m_objConfig.GetPrinterType = RTPRINTERTYPE.CUSTOMGPDATI) Then
 
 #Region "Fiscale"
                 Select Case m_objConfig.GetPrinterType
-                    Case 0, 2, 3, 5, 7  'DITRON, EPSON, CUSTOM, CUSTOMSERIALE, EPSONSERIALE
+                    Case RTPRINTERTYPE.DITRON, RTPRINTERTYPE.EPSON, RTPRINTERTYPE.CUSTOM, RTPRINTERTYPE.CUSTOMSERIALE, RTPRINTERTYPE.EPSONSERIALE  'DITRON, EPSON, CUSTOM, CUSTOMSERIALE, EPSONSERIALE
                         ECRData = ECR.ChiusuraFiscale(iTipoDettaglio)
                         res = ECRData.Esito.ToString
                     Case Else
@@ -1183,12 +1183,12 @@ Public Class clsRtPrinter
             objLock.LockRtPrinter(True, True, False)
 
             'non fiscale apri cassetto non deve leggere, ma scrive solo su RTUSE
-            If Not (m_objConfig.GetPrinterType = 4) Then
+            If Not (m_objConfig.GetPrinterType = RTPRINTERTYPE.CUSTOMGPDATI) Then
 
 #Region "Fiscale"
 
                 Select Case m_objConfig.GetPrinterType
-                    Case 0, 2, 3, 5, 7       'DITRON, EPSON, CUSTOM, CUSTOMSERIALE, EPSONSERIALE
+                    Case RTPRINTERTYPE.DITRON, RTPRINTERTYPE.EPSON, RTPRINTERTYPE.CUSTOM, RTPRINTERTYPE.CUSTOMSERIALE, RTPRINTERTYPE.EPSONSERIALE       'DITRON, EPSON, CUSTOM, CUSTOMSERIALE, EPSONSERIALE
                         ECRData = ECR.LetturaFiscale(iTipoDettaglio)
                         res = ECRData.Esito.ToString
                     Case Else
@@ -1235,7 +1235,7 @@ Public Class clsRtPrinter
             objLock.LockRtPrinter(True, True, False)
 
             'non fiscale apri cassetto non deve leggere, ma scrive solo su RTUSE
-            If Not (m_objConfig.GetPrinterType = 4) Then
+            If Not (m_objConfig.GetPrinterType = RTPRINTERTYPE.CUSTOMGPDATI) Then
 
 #Region "Fiscale"
                 res = IIf(ECR.GetStatoCassa.IDStato = 4, "-1", "")
@@ -1281,7 +1281,7 @@ Public Class clsRtPrinter
         Try
             objLock.LockRtPrinter(True, True, False)
 
-            If Not (m_objConfig.GetPrinterType = 4) Then
+            If Not (m_objConfig.GetPrinterType = RTPRINTERTYPE.CUSTOMGPDATI) Then
                 stato = ECR.GetStatoCassa.IDStato
             Else
                 stato = -1
@@ -1315,7 +1315,7 @@ Public Class clsRtPrinter
         Try
             objLock.LockRtPrinter(True, True, False)
 
-            If Not (m_objConfig.GetPrinterType = 4) Then
+            If Not (m_objConfig.GetPrinterType = RTPRINTERTYPE.CUSTOMGPDATI) Then
                 RTStato = ECR.GetStatoCassa
                 ECRData = New ErroriECRStru
                 sRes = sFormatResEcr(ECRData, "sStatoCassa", objRetStato:=RTStato, bStatoCassa:=True)
@@ -1464,20 +1464,20 @@ Public Class clsRtPrinter
         End If
 
         Select Case iPrinterType
-            Case 2, 3, 4, 5, 7, 13      'EPSON-CUSTOM-CUSTOMGPDATI-CUSTOMSERIALE-EPSONSERIALE-GO
+            Case RTPRINTERTYPE.EPSON, RTPRINTERTYPE.CUSTOM, RTPRINTERTYPE.CUSTOMGPDATI, RTPRINTERTYPE.CUSTOMSERIALE, RTPRINTERTYPE.EPSONSERIALE, RTPRINTERTYPE.DTRGO      'EPSON-CUSTOM-CUSTOMGPDATI-CUSTOMSERIALE-EPSONSERIALE-GO
                 If bNonPagato Then Return 2   'nonpagato
                 If bPagEle Then Return 3  'pagamento elettronico
                 Return 1    'contante
-            Case 0, 11      'DITRON
+            Case RTPRINTERTYPE.DITRON, RTPRINTERTYPE.DITRONNONNATIVA      'DITRON
                 If bNonPagato Then Return 2   'nonpagato
                 If bPagEle Then Return 5  'pagamento elettronico
                 Return 1    'contante
-            Case 1, 6, 8, 9, 10     'RCH-AXON-RCHSERIALE-AXONTCP-AXONUDP
+            Case RTPRINTERTYPE.RCH, RTPRINTERTYPE.AXON, RTPRINTERTYPE.RCHSERIALE, RTPRINTERTYPE.AXONTCP, RTPRINTERTYPE.AXONUDP     'RCH-AXON-RCHSERIALE-AXONTCP-AXONUDP
                 If bNonPagato Then Return 2   'nonpagato
                 If bPagEle Then Return 4  'pagamento elettronico
                 Return 1    'contante
 
-            Case 12     'OLIVETTI
+            Case RTPRINTERTYPE.OLIVETTI     'OLIVETTI
                 If bNonPagato Then Return 5   'nonpagato
                 If bPagEle Then Return 4  'pagamento elettronico
                 Return 1    'contante
@@ -1506,19 +1506,19 @@ Public Class clsRtPrinter
             replCont = m_lRepPagCont
         Else
             Select Case iPrinterType
-                Case 2, 3, 4, 5, 7, 13      'EPSON-CUSTOM-CUSTOMGPDATI-CUSTOMSERIALE-EPSONSERIALE-GO
+                Case RTPRINTERTYPE.EPSON, RTPRINTERTYPE.CUSTOM, RTPRINTERTYPE.CUSTOMGPDATI, RTPRINTERTYPE.CUSTOMSERIALE, RTPRINTERTYPE.EPSONSERIALE, RTPRINTERTYPE.DTRGO      'EPSON-CUSTOM-CUSTOMGPDATI-CUSTOMSERIALE-EPSONSERIALE-GO
                     replEleGen = 2
                     replEle = 3
                     replCont = 1
-                Case 0, 11      'DITRON-DITRONNONNATIVA
+                Case RTPRINTERTYPE.DITRON, RTPRINTERTYPE.DITRONNONNATIVA      'DITRON-DITRONNONNATIVA
                     replEleGen = 2
                     replEle = 5
                     replCont = 1
-                Case 1, 6, 8, 9, 10     'RCH-AXON-RCHSERIALE-AXTCP-AXUDP
+                Case RTPRINTERTYPE.RCH, RTPRINTERTYPE.AXON, RTPRINTERTYPE.RCHSERIALE, RTPRINTERTYPE.AXONTCP, RTPRINTERTYPE.AXONUDP     'RCH-AXON-RCHSERIALE-AXTCP-AXUDP
                     replEleGen = 2
                     replEle = 4
                     replCont = 1
-                Case 12     'OLIVETTI
+                Case RTPRINTERTYPE.OLIVETTI     'OLIVETTI
                     replEleGen = 5
                     replEle = 4
                     replCont = 1
