@@ -347,7 +347,7 @@ Public Class clsRtPrinter
 
             ' For ECR type 9, the department number is sent as the VAT id instead of the register
             ' department. sContoDettToString logs it the same way.
-            If Not (tp = -2) Then       'se non è una riga di pagamento
+            If Not (tp = CONTODETTTYPE.RIGAPAGAMENTO) Then       'se non è una riga di pagamento
                 If Not m_objConfig.GetPrinterEcrType = 9 Then
                     ECRStru.RepartoCassa = PrinterDep
                     iRepartoConfig = PrinterDep
@@ -370,7 +370,7 @@ Public Class clsRtPrinter
             ' A negative rate means none was passed, and Aliquota is left unset.
             If dblAliq >= 0 Then ECRStru.Aliquota = dblAliq     'se passata aliquota
 
-            If tp = 1 Then      'no iva
+            If tp = CONTODETTTYPE.RIGAADDEBITO Then      'no iva
                 ' iNoIva is an Integer, so every charge row gets NoIva, which is 0 when not given.
                 If Not (IsNothing(iNoIva)) Then
                     ECRStru.NoIva = iNoIva
@@ -386,7 +386,7 @@ Public Class clsRtPrinter
             NewRow = New clsBillRow(ECRStru, NonRiscosso, bPagEle)
             ' Zero-amount charge rows are dropped only when the config asks for it, and the call
             ' still returns True.
-            If tp = 1 _
+            If tp = CONTODETTTYPE.RIGAADDEBITO _
                 And (NewRow.GetObjEcr.Importo = 0 And CBool(m_objConfig.GetIgnoreZero)) Then
                 'scrittura log
                 If m_bLog Then WriteLog(m_objConfig.GetPrinterLogPath, "RIGA ZERO SCARTATA - " & NewRow.ToString)
@@ -531,7 +531,7 @@ Public Class clsRtPrinter
                         ' Only charge rows (Tipo 1) decide whether a fiscal receipt is attempted.
                         ' A Nothing list throws here and is treated as empty, so the caller gets a
                         ' no-charges reply instead of an exception.
-                        lstEcrData = (From billRow In lstConto Where billRow.GetObjEcr.Tipo = 1 Select billRow.GetObjEcr).ToList
+                        lstEcrData = (From billRow In lstConto Where billRow.GetObjEcr.Tipo = CONTODETTTYPE.RIGAADDEBITO Select billRow.GetObjEcr).ToList
                     Catch ex As Exception
                         lstEcrData = New List(Of ContoStru)
                     End Try
@@ -1551,9 +1551,9 @@ Public Class clsRtPrinter
 
                     For Each Conto As ContoStru In lstEcrData
                         Select Case Conto.Tipo
-                            Case 1D     'addebito
+                            Case CONTODETTTYPE.RIGAADDEBITO
                                 totEcr += Conto.Importo
-                            Case 4D, 5D 'sconto maggiorazione
+                            Case CONTODETTTYPE.RIGAABBUONO, CONTODETTTYPE.RIGASCONTO
                                 totEcr -= Conto.Importo
                         End Select
                     Next
@@ -1579,26 +1579,26 @@ Public Class clsRtPrinter
                         Case PAGTYPE.PAGTYPECONTANTE
                             lstEcrData = (
                         From billRow In lstConto Select billRow
-                        Where billRow.GetObjEcr.Tipo = -2 And billRow.IsNonRiscosso = False _
+                        Where billRow.GetObjEcr.Tipo = CONTODETTTYPE.RIGAPAGAMENTO And billRow.IsNonRiscosso = False _
                         And billRow.IsPagEle = False
                         ).ToList
 
                         Case PAGTYPE.PAGTYPEELETT
                             lstEcrData = (
                         From billRow In lstConto Select billRow
-                        Where billRow.GetObjEcr.Tipo = -2 And billRow.IsPagEle = True
+                        Where billRow.GetObjEcr.Tipo = CONTODETTTYPE.RIGAPAGAMENTO And billRow.IsPagEle = True
                         ).ToList
 
                         Case PAGTYPE.PAGTYPEENONRISC
                             lstEcrData = (
                         From billRow In lstConto Select billRow
-                        Where billRow.GetObjEcr.Tipo = -2 And billRow.IsNonRiscosso = True
+                        Where billRow.GetObjEcr.Tipo = CONTODETTTYPE.RIGAPAGAMENTO And billRow.IsNonRiscosso = True
                         ).ToList
 
                         Case Else
                             lstEcrData = (
                         From billRow In lstConto Select billRow
-                        Where billRow.GetObjEcr.Tipo = -2
+                        Where billRow.GetObjEcr.Tipo = CONTODETTTYPE.RIGAPAGAMENTO
                         ).ToList
                     End Select
 
