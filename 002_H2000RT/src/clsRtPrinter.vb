@@ -348,7 +348,7 @@ Public Class clsRtPrinter
             ' For ECR type 9, the department number is sent as the VAT id instead of the register
             ' department. sContoDettToString logs it the same way.
             If Not (tp = CONTODETTTYPE.RIGAPAGAMENTO) Then       'se non è una riga di pagamento
-                If Not m_objConfig.GetPrinterEcrType = 9 Then
+                If Not m_objConfig.GetPrinterEcrType = ECRType.Olivetti_ELA Then
                     ECRStru.RepartoCassa = PrinterDep
                     iRepartoConfig = PrinterDep
                 Else
@@ -442,7 +442,7 @@ Public Class clsRtPrinter
             sb.Append(" - TOTAL: ")
             sb.Append(totImp)
 
-            If Not m_objConfig.GetPrinterEcrType = 9 Then
+            If Not m_objConfig.GetPrinterEcrType = ECRType.Olivetti_ELA Then
                 sb.Append(" - IDIVA: ")
                 sb.Append("0")
                 sb.Append(" - REP: ")
