@@ -759,7 +759,7 @@ Public Class clsRtPrinter
             ECREsito = ECR.StampaNONFiscale(String.Join(vbCrLf, lstRows), 50, BarCode)
         Else
             ' When there is nothing to print, Esito 0 is returned and the register is not called.
-            ECREsito.Esito = 0
+            ECREsito.Esito = ECRErrors.NONEseguito
             ECREsito.Dati = "Non sono state trovate righe da stampare!"
         End If
         Call LogXml(Nothing, "", BarCode, "", ECREsito, CONTOTYPE.STAMPANONFISCALE, lstRows, 50)
