@@ -1494,39 +1494,39 @@ Public Class clsRtPrinter
     ''' </summary>
     Private Function sPrinterPagFromDep(iRep As Integer, objConfig As clsRtPrinterConfig) As String
         Dim res As String = ""
-        Dim replEleGen As Long, replEle As Long, replCont As Long, iPrinterType As Integer
+        Dim replNoPag As Long, replEle As Long, replCont As Long, iPrinterType As Integer
 
         If Not (IsNothing(objConfig)) Then
             iPrinterType = objConfig.GetPrinterType
         End If
 
         If m_bForcePag Then
-            replEleGen = m_lRepNoPag
+            replNoPag = m_lRepNoPag
             replEle = m_lRepPagEle
             replCont = m_lRepPagCont
         Else
             Select Case iPrinterType
                 Case RTPRINTERTYPE.EPSON, RTPRINTERTYPE.CUSTOM, RTPRINTERTYPE.CUSTOMGPDATI, RTPRINTERTYPE.CUSTOMSERIALE, RTPRINTERTYPE.EPSONSERIALE, RTPRINTERTYPE.DTRGO      'EPSON-CUSTOM-CUSTOMGPDATI-CUSTOMSERIALE-EPSONSERIALE-GO
-                    replEleGen = 2
+                    replNoPag = 2
                     replEle = 3
                     replCont = 1
                 Case RTPRINTERTYPE.DITRON, RTPRINTERTYPE.DITRONNONNATIVA      'DITRON-DITRONNONNATIVA
-                    replEleGen = 2
+                    replNoPag = 2
                     replEle = 5
                     replCont = 1
                 Case RTPRINTERTYPE.RCH, RTPRINTERTYPE.AXON, RTPRINTERTYPE.RCHSERIALE, RTPRINTERTYPE.AXONTCP, RTPRINTERTYPE.AXONUDP     'RCH-AXON-RCHSERIALE-AXTCP-AXUDP
-                    replEleGen = 2
+                    replNoPag = 2
                     replEle = 4
                     replCont = 1
                 Case RTPRINTERTYPE.OLIVETTI     'OLIVETTI
-                    replEleGen = 5
+                    replNoPag = 5
                     replEle = 4
                     replCont = 1
             End Select
         End If
 
         Select Case iRep
-            Case replEleGen
+            Case replNoPag
                 res = "Non Riscosso"
             Case replEle
                 res = "Pagamento Elettronico"
