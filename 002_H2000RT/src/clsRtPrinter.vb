@@ -79,7 +79,7 @@ Public Class clsRtPrinter
         If iBuffer <> 0 And iBuffer <> 1 And iBuffer <> 2 Then iBuffer = 0
         ' Axon types answer asynchronously, so their timeout is raised to at least 10000 ms and
         ' their wait to at least 2000 ms. For example, iTOutms 3000 becomes 10000.
-        If iRtType = 6 Or iRtType = 9 Or iRtType = 10 Then      'Axon gestione risposta asincrona
+        If iRtType = RTPRINTERTYPE.AXON Or iRtType = RTPRINTERTYPE.AXONTCP Or iRtType = RTPRINTERTYPE.AXONUDP Then      'Axon gestione risposta asincrona
             iTOutms = CInt(IIf(iTOutms < 10000, 10000, iTOutms))
             iWaitFCms = CInt(IIf(iWaitFCms < 2000, 2000, iWaitFCms))
         End If
@@ -87,10 +87,9 @@ Public Class clsRtPrinter
             m_bLog = bLog
             ' Type 4 (Custom through GP_DATI) never creates the driver. ECR stays Nothing, and
             ' every operation must branch to ECRGPDATI for that type.
-            If iRtType <> 4 Then
+            If iRtType <> RTPRINTERTYPE.CUSTOMGPDATI Then
                 Dim iPort As Integer
-                Dim ECRData As New ECRStructure
-                Dim ECRStru As ECRStructure = ECRData
+                Dim ECRStru As New ECRStructure
                 ' The option string has six ';'-separated fields: print-legend flag, drawer flag,
                 ' buffer mode, description length (18 to 44, otherwise 0), wait ms, and timeout ms
                 ' (at least 2000). The defaults give "0;1;0;0;0;2000". An Axon type with defaults
@@ -105,72 +104,72 @@ Public Class clsRtPrinter
                 ' Maps the numeric type to a driver model and link; the codes match RTPRINTERTYPE.
                 ' A type not listed here leaves Tipo and Connessione unset.
                 Select Case iRtType
-                    Case 1      'RCH
+                    Case RTPRINTERTYPE.RCH      'RCH
                         ECRStru.Tipo = ECRType.RCHPrintF
                         ECRStru.Connessione = ConnectionType.Ethernet
                         m_sECRType = ECRType.RCHPrintF.ToString
                         m_sECRConnection = ConnectionType.Ethernet.ToString
-                    Case 8      'RCH SERIALE
+                    Case RTPRINTERTYPE.RCHSERIALE      'RCH SERIALE
                         ECRStru.Tipo = ECRType.RCHPrintF
                         ECRStru.Connessione = ConnectionType.Seriale
                         m_sECRType = ECRType.RCHPrintF.ToString
                         m_sECRConnection = ConnectionType.Seriale.ToString
 
-                    Case 2      'EPSON FP
-                        ECRStru.Tipo = ECRType.EPSONFP
+                    Case RTPRINTERTYPE.EPSON      'EPSON FP
+                        ECRStru.Tipo = ECRType.EpsonFP
                         ECRStru.Connessione = ConnectionType.Ethernet
-                        m_sECRType = ECRType.EPSONFP.ToString
+                        m_sECRType = ECRType.EpsonFP.ToString
                         m_sECRConnection = ConnectionType.Ethernet.ToString
 
-                    Case 0, 11      'DITRON
+                    Case RTPRINTERTYPE.DITRON, RTPRINTERTYPE.DITRONNONNATIVA      'DITRON
                         ECRStru.Tipo = ECRType.Ditron_WinECRCom
                         ECRStru.Connessione = ConnectionType.File
                         m_sECRType = ECRType.Ditron_WinECRCom.ToString
                         m_sECRConnection = ConnectionType.File.ToString
 
-                    Case 6      'AXON
+                    Case RTPRINTERTYPE.AXON      'AXON
                         ECRStru.Tipo = ECRType.AxonFP
                         ECRStru.Connessione = ConnectionType.File
                         m_sECRType = ECRType.AxonFP.ToString
                         m_sECRConnection = ConnectionType.File.ToString
 
-                    Case 3      'CUSTOM
+                    Case RTPRINTERTYPE.CUSTOM      'CUSTOM
                         ECRStru.Tipo = ECRType.CustomKR
                         ECRStru.Connessione = ConnectionType.Ethernet
                         m_sECRType = ECRType.CustomKR.ToString
                         m_sECRConnection = ConnectionType.Ethernet.ToString
 
-                    Case 5      'CUSTOM SERIALE
+                    Case RTPRINTERTYPE.CUSTOMSERIALE      'CUSTOM SERIALE
                         ECRStru.Tipo = ECRType.CustomKR
                         ECRStru.Connessione = ConnectionType.Seriale
                         m_sECRType = ECRType.CustomKR.ToString
                         m_sECRConnection = ConnectionType.Seriale.ToString
 
-                    Case 7      'EPSON FP SERIALE
-                        ECRStru.Tipo = ECRType.EPSONFP
+                    Case RTPRINTERTYPE.EPSONSERIALE      'EPSON FP SERIALE
+                        ECRStru.Tipo = ECRType.EpsonFP
                         ECRStru.Connessione = ConnectionType.Seriale
-                        m_sECRType = ECRType.EPSONFP.ToString
+                        m_sECRType = ECRType.EpsonFP.ToString
                         m_sECRConnection = ConnectionType.Seriale.ToString
 
-                    Case 9      'AXON TCP/IP
+                    Case RTPRINTERTYPE.AXONTCP      'AXON TCP/IP
                         ECRStru.Tipo = ECRType.AxonFP
                         ECRStru.Connessione = ConnectionType.Ethernet
                         m_sECRType = ECRType.AxonFP.ToString
                         m_sECRConnection = ConnectionType.Ethernet.ToString
 
-                    Case 10     'AXON UDP
+                    Case RTPRINTERTYPE.AXONUDP     'AXON UDP
                         ECRStru.Tipo = ECRType.AxonFP
                         ECRStru.Connessione = ConnectionType.EthernetUDP
                         m_sECRType = ECRType.AxonFP.ToString
                         m_sECRConnection = ConnectionType.EthernetUDP.ToString
 
-                    Case 12     'OLIVETTI
+                    Case RTPRINTERTYPE.OLIVETTI     'OLIVETTI
                         ECRStru.Tipo = ECRType.Olivetti_ELA
                         ECRStru.Connessione = ConnectionType.File
                         m_sECRType = ECRType.Olivetti_ELA.ToString
                         m_sECRConnection = ConnectionType.File.ToString
 
-                    Case 13     'DTR GO
+                    Case RTPRINTERTYPE.DTRGO     'DTR GO
                         ECRStru.Tipo = ECRType.DTR_GO
                         ECRStru.Connessione = ConnectionType.Ethernet
                         m_sECRType = ECRType.DTR_GO.ToString
@@ -232,7 +231,7 @@ Public Class clsRtPrinter
                 ECR = New ECRDriver.ECRDriver
                 ' The driver is initialised before the ping and log settings are applied. The
                 ' config then reads those settings back from ECR.
-                ECR.Inizializza(ECRData)
+                ECR.Inizializza(ECRStru)
 
                 'inizializzazione ecr driver
                 ECR.UsaPing = bUsePing
@@ -243,7 +242,7 @@ Public Class clsRtPrinter
                 ECR.LogFile = Path.Combine(sLogEcrDriverPath, "Log_ECRDriver.txt")
 
                 'oggetto per la configurazione della stampante
-                m_objConfig = New clsRtPrinterConfig(iRtType, ECRData, sWorkingPath, sDbPath, sGpDatiExePath, sLogPath, bIgnoreAddZero, ECR.UsaPing, ECR.Log, ECR.LogFile, bPrintLeg, iBuffer, iLenDesc, iWaitFCms, iTOutms)
+                m_objConfig = New clsRtPrinterConfig(iRtType, ECRStru, sWorkingPath, sDbPath, sGpDatiExePath, sLogPath, bIgnoreAddZero, ECR.UsaPing, ECR.Log, ECR.LogFile, bPrintLeg, iBuffer, iLenDesc, iWaitFCms, iTOutms)
             Else        'CUSTOM GP_DATI
 
                 m_objConfig = New clsRtPrinterConfig(sIp, sPort, iRtType, sWorkingPath, sDbPath, sGpDatiExePath, sSerialPort, iBaudRate, iParity, iStopBits, iHandShaking, sLogPath, bIgnoreAddZero)
@@ -325,8 +324,7 @@ Public Class clsRtPrinter
                                  Optional bPagEle As Boolean = False, Optional rtType As Integer = -1,
                                  Optional dblAliq As Double = -1, Optional bNoFormatDesc As Boolean = False, Optional iNoIva As Integer = 0) As Boolean
         Try
-            Dim ECRData As New ContoStru, NewRow As clsBillRow, iRepartoConfig As Integer
-            Dim ECRStru As ContoStru = ECRData
+            Dim ECRStru As New ContoStru, NewRow As clsBillRow, iRepartoConfig As Integer
 
             ECRStru.Tipo = tp
 
@@ -349,8 +347,8 @@ Public Class clsRtPrinter
 
             ' For ECR type 9, the department number is sent as the VAT id instead of the register
             ' department. sContoDettToString logs it the same way.
-            If Not (tp = -2) Then       'se non è una riga di pagamento
-                If Not m_objConfig.GetPrinterEcrType = 9 Then
+            If Not (tp = CONTODETTTYPE.RIGAPAGAMENTO) Then       'se non è una riga di pagamento
+                If Not m_objConfig.GetPrinterEcrType = ECRType.Olivetti_ELA Then
                     ECRStru.RepartoCassa = PrinterDep
                     iRepartoConfig = PrinterDep
                 Else
@@ -372,7 +370,7 @@ Public Class clsRtPrinter
             ' A negative rate means none was passed, and Aliquota is left unset.
             If dblAliq >= 0 Then ECRStru.Aliquota = dblAliq     'se passata aliquota
 
-            If tp = 1 Then      'no iva
+            If tp = CONTODETTTYPE.RIGAADDEBITO Then      'no iva
                 ' iNoIva is an Integer, so every charge row gets NoIva, which is 0 when not given.
                 If Not (IsNothing(iNoIva)) Then
                     ECRStru.NoIva = iNoIva
@@ -388,7 +386,7 @@ Public Class clsRtPrinter
             NewRow = New clsBillRow(ECRStru, NonRiscosso, bPagEle)
             ' Zero-amount charge rows are dropped only when the config asks for it, and the call
             ' still returns True.
-            If tp = 1 _
+            If tp = CONTODETTTYPE.RIGAADDEBITO _
                 And (NewRow.GetObjEcr.Importo = 0 And CBool(m_objConfig.GetIgnoreZero)) Then
                 'scrittura log
                 If m_bLog Then WriteLog(m_objConfig.GetPrinterLogPath, "RIGA ZERO SCARTATA - " & NewRow.ToString)
@@ -444,7 +442,7 @@ Public Class clsRtPrinter
             sb.Append(" - TOTAL: ")
             sb.Append(totImp)
 
-            If Not m_objConfig.GetPrinterEcrType = 9 Then
+            If Not m_objConfig.GetPrinterEcrType = ECRType.Olivetti_ELA Then
                 sb.Append(" - IDIVA: ")
                 sb.Append("0")
                 sb.Append(" - REP: ")
@@ -493,7 +491,7 @@ Public Class clsRtPrinter
             ' failing release does not replace the reply built from the original error.
             objLock.LockRtPrinter(True, True, False)
 
-            If Not (m_objConfig.GetPrinterType = 4) Then
+            If Not (m_objConfig.GetPrinterType = RTPRINTERTYPE.CUSTOMGPDATI) Then
                 ECRData = ECR.LeggiDataOraCassa()
                 dataCassa = sFormatResEcr(ECRData, "sDataCassa", bDataCassa:=True)
             Else
@@ -526,14 +524,14 @@ Public Class clsRtPrinter
             objLock.LockRtPrinter(True, True, False)
 
             If Fiscale Then
-                If Not (m_objConfig.GetPrinterType = 4) Then
+                If Not (m_objConfig.GetPrinterType = RTPRINTERTYPE.CUSTOMGPDATI) Then
 
 #Region "Fiscale"
                     Try
                         ' Only charge rows (Tipo 1) decide whether a fiscal receipt is attempted.
                         ' A Nothing list throws here and is treated as empty, so the caller gets a
                         ' no-charges reply instead of an exception.
-                        lstEcrData = (From billRow In lstConto Where billRow.GetObjEcr.Tipo = 1 Select billRow.GetObjEcr).ToList
+                        lstEcrData = (From billRow In lstConto Where billRow.GetObjEcr.Tipo = CONTODETTTYPE.RIGAADDEBITO Select billRow.GetObjEcr).ToList
                     Catch ex As Exception
                         lstEcrData = New List(Of ContoStru)
                     End Try
@@ -563,7 +561,7 @@ Public Class clsRtPrinter
                     Else
                         ' With no charge rows, the Axon types 6, 9 and 10 get Esito 81, as does a
                         ' caller asking for zero-bill handling. All other types get Esito 80.
-                        If m_objConfig.GetPrinterType = 6 Or m_objConfig.GetPrinterType = 10 Or m_objConfig.GetPrinterType = 9 Or bGestisciContoZero Then
+                        If m_objConfig.GetPrinterType = RTPRINTERTYPE.AXON Or m_objConfig.GetPrinterType = RTPRINTERTYPE.AXONUDP Or m_objConfig.GetPrinterType = RTPRINTERTYPE.AXONTCP Or bGestisciContoZero Then
                             ECRData = New ErroriECRStru
                             ECRData.Esito = 81
                             ECRData.Dati = "Nessun documento commerciale stampato!"
@@ -761,7 +759,7 @@ Public Class clsRtPrinter
             ECREsito = ECR.StampaNONFiscale(String.Join(vbCrLf, lstRows), 50, BarCode)
         Else
             ' When there is nothing to print, Esito 0 is returned and the register is not called.
-            ECREsito.Esito = 0
+            ECREsito.Esito = ECRErrors.NONEseguito
             ECREsito.Dati = "Non sono state trovate righe da stampare!"
         End If
         Call LogXml(Nothing, "", BarCode, "", ECREsito, CONTOTYPE.STAMPANONFISCALE, lstRows, 50)
@@ -777,19 +775,19 @@ Public Class clsRtPrinter
         Dim maxdesc As Integer
         If Not (IsNothing(objPrinterConfig)) Then
             Select Case objPrinterConfig.GetPrinterType
-                Case 3, 4, 5      'CUSTOM, CUSTOMGPDATI, CUSTOMSERIALE
+                Case RTPRINTERTYPE.CUSTOM, RTPRINTERTYPE.CUSTOMGPDATI, RTPRINTERTYPE.CUSTOMSERIALE      'CUSTOM, CUSTOMGPDATI, CUSTOMSERIALE
                     maxdesc = 32
-                Case 6, 9, 10      'AXON, AXONTCP, AXONUDP
+                Case RTPRINTERTYPE.AXON, RTPRINTERTYPE.AXONTCP, RTPRINTERTYPE.AXONUDP      'AXON, AXONTCP, AXONUDP
                     maxdesc = 48
-                Case 0, 11      'DITRON, DITRONNONNATIVA
+                Case RTPRINTERTYPE.DITRON, RTPRINTERTYPE.DITRONNONNATIVA      'DITRON, DITRONNONNATIVA
                     maxdesc = 36
-                Case 2, 7      'EPSON FP, EPSON FP SERIALE
+                Case RTPRINTERTYPE.EPSON, RTPRINTERTYPE.EPSONSERIALE      'EPSON FP, EPSON FP SERIALE
                     maxdesc = 40
-                Case 1, 8      'RCH, RCH SERIALE
+                Case RTPRINTERTYPE.RCH, RTPRINTERTYPE.RCHSERIALE      'RCH, RCH SERIALE
                     maxdesc = 32
-                Case 12     'OLIVETTI
+                Case RTPRINTERTYPE.OLIVETTI     'OLIVETTI
                     maxdesc = 32
-                Case 13     'DTR GO
+                Case RTPRINTERTYPE.DTRGO     'DTR GO
                     maxdesc = 38
             End Select
         End If
@@ -923,7 +921,7 @@ Public Class clsRtPrinter
         Try
             objLock.LockRtPrinter(True, True, False)
 
-            If Not (m_objConfig.GetPrinterType = 4) Then
+            If Not (m_objConfig.GetPrinterType = RTPRINTERTYPE.CUSTOMGPDATI) Then
 
 #Region "Fiscale"
                 ECRData = ECR.ApriCassetto()
@@ -972,7 +970,7 @@ Public Class clsRtPrinter
             objLock.LockRtPrinter(True, True, False)
 
             'non fiscale apri cassetto non deve leggere, ma scrive solo su RTUSE
-            If Not (m_objConfig.GetPrinterType = 4) Then
+            If Not (m_objConfig.GetPrinterType = RTPRINTERTYPE.CUSTOMGPDATI) Then
 
 #Region "Fiscale"
                 Integer.TryParse(Scontrino, iScontrino)
@@ -981,7 +979,7 @@ Public Class clsRtPrinter
                 bAddCntOk = True
 
                 'verifica se ha passato un contodett
-                If AddContoDett = True Or m_objConfig.GetPrinterType = 11 Then
+                If AddContoDett = True Or m_objConfig.GetPrinterType = RTPRINTERTYPE.DITRONNONNATIVA Then
                     If Not (lstConto Is Nothing) Then
                         lstConto2 = (From x In lstConto Select x.GetObjEcr).ToList
                     End If
@@ -998,7 +996,7 @@ Public Class clsRtPrinter
                     Select Case m_objConfig.GetPrinterType
                         ' Type 11 needs at least one pending row and sends the rows with the
                         ' manual void. All other types void by reference only and send no rows.
-                        Case 11     'Ditron non nativa ha la stampa di annullo scontrino tutta manuale (come reso)
+                        Case RTPRINTERTYPE.DITRONNONNATIVA     'Ditron non nativa ha la stampa di annullo scontrino tutta manuale (come reso)
                             'Messo qui invece dove riscontra il tipo di rt del Dll messo nativo ed ecr type 11
                             bAddCntOk = False
                             If Not IsNothing(lstConto2) Then
@@ -1064,7 +1062,7 @@ Public Class clsRtPrinter
             objLock.LockRtPrinter(True, True, False)
 
             'non fiscale apri cassetto non deve leggere, ma scrive solo su RTUSE
-            If Not (m_objConfig.GetPrinterType = 4) Then
+            If Not (m_objConfig.GetPrinterType = RTPRINTERTYPE.CUSTOMGPDATI) Then
 
 #Region "Fiscale"
                 Integer.TryParse(Scontrino, iScontrino)
@@ -1134,11 +1132,11 @@ Public Class clsRtPrinter
             objLock.LockRtPrinter(True, True, False)
 
             'non fiscale apri cassetto non deve leggere, ma scrive solo su RTUSE
-            If Not (m_objConfig.GetPrinterType = 4) Then
+            If Not (m_objConfig.GetPrinterType = RTPRINTERTYPE.CUSTOMGPDATI) Then
 
 #Region "Fiscale"
                 Select Case m_objConfig.GetPrinterType
-                    Case 0, 2, 3, 5, 7  'DITRON, EPSON, CUSTOM, CUSTOMSERIALE, EPSONSERIALE
+                    Case RTPRINTERTYPE.DITRON, RTPRINTERTYPE.EPSON, RTPRINTERTYPE.CUSTOM, RTPRINTERTYPE.CUSTOMSERIALE, RTPRINTERTYPE.EPSONSERIALE  'DITRON, EPSON, CUSTOM, CUSTOMSERIALE, EPSONSERIALE
                         ECRData = ECR.ChiusuraFiscale(iTipoDettaglio)
                         res = ECRData.Esito.ToString
                     Case Else
@@ -1185,12 +1183,12 @@ Public Class clsRtPrinter
             objLock.LockRtPrinter(True, True, False)
 
             'non fiscale apri cassetto non deve leggere, ma scrive solo su RTUSE
-            If Not (m_objConfig.GetPrinterType = 4) Then
+            If Not (m_objConfig.GetPrinterType = RTPRINTERTYPE.CUSTOMGPDATI) Then
 
 #Region "Fiscale"
 
                 Select Case m_objConfig.GetPrinterType
-                    Case 0, 2, 3, 5, 7       'DITRON, EPSON, CUSTOM, CUSTOMSERIALE, EPSONSERIALE
+                    Case RTPRINTERTYPE.DITRON, RTPRINTERTYPE.EPSON, RTPRINTERTYPE.CUSTOM, RTPRINTERTYPE.CUSTOMSERIALE, RTPRINTERTYPE.EPSONSERIALE       'DITRON, EPSON, CUSTOM, CUSTOMSERIALE, EPSONSERIALE
                         ECRData = ECR.LetturaFiscale(iTipoDettaglio)
                         res = ECRData.Esito.ToString
                     Case Else
@@ -1237,7 +1235,7 @@ Public Class clsRtPrinter
             objLock.LockRtPrinter(True, True, False)
 
             'non fiscale apri cassetto non deve leggere, ma scrive solo su RTUSE
-            If Not (m_objConfig.GetPrinterType = 4) Then
+            If Not (m_objConfig.GetPrinterType = RTPRINTERTYPE.CUSTOMGPDATI) Then
 
 #Region "Fiscale"
                 res = IIf(ECR.GetStatoCassa.IDStato = 4, "-1", "")
@@ -1283,7 +1281,7 @@ Public Class clsRtPrinter
         Try
             objLock.LockRtPrinter(True, True, False)
 
-            If Not (m_objConfig.GetPrinterType = 4) Then
+            If Not (m_objConfig.GetPrinterType = RTPRINTERTYPE.CUSTOMGPDATI) Then
                 stato = ECR.GetStatoCassa.IDStato
             Else
                 stato = -1
@@ -1317,7 +1315,7 @@ Public Class clsRtPrinter
         Try
             objLock.LockRtPrinter(True, True, False)
 
-            If Not (m_objConfig.GetPrinterType = 4) Then
+            If Not (m_objConfig.GetPrinterType = RTPRINTERTYPE.CUSTOMGPDATI) Then
                 RTStato = ECR.GetStatoCassa
                 ECRData = New ErroriECRStru
                 sRes = sFormatResEcr(ECRData, "sStatoCassa", objRetStato:=RTStato, bStatoCassa:=True)
@@ -1466,20 +1464,20 @@ Public Class clsRtPrinter
         End If
 
         Select Case iPrinterType
-            Case 2, 3, 4, 5, 7, 13      'EPSON-CUSTOM-CUSTOMGPDATI-CUSTOMSERIALE-EPSONSERIALE-GO
+            Case RTPRINTERTYPE.EPSON, RTPRINTERTYPE.CUSTOM, RTPRINTERTYPE.CUSTOMGPDATI, RTPRINTERTYPE.CUSTOMSERIALE, RTPRINTERTYPE.EPSONSERIALE, RTPRINTERTYPE.DTRGO      'EPSON-CUSTOM-CUSTOMGPDATI-CUSTOMSERIALE-EPSONSERIALE-GO
                 If bNonPagato Then Return 2   'nonpagato
                 If bPagEle Then Return 3  'pagamento elettronico
                 Return 1    'contante
-            Case 0, 11      'DITRON
+            Case RTPRINTERTYPE.DITRON, RTPRINTERTYPE.DITRONNONNATIVA      'DITRON
                 If bNonPagato Then Return 2   'nonpagato
                 If bPagEle Then Return 5  'pagamento elettronico
                 Return 1    'contante
-            Case 1, 6, 8, 9, 10     'RCH-AXON-RCHSERIALE-AXONTCP-AXONUDP
+            Case RTPRINTERTYPE.RCH, RTPRINTERTYPE.AXON, RTPRINTERTYPE.RCHSERIALE, RTPRINTERTYPE.AXONTCP, RTPRINTERTYPE.AXONUDP     'RCH-AXON-RCHSERIALE-AXONTCP-AXONUDP
                 If bNonPagato Then Return 2   'nonpagato
                 If bPagEle Then Return 4  'pagamento elettronico
                 Return 1    'contante
 
-            Case 12     'OLIVETTI
+            Case RTPRINTERTYPE.OLIVETTI     'OLIVETTI
                 If bNonPagato Then Return 5   'nonpagato
                 If bPagEle Then Return 4  'pagamento elettronico
                 Return 1    'contante
@@ -1496,39 +1494,39 @@ Public Class clsRtPrinter
     ''' </summary>
     Private Function sPrinterPagFromDep(iRep As Integer, objConfig As clsRtPrinterConfig) As String
         Dim res As String = ""
-        Dim replEleGen As Long, replEle As Long, replCont As Long, iPrinterType As Integer
+        Dim replNoPag As Long, replEle As Long, replCont As Long, iPrinterType As Integer
 
         If Not (IsNothing(objConfig)) Then
             iPrinterType = objConfig.GetPrinterType
         End If
 
         If m_bForcePag Then
-            replEleGen = m_lRepNoPag
+            replNoPag = m_lRepNoPag
             replEle = m_lRepPagEle
             replCont = m_lRepPagCont
         Else
             Select Case iPrinterType
-                Case 2, 3, 4, 5, 7, 13      'EPSON-CUSTOM-CUSTOMGPDATI-CUSTOMSERIALE-EPSONSERIALE-GO
-                    replEleGen = 2
+                Case RTPRINTERTYPE.EPSON, RTPRINTERTYPE.CUSTOM, RTPRINTERTYPE.CUSTOMGPDATI, RTPRINTERTYPE.CUSTOMSERIALE, RTPRINTERTYPE.EPSONSERIALE, RTPRINTERTYPE.DTRGO      'EPSON-CUSTOM-CUSTOMGPDATI-CUSTOMSERIALE-EPSONSERIALE-GO
+                    replNoPag = 2
                     replEle = 3
                     replCont = 1
-                Case 0, 11      'DITRON-DITRONNONNATIVA
-                    replEleGen = 2
+                Case RTPRINTERTYPE.DITRON, RTPRINTERTYPE.DITRONNONNATIVA      'DITRON-DITRONNONNATIVA
+                    replNoPag = 2
                     replEle = 5
                     replCont = 1
-                Case 1, 6, 8, 9, 10     'RCH-AXON-RCHSERIALE-AXTCP-AXUDP
-                    replEleGen = 2
+                Case RTPRINTERTYPE.RCH, RTPRINTERTYPE.AXON, RTPRINTERTYPE.RCHSERIALE, RTPRINTERTYPE.AXONTCP, RTPRINTERTYPE.AXONUDP     'RCH-AXON-RCHSERIALE-AXTCP-AXUDP
+                    replNoPag = 2
                     replEle = 4
                     replCont = 1
-                Case 12     'OLIVETTI
-                    replEleGen = 5
+                Case RTPRINTERTYPE.OLIVETTI     'OLIVETTI
+                    replNoPag = 5
                     replEle = 4
                     replCont = 1
             End Select
         End If
 
         Select Case iRep
-            Case replEleGen
+            Case replNoPag
                 res = "Non Riscosso"
             Case replEle
                 res = "Pagamento Elettronico"
@@ -1553,9 +1551,9 @@ Public Class clsRtPrinter
 
                     For Each Conto As ContoStru In lstEcrData
                         Select Case Conto.Tipo
-                            Case 1D     'addebito
+                            Case CONTODETTTYPE.RIGAADDEBITO
                                 totEcr += Conto.Importo
-                            Case 4D, 5D 'sconto maggiorazione
+                            Case CONTODETTTYPE.RIGAABBUONO, CONTODETTTYPE.RIGASCONTO
                                 totEcr -= Conto.Importo
                         End Select
                     Next
@@ -1581,26 +1579,26 @@ Public Class clsRtPrinter
                         Case PAGTYPE.PAGTYPECONTANTE
                             lstEcrData = (
                         From billRow In lstConto Select billRow
-                        Where billRow.GetObjEcr.Tipo = -2 And billRow.IsNonRiscosso = False _
+                        Where billRow.GetObjEcr.Tipo = CONTODETTTYPE.RIGAPAGAMENTO And billRow.IsNonRiscosso = False _
                         And billRow.IsPagEle = False
                         ).ToList
 
                         Case PAGTYPE.PAGTYPEELETT
                             lstEcrData = (
                         From billRow In lstConto Select billRow
-                        Where billRow.GetObjEcr.Tipo = -2 And billRow.IsPagEle = True
+                        Where billRow.GetObjEcr.Tipo = CONTODETTTYPE.RIGAPAGAMENTO And billRow.IsPagEle = True
                         ).ToList
 
                         Case PAGTYPE.PAGTYPEENONRISC
                             lstEcrData = (
                         From billRow In lstConto Select billRow
-                        Where billRow.GetObjEcr.Tipo = -2 And billRow.IsNonRiscosso = True
+                        Where billRow.GetObjEcr.Tipo = CONTODETTTYPE.RIGAPAGAMENTO And billRow.IsNonRiscosso = True
                         ).ToList
 
                         Case Else
                             lstEcrData = (
                         From billRow In lstConto Select billRow
-                        Where billRow.GetObjEcr.Tipo = -2
+                        Where billRow.GetObjEcr.Tipo = CONTODETTTYPE.RIGAPAGAMENTO
                         ).ToList
                     End Select
 
