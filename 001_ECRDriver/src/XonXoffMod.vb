@@ -2,7 +2,6 @@ Imports System
 Imports System.Text
 Imports System.IO.Ports
 Imports System.IO
-Imports SF20_NET
 Imports System.Windows.Forms
 Imports System.Net.Sockets
 
