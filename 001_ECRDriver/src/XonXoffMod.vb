@@ -297,7 +297,7 @@ Saremas:
                      Ret.FaseScontrino = 1
                   End If
                End If
-               Ret.Esito = -1
+               Ret.Esito = ECRErrors.EsitoOK
 
             Case Else
 
@@ -378,7 +378,7 @@ Saremas:
       End If
 
       ' -1 is the Esito value every function stores on its success path.
-      Ret.Esito = -1
+      Ret.Esito = ECRErrors.EsitoOK
 
 ' Cleanup runs with errors suppressed, so closing an unopened port or an unconnected socket does
 ' not raise.
@@ -1205,7 +1205,7 @@ Saremas:
          End If
       End If
 
-      Ret.Esito = -1
+      Ret.Esito = ECRErrors.EsitoOK
 
 Tombe:
       On Error Resume Next
@@ -1220,7 +1220,7 @@ Tombe:
       On Error GoTo 0
       ' On any failure the identifiers are blanked, so a caller never receives partial data with
       ' an error result.
-      If Ret.Esito <> -1 Then
+      If Ret.Esito <> ECRErrors.EsitoOK Then
          Ret.Matricola = ""
          Ret.Chiusura = ""
          Ret.nDocumento = ""
@@ -1596,7 +1596,7 @@ Saremas:
       WriteSarema("J")
       ControllaSarema(Tipo, False)
 
-      Ret.Esito = -1
+      Ret.Esito = ECRErrors.EsitoOK
 
 Fine:
       On Error Resume Next
@@ -1694,7 +1694,7 @@ FineSeriale:
       WriteSarema(CodiciStampa)
       ControllaSarema(Tipo, False)
 
-      Ret.Esito = -1
+      Ret.Esito = ECRErrors.EsitoOK
 
 Fine:
       If PortaAperta = False Then
@@ -1787,7 +1787,7 @@ Fine:
       WriteSarema(CodiciStampa)
       ControllaSarema(Tipo, False)
 
-      Ret.Esito = -1
+      Ret.Esito = ECRErrors.EsitoOK
 
 Fine:
       If PortaAperta = False Then
@@ -1929,7 +1929,7 @@ Fine:
             ControllaSarema(Tipo, False)
       End Select
 
-      Ret.Esito = -1
+      Ret.Esito = ECRErrors.EsitoOK
 
 Fine:
       If PortaAperta = False Then
@@ -2048,7 +2048,7 @@ Fine:
             ControllaSarema(Tipo, False)
       End Select
 
-      Ret.Esito = -1
+      Ret.Esito = ECRErrors.EsitoOK
 
 Fine:
       If PortaAperta = False Then
@@ -2131,7 +2131,7 @@ Fine:
 
       If Tipo = 2 Then WriteSarema("K" & Chr(34) & "090170" & Chr(34) & "202FK")
 
-      Ret.Esito = -1
+      Ret.Esito = ECRErrors.EsitoOK
 
 Fine:
       If PortaAperta = False Then
@@ -2164,7 +2164,7 @@ Fine:
 
       Registratore = Registratoreset
 
-      Ret.Esito = 0
+      Ret.Esito = ECRErrors.NONEseguito
       Dim Tempo As Long = TimeGet()
 
       On Error Resume Next
@@ -2294,15 +2294,15 @@ Fine:
                      Ret.Chiusura = ChiusuraAnnullo
                      Ret.nDocumento = ScontrinoAnnullo
                   End If
-                  Ret.Esito = -1
+                  Ret.Esito = ECRErrors.EsitoOK
                Case Else
-                  Ret.Esito = 0
+                  Ret.Esito = ECRErrors.NONEseguito
             End Select
          Else
-            Ret.Esito = 0
+            Ret.Esito = ECRErrors.NONEseguito
          End If
       Else
-         Ret.Esito = 0
+         Ret.Esito = ECRErrors.NONEseguito
       End If
 
 Fine:
@@ -2336,7 +2336,7 @@ Fine:
 
       Registratore = Registratoreset
 
-      Ret.Esito = 0
+      Ret.Esito = ECRErrors.NONEseguito
       Dim PrimaFase As Short = 0
       Dim Tempo As Long = TimeGet()
       On Error Resume Next
@@ -2437,7 +2437,7 @@ Fine:
                ' Success is judged only by the counter rising. For example, 0123 before and 0124
                ' after gives -1, and an unchanged counter leaves Esito at 0.
                If Registrato < Val(Mid(RisultatoStampa, InStr(RisultatoStampa, "9H") + 38, 4)) Then
-                  Ret.Esito = -1
+                  Ret.Esito = ECRErrors.EsitoOK
                End If
             End If
          End If
@@ -2602,7 +2602,7 @@ Fine:
          End If
       End If
 
-      Ret.Esito = -1
+      Ret.Esito = ECRErrors.EsitoOK
 Fine:
       If PortaAperta = False Then
          If Registratore.Connessione = ConnectionType.Seriale Then
@@ -2625,7 +2625,7 @@ Fine:
 
       Registratore = Registratoreset
       Dim Ret As New StatoRTStru
-      Ret.Esito = 0
+      Ret.Esito = ECRErrors.NONEseguito
 
       Dim PortaAperta As Boolean
       Dim PrimaFase As Short = 0
@@ -2779,7 +2779,7 @@ Fine:
       End If
 
       If Ret.Matricola <> "" Then
-         Ret.Esito = -1
+         Ret.Esito = ECRErrors.EsitoOK
       End If
 
 Fine:
@@ -2913,7 +2913,7 @@ Fine:
       CodiciStamp = Chr(34) & Riga2 & Chr(34) & "2%"
       WriteSarema(CodiciStamp)
       ControllaSarema(Tipo, False)
-      Ret.Esito = -1
+      Ret.Esito = ECRErrors.EsitoOK
 
 
 Fine:
@@ -2999,7 +2999,7 @@ Fine:
       End If
       WriteSarema("Ka")
       ControllaSarema(Tipo, False)
-      Ret.Esito = -1
+      Ret.Esito = ECRErrors.EsitoOK
 
 Fine:
       If PortaAperta = False Then
@@ -3099,7 +3099,7 @@ Saremas:
       ' The fixed Tipo 35 has no effect on the pause, which depends only on the device type.
       WriteSarema(Chr(34) & Format(DataDal, "ddMMyy") & Format(DataAl, "ddMMyy") & Chr(34) & TipoST)
       ControllaSarema(35, False)
-      Ret.Esito = -1
+      Ret.Esito = ECRErrors.EsitoOK
 
       Comm.Close()
 
@@ -3201,7 +3201,7 @@ Saremas:
 
             ControllaSarema(Tipo, False)
       End Select
-      Ret.Esito = -1
+      Ret.Esito = ECRErrors.EsitoOK
 
       Comm.Close()
 
