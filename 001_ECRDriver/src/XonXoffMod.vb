@@ -40,17 +40,14 @@ Module XonXoffMod
       Dim Ret As New ErroriECRStru
       Dim RispostaScontrino As String
       Dim PrimaFase As Short = 0
-      Dim PrimaFaseS As Short = 0
 
 
       Registratore = Registratoreset
 
       Dim CodiceErrore As Integer
 
-      Dim InizioStampa As Long = Environment.TickCount
 
       On Error Resume Next
-      PrimaFaseS = 0
       PrimaFase = 0
 
       If Registratore.Connessione = ConnectionType.Seriale Then
@@ -411,7 +408,6 @@ Tombe:
       Dim Ret As New ErroriECRStru
       Dim RispostaScontrino As String
       Dim PrimaFase As Short = 0
-      Dim PrimaFaseS As Short = 0
 
 
       Registratore = Registratoreset
@@ -423,10 +419,8 @@ Tombe:
       Dim Iteratore As Short
       Dim TipoScontrino As Short
       Dim CodiceErrore As Integer
-      Dim InizioStampa As Long = Environment.TickCount
 
       On Error Resume Next
-      PrimaFaseS = 0
       PrimaFase = 0
 
       If Registratore.Connessione = ConnectionType.Seriale Then
@@ -759,8 +753,6 @@ Saremas:
 
          ElseIf Registratore.Tipo = ECRType.TreiFast_Easy Then
 
-            Dim CodiciResoRT As String = ""
-            Dim AnnulliInCorsoLocali As String = ""
 
             ControllaSarema(0, True)
 
@@ -812,7 +804,6 @@ Saremas:
 
       Dim AppendiceStampata As Boolean = False
       Dim FineSconto As Boolean = False
-      Dim ProceduraFast As String = ""
       Dim DescrizioneArronzzata As String = ""
 
       CRep = Lunghezza
@@ -2159,7 +2150,6 @@ Fine:
 
 
       Dim Ret As New ErroriECRStru
-      Dim PrimaFase As Short = 0
       Dim PortaAperta As Boolean
 
       Registratore = Registratoreset
@@ -2251,8 +2241,6 @@ Fine:
          Ret.Chiusura = RisposteRitornoS(4)
       End If
       If Ret.Matricola <> "" Then
-         Dim Matricola As String = ""
-         Dim Chiusura As String = ""
          ControllaSarema(0, True)
          RisultatoStampa = ""
          Tempo = TimeGet()
@@ -2289,8 +2277,6 @@ Fine:
                      End If
                   End While
                   If RisultatoStampa <> "" Then
-                     Dim Scontrino As String = Mid(RisultatoStampa, 1, 6)
-                     Dim Pure As String = Mid(RisultatoStampa, 7, 4)
                      Ret.Chiusura = ChiusuraAnnullo
                      Ret.nDocumento = ScontrinoAnnullo
                   End If
@@ -2337,7 +2323,6 @@ Fine:
       Registratore = Registratoreset
 
       Ret.Esito = ECRErrors.NONEseguito
-      Dim PrimaFase As Short = 0
       Dim Tempo As Long = TimeGet()
       On Error Resume Next
 
@@ -2628,7 +2613,6 @@ Fine:
       Ret.Esito = ECRErrors.NONEseguito
 
       Dim PortaAperta As Boolean
-      Dim PrimaFase As Short = 0
       Dim Tempo As Long = TimeGet()
       On Error Resume Next
 
