@@ -522,7 +522,7 @@ Saremas:
       ' print, length 20, pause 150, timeout 2000.
       If Registratore.Options <> "" Then
          Dim CmdUP As String()
-         CmdUP = Registratore.Options.ToString.Split(";")
+         CmdUP = Registratore.Options.Split(";")
          If CmdUP(0) <> "" Then
             Select Case CmdUP(0)
                Case "0"
