@@ -54,7 +54,7 @@ Module XonXoffMod
 
          With Comm
             ' A port left open by an earlier call is always closed and reopened with the current
-            ' settings, and Tombe always closes it again. This function never reuses a caller's
+            ' settings, and Fine always closes it again. This function never reuses a caller's
             ' open port.
             If .IsOpen Then .Close()
 
@@ -80,10 +80,10 @@ Module XonXoffMod
                End Select
                ' A failed Open jumps straight to cleanup. Err.Number 5 and 57 get their own
                ' results, and every other code becomes StampanteInErrore.
-               GoTo Tombe
+               GoTo Fine
             End If
             ' From here on runtime errors are no longer skipped. An exception in the command
-            ' section leaves the function without passing through Tombe.
+            ' section leaves the function without passing through Fine.
             On Error GoTo 0
          End With
       Else
@@ -131,7 +131,7 @@ Module XonXoffMod
                      Else
                         CodiceErrore = 5
                         Ret.Esito = ECRErrors.ECRNONinRete
-                        GoTo Tombe
+                        GoTo Fine
                      End If
                   End If
 
@@ -154,11 +154,11 @@ Module XonXoffMod
          End While
          CodiceErrore = 57
          Ret.Esito = ECRErrors.ECRNONinRete
-         GoTo Tombe
+         GoTo Fine
 Saremas1:
          Application.DoEvents()
          Ret.Esito = ECRErrors.ECRNONinRete
-         GoTo Tombe
+         GoTo Fine
 Saremas:
       End If
 
@@ -364,10 +364,10 @@ Saremas:
          ' (Chr(21)). A NAK mixed with other bytes passes this test.
          If RispostaScontrino = "" Then
             Ret.Esito = ECRErrors.ECRNONinRete
-            GoTo Tombe
+            GoTo Fine
          ElseIf RispostaScontrino = Chr(21) Then
             Ret.Esito = ECRErrors.ECRNONinRete
-            GoTo Tombe
+            GoTo Fine
          End If
 
       Else
@@ -379,7 +379,7 @@ Saremas:
 
 ' Cleanup runs with errors suppressed, so closing an unopened port or an unconnected socket does
 ' not raise.
-Tombe:
+Fine:
       On Error Resume Next
       If Registratore.Connessione = ConnectionType.Seriale Then
          Comm.Close()
@@ -447,7 +447,7 @@ Tombe:
                   Case Else
                      Ret.Esito = ECRErrors.StampanteInErrore
                End Select
-               GoTo Tombe
+               GoTo Fine
             End If
             On Error GoTo 0
          End With
@@ -488,7 +488,7 @@ Tombe:
                      Else
                         CodiceErrore = 5
                         Ret.Esito = ECRErrors.ECRNONinRete
-                        GoTo Tombe
+                        GoTo Fine
                      End If
                   End If
 
@@ -508,12 +508,12 @@ Tombe:
          End While
          CodiceErrore = 57
          Ret.Esito = ECRErrors.ECRNONinRete
-         GoTo Tombe
+         GoTo Fine
 
 Saremas1:
          Application.DoEvents()
          Ret.Esito = ECRErrors.ECRNONinRete
-         GoTo Tombe
+         GoTo Fine
 Saremas:
       End If
       ' Options is a semicolon list: fast print, drawer, buffered print (0-2), description length,
@@ -623,7 +623,7 @@ Saremas:
             ' StampanteInErrore.
             If Mid(RispostaScontrino, InStr(RispostaScontrino, "9H") + 24, 1) <> "0" Then
                Ret.Esito = ECRErrors.StampanteInErrore
-               GoTo Tombe
+               GoTo Fine
             End If
 
             ' The three digits at offset 20 must be "000". The value "052" is the only one
@@ -634,7 +634,7 @@ Saremas:
                Else
                   Ret.Esito = ECRErrors.StampanteInErrore
                End If
-               GoTo Tombe
+               GoTo Fine
             End If
 
             If Mid(RispostaScontrino, InStr(RispostaScontrino, "9H") + 14, 1) <> "0" Then
@@ -664,7 +664,7 @@ Saremas:
                      ControllaSarema(TipoCassa, False)
                   Else
                      Ret.Esito = ECRErrors.StampanteInErrore
-                     GoTo Tombe
+                     GoTo Fine
                   End If
                End If
             End If
@@ -698,10 +698,10 @@ Saremas:
          ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " <- Risposta Comando:" & RispostaScontrino)
          If RispostaScontrino = "" Then
             Ret.Esito = ECRErrors.ECRNONinRete
-            GoTo Tombe
+            GoTo Fine
          ElseIf RispostaScontrino = Chr(21) Then
             Ret.Esito = ECRErrors.ECRNONinRete
-            GoTo Tombe
+            GoTo Fine
          End If
 
       End If
@@ -796,7 +796,7 @@ Saremas:
 
                      ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " <- Risposta Comando:" & RispostaScontrino)
                   Case Else
-                     GoTo Tombe
+                     GoTo Fine
                End Select
             End If
          End If
@@ -831,7 +831,7 @@ Saremas:
                      Else
                         Ret.Esito = ECRErrors.StampanteInErrore
                      End If
-                     GoTo Tombe
+                     GoTo Fine
                   End If
                End If
             End If
@@ -1198,7 +1198,7 @@ Saremas:
 
       Ret.Esito = ECRErrors.EsitoOK
 
-Tombe:
+Fine:
       On Error Resume Next
       If Registratore.Connessione = ConnectionType.Seriale Then
          Comm.Close()
