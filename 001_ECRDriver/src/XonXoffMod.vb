@@ -138,7 +138,7 @@ Module XonXoffMod
                   ' The same rule applies after a successful TCP connect: errors now propagate to
                   ' the caller.
                   On Error GoTo 0
-                  GoTo Saremas
+                  GoTo Collegato
                Else
                   If PrimaFase < 4 Then
                      Aspetta(1000)
@@ -149,17 +149,17 @@ Module XonXoffMod
                End If
             Else
                ' An empty IPAddress skips connecting and ends the call with ECRNONinRete.
-               GoTo Saremas1
+               GoTo SenzaIndirizzo
             End If
          End While
          CodiceErrore = 57
          Ret.Esito = ECRErrors.ECRNONinRete
          GoTo Fine
-Saremas1:
+SenzaIndirizzo:
          Application.DoEvents()
          Ret.Esito = ECRErrors.ECRNONinRete
          GoTo Fine
-Saremas:
+Collegato:
       End If
 
       If Registratore.Tipo = ECRType.DTR_GO Then
@@ -493,7 +493,7 @@ Fine:
                   End If
 
                   On Error GoTo 0
-                  GoTo Saremas
+                  GoTo Collegato
                Else
                   If PrimaFase < 4 Then
                      Aspetta(1000)
@@ -503,18 +503,18 @@ Fine:
                   End If
                End If
             Else
-               GoTo Saremas1
+               GoTo SenzaIndirizzo
             End If
          End While
          CodiceErrore = 57
          Ret.Esito = ECRErrors.ECRNONinRete
          GoTo Fine
 
-Saremas1:
+SenzaIndirizzo:
          Application.DoEvents()
          Ret.Esito = ECRErrors.ECRNONinRete
          GoTo Fine
-Saremas:
+Collegato:
       End If
       ' Options is a semicolon list: fast print, drawer, buffered print (0-2), description length,
       ' per-read pause in ms, timeout in ms. An empty or missing field keeps the module value from
@@ -1457,18 +1457,18 @@ Fine:
                   End If
                End If
                On Error GoTo 0
-               GoTo Saremas
+               GoTo Collegato
             Else
-               GoTo Saremas1
+               GoTo SenzaIndirizzo
             End If
          End While
          Ret.Esito = ECRErrors.ECRNONinRete
          GoTo Fine
 
-Saremas1:
+SenzaIndirizzo:
          Ret.Esito = ECRErrors.ECRNONinRete
          GoTo Fine
-Saremas:
+Collegato:
       End If
 
 
@@ -3066,17 +3066,17 @@ Fine:
                         Exit While
                      End If
                   End If
-                  GoTo Saremas
+                  GoTo Collegato
                Else
-                  GoTo Saremas1
+                  GoTo SenzaIndirizzo
                End If
             End While
             Ret.Esito = ECRErrors.ECRNONinRete
             GoTo Fine
-Saremas1:
+SenzaIndirizzo:
             Ret.Esito = ECRErrors.ECRNONinRete
             GoTo Fine
-Saremas:
+Collegato:
          End If
       End If
 
@@ -3164,17 +3164,17 @@ Fine:
                         Exit While
                      End If
                   End If
-                  GoTo Saremas
+                  GoTo Collegato
                Else
-                  GoTo Saremas1
+                  GoTo SenzaIndirizzo
                End If
             End While
             Ret.Esito = ECRErrors.ECRNONinRete
             GoTo Fine
-Saremas1:
+SenzaIndirizzo:
             Ret.Esito = ECRErrors.ECRNONinRete
             GoTo Fine
-Saremas:
+Collegato:
          End If
       End If
 
