@@ -417,7 +417,7 @@ Fine:
       Dim UltimoDoc As Integer = UBound(ContoStampa)
       Dim CRep As Short
       Dim Iteratore As Short
-      Dim TipoScontrino As Short
+      Dim Reparto As Short
       Dim CodiceErrore As Integer
 
       On Error Resume Next
@@ -846,10 +846,10 @@ Collegato:
 
          DescrizioneArronzzata = PulisciStr(DescrizioneArronzzata)
 
-         TipoScontrino = ContoStampa(Iteratore).RepartoCassa
+         Reparto = ContoStampa(Iteratore).RepartoCassa
          ' A department below 1 is sent as department 1. The payment rows further down use
          ' RepartoCassa unchanged.
-         If TipoScontrino < 1 Then TipoScontrino = 1
+         If Reparto < 1 Then Reparto = 1
 
 
          Select Case ContoStampa(Iteratore).Tipo
@@ -887,13 +887,13 @@ Collegato:
                ' in department 3 gives PANE plus 16 spaces, then 1250H3R.
                If ContoStampa(Iteratore).Quantita = 1 Then
                   RispostaScontrino = Chr(34) & Left(PulisciSarema(DescrizioneArronzzata) & Space(CRep), CRep) & Chr(34)
-                  RispostaScontrino = RispostaScontrino & Trim(Format(ContoStampa(Iteratore).Importo * 100, "0")) & "H" & TipoScontrino & "R"
+                  RispostaScontrino = RispostaScontrino & Trim(Format(ContoStampa(Iteratore).Importo * 100, "0")) & "H" & Reparto & "R"
                Else
                   RispostaScontrino = Chr(34) & Left(PulisciSarema(DescrizioneArronzzata) & Space(CRep), CRep) & Chr(34)
                   ' The quantity keeps its decimals with a dot in place of a comma, then * and the
                   ' unit price in cents. For example, 1,5 at 3.40 gives 1.5*340H3R.
                   RispostaScontrino = RispostaScontrino & Replace(Trim(ContoStampa(Iteratore).Quantita), ",", ".") & _
-                                                        "*" & Trim(Format(ContoStampa(Iteratore).Prezzo * 100, "0")) & "H" & TipoScontrino & "R"
+                                                        "*" & Trim(Format(ContoStampa(Iteratore).Prezzo * 100, "0")) & "H" & Reparto & "R"
                End If
 
                ' NoIva 2 does not send the item on its own; the item text goes out further down
