@@ -804,7 +804,7 @@ Collegato:
 
       Dim AppendiceStampata As Boolean = False
       Dim FineSconto As Boolean = False
-      Dim DescrizioneArronzzata As String = ""
+      Dim DescrizionePulita As String = ""
 
       CRep = Lunghezza
 
@@ -841,10 +841,10 @@ Collegato:
          If IsNothing(ContoStampa(Iteratore)) OrElse ContoStampa(Iteratore).Tipo = 0 Then Exit For
          ' The word TOTALE is sent with a zero in place of the O, so a description never carries
          ' the literal word. The match works on the upper-cased text, so any casing is caught.
-         DescrizioneArronzzata = Trim(Replace(UCase(ContoStampa(Iteratore).Descrizione), "TOTALE", "T0TALE"))
+         DescrizionePulita = Trim(Replace(UCase(ContoStampa(Iteratore).Descrizione), "TOTALE", "T0TALE"))
          CRep = Lunghezza
 
-         DescrizioneArronzzata = PulisciStr(DescrizioneArronzzata)
+         DescrizionePulita = PulisciStr(DescrizionePulita)
 
          Reparto = ContoStampa(Iteratore).RepartoCassa
          ' A department below 1 is sent as department 1. The payment rows further down use
@@ -886,10 +886,10 @@ Collegato:
                ' amount is in cents followed by H, the department and R. For example, PANE at 12.5
                ' in department 3 gives PANE plus 16 spaces, then 1250H3R.
                If ContoStampa(Iteratore).Quantita = 1 Then
-                  RispostaScontrino = Chr(34) & Left(PulisciSarema(DescrizioneArronzzata) & Space(CRep), CRep) & Chr(34)
+                  RispostaScontrino = Chr(34) & Left(PulisciSarema(DescrizionePulita) & Space(CRep), CRep) & Chr(34)
                   RispostaScontrino = RispostaScontrino & Trim(Format(ContoStampa(Iteratore).Importo * 100, "0")) & "H" & Reparto & "R"
                Else
-                  RispostaScontrino = Chr(34) & Left(PulisciSarema(DescrizioneArronzzata) & Space(CRep), CRep) & Chr(34)
+                  RispostaScontrino = Chr(34) & Left(PulisciSarema(DescrizionePulita) & Space(CRep), CRep) & Chr(34)
                   ' The quantity keeps its decimals with a dot in place of a comma, then * and the
                   ' unit price in cents. For example, 1,5 at 3.40 gives 1.5*340H3R.
                   RispostaScontrino = RispostaScontrino & Replace(Trim(ContoStampa(Iteratore).Quantita), ",", ".") & _
@@ -922,7 +922,7 @@ Collegato:
                FineSconto = False
                ' Comment rows are prefixed with a space and cut to CRep characters without
                ' padding. They skip the backslash replacement used for items.
-               RispostaScontrino = Chr(34) & " " & Left(DescrizioneArronzzata, CRep) & Chr(34) & "@"
+               RispostaScontrino = Chr(34) & " " & Left(DescrizionePulita, CRep) & Chr(34) & "@"
 
 
                WriteSarema(RispostaScontrino)
@@ -975,7 +975,7 @@ Collegato:
             Case -1
                FineSconto = False
 
-               DescrizioneArronzzata = UCase(DescrizioneArronzzata)
+               DescrizionePulita = UCase(DescrizionePulita)
 
                ' The length of the original, untrimmed Descrizione decides the header. Exactly 16
                ' characters prints COD FISCALE; every other length prints PARTITA IVA, with the
