@@ -414,7 +414,7 @@ Fine:
 
       ' UBound runs before On Error Resume Next, so a Nothing ContoStampa raises to the caller. An
       ' empty array gives -1, and the row loop never runs.
-      Dim UltimoDoc As Integer = UBound(ContoStampa)
+      Dim UltimaRiga As Integer = UBound(ContoStampa)
       Dim CRep As Short
       Dim Iteratore As Short
       Dim Reparto As Short
@@ -808,7 +808,7 @@ Collegato:
 
       CRep = Lunghezza
 
-      For Iteratore = 0 To UltimoDoc
+      For Iteratore = 0 To UltimaRiga
          ' On an RT device with DTR_GO, status is read again just before the second row, so an
          ' error or pending state raised by the first row stops the receipt. A row count above
          ' 32768 overflows the Short counter.
