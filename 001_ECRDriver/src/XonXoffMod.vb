@@ -2,7 +2,6 @@ Imports System
 Imports System.Text
 Imports System.IO.Ports
 Imports System.IO
-Imports SF20_NET
 Imports System.Windows.Forms
 Imports System.Net.Sockets
 
@@ -41,24 +40,21 @@ Module XonXoffMod
       Dim Ret As New ErroriECRStru
       Dim RispostaScontrino As String
       Dim PrimaFase As Short = 0
-      Dim PrimaFaseS As Short = 0
 
 
       Registratore = Registratoreset
 
       Dim CodiceErrore As Integer
 
-      Dim InizioStampa As Long = Environment.TickCount
 
       On Error Resume Next
-      PrimaFaseS = 0
       PrimaFase = 0
 
       If Registratore.Connessione = ConnectionType.Seriale Then
 
          With Comm
             ' A port left open by an earlier call is always closed and reopened with the current
-            ' settings, and Tombe always closes it again. This function never reuses a caller's
+            ' settings, and Fine always closes it again. This function never reuses a caller's
             ' open port.
             If .IsOpen Then .Close()
 
@@ -84,10 +80,10 @@ Module XonXoffMod
                End Select
                ' A failed Open jumps straight to cleanup. Err.Number 5 and 57 get their own
                ' results, and every other code becomes StampanteInErrore.
-               GoTo Tombe
+               GoTo Fine
             End If
             ' From here on runtime errors are no longer skipped. An exception in the command
-            ' section leaves the function without passing through Tombe.
+            ' section leaves the function without passing through Fine.
             On Error GoTo 0
          End With
       Else
@@ -135,14 +131,14 @@ Module XonXoffMod
                      Else
                         CodiceErrore = 5
                         Ret.Esito = ECRErrors.ECRNONinRete
-                        GoTo Tombe
+                        GoTo Fine
                      End If
                   End If
 
                   ' The same rule applies after a successful TCP connect: errors now propagate to
                   ' the caller.
                   On Error GoTo 0
-                  GoTo Saremas
+                  GoTo Collegato
                Else
                   If PrimaFase < 4 Then
                      Aspetta(1000)
@@ -153,17 +149,17 @@ Module XonXoffMod
                End If
             Else
                ' An empty IPAddress skips connecting and ends the call with ECRNONinRete.
-               GoTo Saremas1
+               GoTo SenzaIndirizzo
             End If
          End While
          CodiceErrore = 57
          Ret.Esito = ECRErrors.ECRNONinRete
-         GoTo Tombe
-Saremas1:
+         GoTo Fine
+SenzaIndirizzo:
          Application.DoEvents()
          Ret.Esito = ECRErrors.ECRNONinRete
-         GoTo Tombe
-Saremas:
+         GoTo Fine
+Collegato:
       End If
 
       If Registratore.Tipo = ECRType.DTR_GO Then
@@ -298,7 +294,7 @@ Saremas:
                      Ret.FaseScontrino = 1
                   End If
                End If
-               Ret.Esito = -1
+               Ret.Esito = ECRErrors.EsitoOK
 
             Case Else
 
@@ -368,10 +364,10 @@ Saremas:
          ' (Chr(21)). A NAK mixed with other bytes passes this test.
          If RispostaScontrino = "" Then
             Ret.Esito = ECRErrors.ECRNONinRete
-            GoTo Tombe
+            GoTo Fine
          ElseIf RispostaScontrino = Chr(21) Then
             Ret.Esito = ECRErrors.ECRNONinRete
-            GoTo Tombe
+            GoTo Fine
          End If
 
       Else
@@ -379,11 +375,11 @@ Saremas:
       End If
 
       ' -1 is the Esito value every function stores on its success path.
-      Ret.Esito = -1
+      Ret.Esito = ECRErrors.EsitoOK
 
 ' Cleanup runs with errors suppressed, so closing an unopened port or an unconnected socket does
 ' not raise.
-Tombe:
+Fine:
       On Error Resume Next
       If Registratore.Connessione = ConnectionType.Seriale Then
          Comm.Close()
@@ -412,22 +408,19 @@ Tombe:
       Dim Ret As New ErroriECRStru
       Dim RispostaScontrino As String
       Dim PrimaFase As Short = 0
-      Dim PrimaFaseS As Short = 0
 
 
       Registratore = Registratoreset
 
       ' UBound runs before On Error Resume Next, so a Nothing ContoStampa raises to the caller. An
       ' empty array gives -1, and the row loop never runs.
-      Dim UltimoDoc As Integer = UBound(ContoStampa)
+      Dim UltimaRiga As Integer = UBound(ContoStampa)
       Dim CRep As Short
       Dim Iteratore As Short
-      Dim TipoScontrino As Short
+      Dim Reparto As Short
       Dim CodiceErrore As Integer
-      Dim InizioStampa As Long = Environment.TickCount
 
       On Error Resume Next
-      PrimaFaseS = 0
       PrimaFase = 0
 
       If Registratore.Connessione = ConnectionType.Seriale Then
@@ -454,7 +447,7 @@ Tombe:
                   Case Else
                      Ret.Esito = ECRErrors.StampanteInErrore
                End Select
-               GoTo Tombe
+               GoTo Fine
             End If
             On Error GoTo 0
          End With
@@ -495,12 +488,12 @@ Tombe:
                      Else
                         CodiceErrore = 5
                         Ret.Esito = ECRErrors.ECRNONinRete
-                        GoTo Tombe
+                        GoTo Fine
                      End If
                   End If
 
                   On Error GoTo 0
-                  GoTo Saremas
+                  GoTo Collegato
                Else
                   If PrimaFase < 4 Then
                      Aspetta(1000)
@@ -510,18 +503,18 @@ Tombe:
                   End If
                End If
             Else
-               GoTo Saremas1
+               GoTo SenzaIndirizzo
             End If
          End While
          CodiceErrore = 57
          Ret.Esito = ECRErrors.ECRNONinRete
-         GoTo Tombe
+         GoTo Fine
 
-Saremas1:
+SenzaIndirizzo:
          Application.DoEvents()
          Ret.Esito = ECRErrors.ECRNONinRete
-         GoTo Tombe
-Saremas:
+         GoTo Fine
+Collegato:
       End If
       ' Options is a semicolon list: fast print, drawer, buffered print (0-2), description length,
       ' per-read pause in ms, timeout in ms. An empty or missing field keeps the module value from
@@ -529,7 +522,7 @@ Saremas:
       ' print, length 20, pause 150, timeout 2000.
       If Registratore.Options <> "" Then
          Dim CmdUP As String()
-         CmdUP = Registratore.Options.ToString.Split(";")
+         CmdUP = Registratore.Options.Split(";")
          If CmdUP(0) <> "" Then
             Select Case CmdUP(0)
                Case "0"
@@ -630,7 +623,7 @@ Saremas:
             ' StampanteInErrore.
             If Mid(RispostaScontrino, InStr(RispostaScontrino, "9H") + 24, 1) <> "0" Then
                Ret.Esito = ECRErrors.StampanteInErrore
-               GoTo Tombe
+               GoTo Fine
             End If
 
             ' The three digits at offset 20 must be "000". The value "052" is the only one
@@ -641,7 +634,7 @@ Saremas:
                Else
                   Ret.Esito = ECRErrors.StampanteInErrore
                End If
-               GoTo Tombe
+               GoTo Fine
             End If
 
             If Mid(RispostaScontrino, InStr(RispostaScontrino, "9H") + 14, 1) <> "0" Then
@@ -671,7 +664,7 @@ Saremas:
                      ControllaSarema(TipoCassa, False)
                   Else
                      Ret.Esito = ECRErrors.StampanteInErrore
-                     GoTo Tombe
+                     GoTo Fine
                   End If
                End If
             End If
@@ -705,10 +698,10 @@ Saremas:
          ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " <- Risposta Comando:" & RispostaScontrino)
          If RispostaScontrino = "" Then
             Ret.Esito = ECRErrors.ECRNONinRete
-            GoTo Tombe
+            GoTo Fine
          ElseIf RispostaScontrino = Chr(21) Then
             Ret.Esito = ECRErrors.ECRNONinRete
-            GoTo Tombe
+            GoTo Fine
          End If
 
       End If
@@ -760,8 +753,6 @@ Saremas:
 
          ElseIf Registratore.Tipo = ECRType.TreiFast_Easy Then
 
-            Dim CodiciResoRT As String = ""
-            Dim AnnulliInCorsoLocali As String = ""
 
             ControllaSarema(0, True)
 
@@ -805,7 +796,7 @@ Saremas:
 
                      ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " <- Risposta Comando:" & RispostaScontrino)
                   Case Else
-                     GoTo Tombe
+                     GoTo Fine
                End Select
             End If
          End If
@@ -813,12 +804,11 @@ Saremas:
 
       Dim AppendiceStampata As Boolean = False
       Dim FineSconto As Boolean = False
-      Dim ProceduraFast As String = ""
-      Dim DescrizioneArronzzata As String = ""
+      Dim DescrizionePulita As String = ""
 
       CRep = Lunghezza
 
-      For Iteratore = 0 To UltimoDoc
+      For Iteratore = 0 To UltimaRiga
          ' On an RT device with DTR_GO, status is read again just before the second row, so an
          ' error or pending state raised by the first row stops the receipt. A row count above
          ' 32768 overflows the Short counter.
@@ -841,7 +831,7 @@ Saremas:
                      Else
                         Ret.Esito = ECRErrors.StampanteInErrore
                      End If
-                     GoTo Tombe
+                     GoTo Fine
                   End If
                End If
             End If
@@ -851,15 +841,15 @@ Saremas:
          If IsNothing(ContoStampa(Iteratore)) OrElse ContoStampa(Iteratore).Tipo = 0 Then Exit For
          ' The word TOTALE is sent with a zero in place of the O, so a description never carries
          ' the literal word. The match works on the upper-cased text, so any casing is caught.
-         DescrizioneArronzzata = Trim(Replace(UCase(ContoStampa(Iteratore).Descrizione), "TOTALE", "T0TALE"))
+         DescrizionePulita = Trim(Replace(UCase(ContoStampa(Iteratore).Descrizione), "TOTALE", "T0TALE"))
          CRep = Lunghezza
 
-         DescrizioneArronzzata = PulisciStr(DescrizioneArronzzata)
+         DescrizionePulita = PulisciStr(DescrizionePulita)
 
-         TipoScontrino = ContoStampa(Iteratore).RepartoCassa
+         Reparto = ContoStampa(Iteratore).RepartoCassa
          ' A department below 1 is sent as department 1. The payment rows further down use
          ' RepartoCassa unchanged.
-         If TipoScontrino < 1 Then TipoScontrino = 1
+         If Reparto < 1 Then Reparto = 1
 
 
          Select Case ContoStampa(Iteratore).Tipo
@@ -896,14 +886,14 @@ Saremas:
                ' amount is in cents followed by H, the department and R. For example, PANE at 12.5
                ' in department 3 gives PANE plus 16 spaces, then 1250H3R.
                If ContoStampa(Iteratore).Quantita = 1 Then
-                  RispostaScontrino = Chr(34) & Left(PulisciSarema(DescrizioneArronzzata) & Space(CRep), CRep) & Chr(34)
-                  RispostaScontrino = RispostaScontrino & Trim(Format(ContoStampa(Iteratore).Importo * 100, "0")) & "H" & TipoScontrino & "R"
+                  RispostaScontrino = Chr(34) & Left(PulisciSarema(DescrizionePulita) & Space(CRep), CRep) & Chr(34)
+                  RispostaScontrino = RispostaScontrino & Trim(Format(ContoStampa(Iteratore).Importo * 100, "0")) & "H" & Reparto & "R"
                Else
-                  RispostaScontrino = Chr(34) & Left(PulisciSarema(DescrizioneArronzzata) & Space(CRep), CRep) & Chr(34)
+                  RispostaScontrino = Chr(34) & Left(PulisciSarema(DescrizionePulita) & Space(CRep), CRep) & Chr(34)
                   ' The quantity keeps its decimals with a dot in place of a comma, then * and the
                   ' unit price in cents. For example, 1,5 at 3.40 gives 1.5*340H3R.
                   RispostaScontrino = RispostaScontrino & Replace(Trim(ContoStampa(Iteratore).Quantita), ",", ".") & _
-                                                        "*" & Trim(Format(ContoStampa(Iteratore).Prezzo * 100, "0")) & "H" & TipoScontrino & "R"
+                                                        "*" & Trim(Format(ContoStampa(Iteratore).Prezzo * 100, "0")) & "H" & Reparto & "R"
                End If
 
                ' NoIva 2 does not send the item on its own; the item text goes out further down
@@ -932,7 +922,7 @@ Saremas:
                FineSconto = False
                ' Comment rows are prefixed with a space and cut to CRep characters without
                ' padding. They skip the backslash replacement used for items.
-               RispostaScontrino = Chr(34) & " " & Left(DescrizioneArronzzata, CRep) & Chr(34) & "@"
+               RispostaScontrino = Chr(34) & " " & Left(DescrizionePulita, CRep) & Chr(34) & "@"
 
 
                WriteSarema(RispostaScontrino)
@@ -985,7 +975,7 @@ Saremas:
             Case -1
                FineSconto = False
 
-               DescrizioneArronzzata = UCase(DescrizioneArronzzata)
+               DescrizionePulita = UCase(DescrizionePulita)
 
                ' The length of the original, untrimmed Descrizione decides the header. Exactly 16
                ' characters prints COD FISCALE; every other length prints PARTITA IVA, with the
@@ -1206,9 +1196,9 @@ Saremas:
          End If
       End If
 
-      Ret.Esito = -1
+      Ret.Esito = ECRErrors.EsitoOK
 
-Tombe:
+Fine:
       On Error Resume Next
       If Registratore.Connessione = ConnectionType.Seriale Then
          Comm.Close()
@@ -1221,7 +1211,7 @@ Tombe:
       On Error GoTo 0
       ' On any failure the identifiers are blanked, so a caller never receives partial data with
       ' an error result.
-      If Ret.Esito <> -1 Then
+      If Ret.Esito <> ECRErrors.EsitoOK Then
          Ret.Matricola = ""
          Ret.Chiusura = ""
          Ret.nDocumento = ""
@@ -1467,18 +1457,18 @@ Tombe:
                   End If
                End If
                On Error GoTo 0
-               GoTo Saremas
+               GoTo Collegato
             Else
-               GoTo Saremas1
+               GoTo SenzaIndirizzo
             End If
          End While
          Ret.Esito = ECRErrors.ECRNONinRete
          GoTo Fine
 
-Saremas1:
+SenzaIndirizzo:
          Ret.Esito = ECRErrors.ECRNONinRete
          GoTo Fine
-Saremas:
+Collegato:
       End If
 
 
@@ -1597,7 +1587,7 @@ Saremas:
       WriteSarema("J")
       ControllaSarema(Tipo, False)
 
-      Ret.Esito = -1
+      Ret.Esito = ECRErrors.EsitoOK
 
 Fine:
       On Error Resume Next
@@ -1695,7 +1685,7 @@ FineSeriale:
       WriteSarema(CodiciStampa)
       ControllaSarema(Tipo, False)
 
-      Ret.Esito = -1
+      Ret.Esito = ECRErrors.EsitoOK
 
 Fine:
       If PortaAperta = False Then
@@ -1788,7 +1778,7 @@ Fine:
       WriteSarema(CodiciStampa)
       ControllaSarema(Tipo, False)
 
-      Ret.Esito = -1
+      Ret.Esito = ECRErrors.EsitoOK
 
 Fine:
       If PortaAperta = False Then
@@ -1930,7 +1920,7 @@ Fine:
             ControllaSarema(Tipo, False)
       End Select
 
-      Ret.Esito = -1
+      Ret.Esito = ECRErrors.EsitoOK
 
 Fine:
       If PortaAperta = False Then
@@ -2049,7 +2039,7 @@ Fine:
             ControllaSarema(Tipo, False)
       End Select
 
-      Ret.Esito = -1
+      Ret.Esito = ECRErrors.EsitoOK
 
 Fine:
       If PortaAperta = False Then
@@ -2132,7 +2122,7 @@ Fine:
 
       If Tipo = 2 Then WriteSarema("K" & Chr(34) & "090170" & Chr(34) & "202FK")
 
-      Ret.Esito = -1
+      Ret.Esito = ECRErrors.EsitoOK
 
 Fine:
       If PortaAperta = False Then
@@ -2160,12 +2150,11 @@ Fine:
 
 
       Dim Ret As New ErroriECRStru
-      Dim PrimaFase As Short = 0
       Dim PortaAperta As Boolean
 
       Registratore = Registratoreset
 
-      Ret.Esito = 0
+      Ret.Esito = ECRErrors.NONEseguito
       Dim Tempo As Long = TimeGet()
 
       On Error Resume Next
@@ -2252,8 +2241,6 @@ Fine:
          Ret.Chiusura = RisposteRitornoS(4)
       End If
       If Ret.Matricola <> "" Then
-         Dim Matricola As String = ""
-         Dim Chiusura As String = ""
          ControllaSarema(0, True)
          RisultatoStampa = ""
          Tempo = TimeGet()
@@ -2290,20 +2277,18 @@ Fine:
                      End If
                   End While
                   If RisultatoStampa <> "" Then
-                     Dim Scontrino As String = Mid(RisultatoStampa, 1, 6)
-                     Dim Pure As String = Mid(RisultatoStampa, 7, 4)
                      Ret.Chiusura = ChiusuraAnnullo
                      Ret.nDocumento = ScontrinoAnnullo
                   End If
-                  Ret.Esito = -1
+                  Ret.Esito = ECRErrors.EsitoOK
                Case Else
-                  Ret.Esito = 0
+                  Ret.Esito = ECRErrors.NONEseguito
             End Select
          Else
-            Ret.Esito = 0
+            Ret.Esito = ECRErrors.NONEseguito
          End If
       Else
-         Ret.Esito = 0
+         Ret.Esito = ECRErrors.NONEseguito
       End If
 
 Fine:
@@ -2337,8 +2322,7 @@ Fine:
 
       Registratore = Registratoreset
 
-      Ret.Esito = 0
-      Dim PrimaFase As Short = 0
+      Ret.Esito = ECRErrors.NONEseguito
       Dim Tempo As Long = TimeGet()
       On Error Resume Next
 
@@ -2438,7 +2422,7 @@ Fine:
                ' Success is judged only by the counter rising. For example, 0123 before and 0124
                ' after gives -1, and an unchanged counter leaves Esito at 0.
                If Registrato < Val(Mid(RisultatoStampa, InStr(RisultatoStampa, "9H") + 38, 4)) Then
-                  Ret.Esito = -1
+                  Ret.Esito = ECRErrors.EsitoOK
                End If
             End If
          End If
@@ -2603,7 +2587,7 @@ Fine:
          End If
       End If
 
-      Ret.Esito = -1
+      Ret.Esito = ECRErrors.EsitoOK
 Fine:
       If PortaAperta = False Then
          If Registratore.Connessione = ConnectionType.Seriale Then
@@ -2626,10 +2610,9 @@ Fine:
 
       Registratore = Registratoreset
       Dim Ret As New StatoRTStru
-      Ret.Esito = 0
+      Ret.Esito = ECRErrors.NONEseguito
 
       Dim PortaAperta As Boolean
-      Dim PrimaFase As Short = 0
       Dim Tempo As Long = TimeGet()
       On Error Resume Next
 
@@ -2780,7 +2763,7 @@ Fine:
       End If
 
       If Ret.Matricola <> "" Then
-         Ret.Esito = -1
+         Ret.Esito = ECRErrors.EsitoOK
       End If
 
 Fine:
@@ -2914,7 +2897,7 @@ Fine:
       CodiciStamp = Chr(34) & Riga2 & Chr(34) & "2%"
       WriteSarema(CodiciStamp)
       ControllaSarema(Tipo, False)
-      Ret.Esito = -1
+      Ret.Esito = ECRErrors.EsitoOK
 
 
 Fine:
@@ -3000,7 +2983,7 @@ Fine:
       End If
       WriteSarema("Ka")
       ControllaSarema(Tipo, False)
-      Ret.Esito = -1
+      Ret.Esito = ECRErrors.EsitoOK
 
 Fine:
       If PortaAperta = False Then
@@ -3083,24 +3066,24 @@ Fine:
                         Exit While
                      End If
                   End If
-                  GoTo Saremas
+                  GoTo Collegato
                Else
-                  GoTo Saremas1
+                  GoTo SenzaIndirizzo
                End If
             End While
             Ret.Esito = ECRErrors.ECRNONinRete
             GoTo Fine
-Saremas1:
+SenzaIndirizzo:
             Ret.Esito = ECRErrors.ECRNONinRete
             GoTo Fine
-Saremas:
+Collegato:
          End If
       End If
 
       ' The fixed Tipo 35 has no effect on the pause, which depends only on the device type.
       WriteSarema(Chr(34) & Format(DataDal, "ddMMyy") & Format(DataAl, "ddMMyy") & Chr(34) & TipoST)
       ControllaSarema(35, False)
-      Ret.Esito = -1
+      Ret.Esito = ECRErrors.EsitoOK
 
       Comm.Close()
 
@@ -3181,17 +3164,17 @@ Fine:
                         Exit While
                      End If
                   End If
-                  GoTo Saremas
+                  GoTo Collegato
                Else
-                  GoTo Saremas1
+                  GoTo SenzaIndirizzo
                End If
             End While
             Ret.Esito = ECRErrors.ECRNONinRete
             GoTo Fine
-Saremas1:
+SenzaIndirizzo:
             Ret.Esito = ECRErrors.ECRNONinRete
             GoTo Fine
-Saremas:
+Collegato:
          End If
       End If
 
@@ -3202,7 +3185,7 @@ Saremas:
 
             ControllaSarema(Tipo, False)
       End Select
-      Ret.Esito = -1
+      Ret.Esito = ECRErrors.EsitoOK
 
       Comm.Close()
 
