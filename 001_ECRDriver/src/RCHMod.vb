@@ -193,7 +193,7 @@ CopriLan:
                 .Open()
             End With
             ' Err 5 is reported as PortaNONValida and 57 as PortaGiaAperta. Any other open error returns
-            ' Esito 2.
+            ' StampanteInErrore.
             Select Case Err.Number
                 Case 0
                 Case 5
@@ -205,7 +205,7 @@ CopriLan:
 
                     GoTo Tronca
                 Case Else
-                    ScontrinoRCH.Esito = 2
+                    ScontrinoRCH.Esito = ECRErrors.StampanteInErrore
 
                     GoTo Tronca
             End Select
@@ -963,7 +963,7 @@ Tronca:
         Connected = False
 
         ' An Esito still at 0 means no step set an error, so it is reported as EsitoOK.
-        If ScontrinoRCH.Esito = 0 Then
+        If ScontrinoRCH.Esito = ECRErrors.NONEseguito Then
             ScontrinoRCH.Esito = ECRErrors.EsitoOK
             ScontrinoRCH.Dati = ""
         End If
@@ -2568,7 +2568,7 @@ Tronca:
 Tronca2:
         ' A nonzero Risposta with no Esito set yet, such as the PrintECR codes 1010 and 1099,
         ' becomes StampanteInErrore.
-        If Risposta AndAlso StampaSuECRRCH.Esito = 0 Then
+        If Risposta AndAlso StampaSuECRRCH.Esito = ECRErrors.NONEseguito Then
             StampaSuECRRCH.Esito = ECRErrors.StampanteInErrore
         End If
         StringaNF = ""
@@ -2732,7 +2732,7 @@ Tronca:
     Public Function Annullo_RCH(ByRef Registratoreset As ECRStructure, ByVal MatricolaAnnullo As String, ByVal DataAnnullo As Date, ByVal Chiusura As Integer, ByVal nScontrino As Integer) As ErroriECRStru
 
         Registratore = Registratoreset
-        Annullo_RCH.Esito = 0
+        Annullo_RCH.Esito = ECRErrors.NONEseguito
 
         On Error Resume Next
 
