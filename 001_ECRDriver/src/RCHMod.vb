@@ -142,7 +142,6 @@ Tronca:
         Registratore = Registratoreset
 
         Dim Stringa As String
-        Dim Descrizione As String
         Dim NETipo As Short
         Dim Risposta As Integer
         Dim Tentativi As Short
@@ -307,7 +306,6 @@ Connesso1:
 
         'SONO DI NON FISCALE
         'CHIUDO IL DOCUMENTO
-        Descrizione = ""
         ' Only -1, a closed document, lets printing start. It sets PrimaRiga so the first line
         ' gets the longer pause.
         Risposta = VerificaStato(Tipo, False, False)
@@ -357,8 +355,6 @@ Connesso1:
             ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") + " -  Inizio controllo RT")
             Dim RispostaRT As String
 
-            Dim R1 As String
-
             RispostaRT = ""
             Stringa = "<</?m"
             RispostaRT = Replace(InviaStringaRCH(Stringa, Tipo, True), Chr(3), "")
@@ -371,7 +367,6 @@ Connesso1:
 
             Stringa = "<</?7"
             RispostaRT = Replace(InviaStringaRCH(Stringa, Tipo, True), Chr(3), "")
-            R1 = ""
             If RispostaRT <> "" Then
                 If InStr(RispostaRT, "N7") > 0 Then
                     RispostaRT = Mid(RispostaRT, InStr(RispostaRT, "N7") + 2)
@@ -1764,7 +1759,6 @@ Tronca:
     Private Function InviaDisplay(ByVal Tipo As Integer, ByVal Stringa As String) As Integer
 
         Dim Checksum As String
-        Dim Start As Long = 0
         Dim ContatoreRiga As Integer
 
         If Tipo = 1 Then
@@ -1794,11 +1788,6 @@ Tronca:
         End If
 
         Aspetta(50)
-
-        Dim Risp() As Byte
-        ReDim Risp(0)
-        Dim Rispstring As String = ""
-
 
         'CONTROLLO ECO STRINGA
         Select Case Tipo
@@ -1934,7 +1923,6 @@ Tronca:
                 Application.DoEvents()
 
             Loop
-            ComRisposta = ComRisposta
 
             ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") + " -  : (S) " + ComRisposta)
 
