@@ -1831,7 +1831,7 @@ Tronca:
             ' Bytes left over from an earlier exchange are read and thrown away before sending, so
             ' they are not taken as the reply to this command.
             If Comm.BytesToRead > 0 Then
-                ComRisposta = Comm.ReadExisting().ToString
+                ComRisposta = Comm.ReadExisting()
             End If
         Else
             Try
@@ -1877,7 +1877,7 @@ Tronca:
 
             If Registratore.Connessione = ConnectionType.Seriale Then
                 If Comm.BytesToRead > 0 Then
-                    ComRisposta = ComRisposta + Comm.ReadExisting().ToString
+                    ComRisposta = ComRisposta + Comm.ReadExisting()
                 End If
             Else
                 Try
@@ -1904,7 +1904,7 @@ Tronca:
             Do While (TimeGet() - Tempo + 86400000) Mod 86400000 < 3000 + TempoAttesaFatt
                 If Registratore.Connessione = ConnectionType.Seriale Then
                     If Comm.BytesToRead > 0 Then
-                        ComRisposta = ComRisposta + New String(Comm.ReadExisting().ToCharArray())
+                        ComRisposta = ComRisposta + Comm.ReadExisting()
                     End If
                 Else
                     Try
@@ -2795,15 +2795,14 @@ Tronca:
         If MatricolaCliente = MatricolaAnnullo Then
 
             ' The date goes out as ddMMyy, followed by the closure and receipt numbers.
-            Stringa = "=" + "k/" + "&" + Format(DataAnnullo, "ddMMyy") + "/[" + CStr(Val(Chiusura)) + "/]" + CStr(Val(nScontrino))
-            ' The string "0" is converted to Tipo 0.
-            Risposta = InviaStringaRCH(Stringa, "0")
+            Stringa = "=" + "k/" + "&" + Format(DataAnnullo, "ddMMyy") + "/[" + CStr(Chiusura) + "/]" + CStr(nScontrino)
+            Risposta = InviaStringaRCH(Stringa, 0)
             ' A refused void leaves Esito at 0 and skips "=C1".
             If Risposta <> -1 Then
                 GoTo Fine
             End If
             Stringa = "=C1"
-            Risposta = InviaStringaRCH(Stringa, "0")
+            Risposta = InviaStringaRCH(Stringa, 0)
             If Risposta = -1 Then
                 Annullo_RCH.Esito = ECRErrors.EsitoOK
             End If
