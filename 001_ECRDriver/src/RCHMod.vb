@@ -149,13 +149,13 @@ Tronca:
         ' This local Counter shadows the module frame counter, so the item loop does not change
         ' frame numbering.
         Dim Counter As Short
-        Dim CounterConneziona As Short
+        Dim CounterConnessione As Short
         Dim LastSendTime As Long
 
         Dim UltimaRiga As Integer
 
         Tentativi = 0
-        CounterConneziona = 0
+        CounterConnessione = 0
         ' UBound runs before On Error Resume Next, so a Nothing array raises an error to the
         ' caller.
         UltimaRiga = UBound(ContoStampa)
@@ -168,9 +168,9 @@ Tronca:
         '*************************************************
         '** CONNET AL'ECR PRIMA DI STAMPARE SE ETHERNET **
 CopriLan:
-        ' CopriLan is the retry point after a failed status check. CounterConneziona is reset so
+        ' CopriLan is the retry point after a failed status check. CounterConnessione is reset so
         ' every retry gets the full set of connection attempts.
-        CounterConneziona = 0
+        CounterConnessione = 0
 
         If Registratore.Connessione = ConnectionType.Seriale Then
             'COMPORTO SERIALE
@@ -238,7 +238,7 @@ Connetti1:
                         'SE CONNECTED RISULTA TRUE CE L'HO FATTA
                         If Connected = False Then
                             'QUANDO RITORNO QUI LA CONNESSIONE NON E' RIUSCITA
-                            If CounterConneziona < 4 Then
+                            If CounterConnessione < 4 Then
                                 ' A failed connection is retried up to four more times, 2 s apart
                                 ' with a beep, five attempts in all. After that ECRNONinRete
                                 ' is returned.
@@ -246,7 +246,7 @@ Connetti1:
                                 LanECR.Close()
                                 Aspetta(2000)
 
-                                CounterConneziona += 1
+                                CounterConnessione += 1
                                 Beep()
                                 GoTo Connetti1
                             Else
@@ -261,9 +261,9 @@ Connetti1:
                     Else
                         ' A failed ping waits 1 s and pings again, up to five pings, before
                         ' ECRNONinRete.
-                        If CounterConneziona < 4 Then
+                        If CounterConnessione < 4 Then
                             Aspetta(1000)
-                            CounterConneziona += 1
+                            CounterConnessione += 1
                         Else
                             GoTo NonRaggiungibile
                         End If
@@ -2284,7 +2284,7 @@ Fine:
         Dim Stringa As String
         Dim StringArray As String()
         Dim N As Integer
-        Dim CounterConneziona As Short = 0
+        Dim CounterConnessione As Short = 0
         Dim Risposta As Short
 
 
@@ -2352,12 +2352,12 @@ Connetti2:
                     Loop
 
                     If Connected = False Then
-                        If CounterConneziona < 4 Then
+                        If CounterConnessione < 4 Then
 
                             LanECR.Disconnect(True)
                             LanECR.Close()
                             Aspetta(2000)
-                            CounterConneziona += 1
+                            CounterConnessione += 1
                             GoTo Connetti2
                         Else
                             GoTo NonRaggiungibile2
