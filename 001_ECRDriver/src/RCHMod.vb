@@ -167,8 +167,8 @@ Tronca:
         Tentativi = 0
         '*************************************************
         '** CONNET AL'ECR PRIMA DI STAMPARE SE ETHERNET **
-CopriLan:
-        ' CopriLan is the retry point after a failed status check. CounterConnessione is reset so
+Connetti:
+        ' Connetti is the retry point after a failed status check. CounterConnessione is reset so
         ' every retry gets the full set of connection attempts.
         CounterConnessione = 0
 
@@ -322,7 +322,7 @@ Connesso1:
         Else
             If Registratore.Connessione = ConnectionType.Ethernet Then
                 ' On Ethernet a status other than -1, 1 or 2 drops the socket and starts again
-                ' from CopriLan, at most two more times, 2 s apart.
+                ' from Connetti, at most two more times, 2 s apart.
                 If Tentativi < 2 Then
                     ' Errors are skipped again until the new link is up, as on the first attempt.
                     On Error Resume Next
@@ -331,7 +331,7 @@ Connesso1:
                     LanECR.Close()
                     Aspetta(2000)
                     Tentativi += 1
-                    GoTo CopriLan
+                    GoTo Connetti
                 Else
                     ScontrinoRCH.Esito = ECRErrors.StampanteInErrore
 
