@@ -2602,7 +2602,7 @@ Tronca2:
 
         Dim wasOpen As Boolean
         Dim Stringa As String
-        Dim R1 As String
+        Dim RispostaRT As String
 
 
         If Registratore.Connessione = ConnectionType.Seriale Then
@@ -2657,11 +2657,11 @@ Tronca2:
         End If
 
         Stringa = "<</?m"
-        R1 = InviaStringaRCH(Stringa, 0, True)
-        If R1 = "" Then
+        RispostaRT = InviaStringaRCH(Stringa, 0, True)
+        If RispostaRT = "" Then
         Else
-            If InStr(R1, "Nm ") > 0 Then
-                GetStatoRT_RCH.Matricola = Replace(Mid(R1, InStr(R1, "Nm ") + 3, 11), " ", "")
+            If InStr(RispostaRT, "Nm ") > 0 Then
+                GetStatoRT_RCH.Matricola = Replace(Mid(RispostaRT, InStr(RispostaRT, "Nm ") + 3, 11), " ", "")
             End If
             ' OccupazioneDGFE is always -1 here; no reply changes it.
             GetStatoRT_RCH.OccupazioneDGFE = -1
@@ -2671,10 +2671,10 @@ Tronca2:
 
             Stringa = "<</?i/*5"
 
-            R1 = InviaStringaRCH(Stringa, 0, True)
+            RispostaRT = InviaStringaRCH(Stringa, 0, True)
             stato = ""
-            If R1 <> "" Then
-                stato = R1
+            If RispostaRT <> "" Then
+                stato = RispostaRT
             End If
             GetStatoRT_RCH.FilesPendenti = 0
             ' The reply needs more than 7 characters. The 8 characters from position 7 start with
@@ -2691,7 +2691,7 @@ Tronca2:
                 End If
             End If
 
-            If R1 <> "" Then
+            If RispostaRT <> "" Then
                 GetStatoRT_RCH.Esito = ECRErrors.EsitoOK
             End If
 
@@ -2727,7 +2727,7 @@ Tronca:
         Dim wasOPen As Boolean
         Dim Stringa As String
         Dim Risposta As Short
-        Dim R1 As String
+        Dim RispostaRT As String
         Dim MatricolaCliente As String
 
         If Registratore.Connessione = ConnectionType.Seriale Then
@@ -2784,10 +2784,10 @@ Tronca:
         MatricolaCliente = ""
 
         Stringa = "<</?m"
-        R1 = Replace(InviaStringaRCH(Stringa, 0, True), Chr(3), "")
-        If R1 <> "" Then
-            If InStr(R1, "Nm ") > 0 Then
-                MatricolaCliente = Replace(Mid(R1, InStr(R1, "Nm ") + 3, 11), " ", "")
+        RispostaRT = Replace(InviaStringaRCH(Stringa, 0, True), Chr(3), "")
+        If RispostaRT <> "" Then
+            If InStr(RispostaRT, "Nm ") > 0 Then
+                MatricolaCliente = Replace(Mid(RispostaRT, InStr(RispostaRT, "Nm ") + 3, 11), " ", "")
             End If
 
         End If
