@@ -142,7 +142,7 @@ Tronca:
         Registratore = Registratoreset
 
         Dim Stringa As String
-        Dim NETipo As Short
+        Dim Reparto As Short
         Dim Risposta As Integer
         Dim Tentativi As Short
         Dim Sconto As Boolean
@@ -480,9 +480,9 @@ Connesso1:
             DescrToPrint = PulisciStr(DescrToPrint)
 
             ' Department numbers below 1 are sent as department 1.
-            NETipo = ContoStampa(Counter).RepartoCassa
-            If NETipo < 1 Then
-                NETipo = 1
+            Reparto = ContoStampa(Counter).RepartoCassa
+            If Reparto < 1 Then
+                Reparto = 1
             End If
 
             Select Case ContoStampa(Counter).Tipo
@@ -504,10 +504,10 @@ Connesso1:
                                 Stringa = Stringa + "(" + Left(CStr(ContoStampa(Counter).Quantita) + " X " + DescrToPrint + Space(LenDescrizione), LenDescrizione) + ")"
                             End If
 
-                            Stringa = "=R" + CStr(NETipo) + "/$" + Trim(Format(ContoStampa(Counter).Importo * 100, "0")) + "/" + Stringa
+                            Stringa = "=R" + CStr(Reparto) + "/$" + Trim(Format(ContoStampa(Counter).Importo * 100, "0")) + "/" + Stringa
                         Else
                             Stringa = Stringa + "(" + Left(DescrToPrint + Space(LenDescrizione), LenDescrizione) + ")"
-                            Stringa = "=R" + CStr(NETipo) + "/$" + Trim(Format(ContoStampa(Counter).Prezzo * 100, "0")) + "/*" + CStr(ContoStampa(Counter).Quantita) + "/" + Stringa
+                            Stringa = "=R" + CStr(Reparto) + "/$" + Trim(Format(ContoStampa(Counter).Prezzo * 100, "0")) + "/*" + CStr(ContoStampa(Counter).Quantita) + "/" + Stringa
                         End If
 
                         ' A quantity formatted with a decimal comma gets a period. The replace
@@ -563,10 +563,10 @@ Connesso1:
                             Stringa = Stringa + "(" + Left(CStr(ContoStampa(Counter).Quantita) + " X " + DescrToPrint, LenDescrizione) + ")"
 
                         End If
-                        Stringa = "=R" + CStr(NETipo) + "/$" + Trim(Format(ContoStampa(Counter).Importo * 100, "0")) + "/" + Stringa
+                        Stringa = "=R" + CStr(Reparto) + "/$" + Trim(Format(ContoStampa(Counter).Importo * 100, "0")) + "/" + Stringa
                     Else
                         Stringa = Stringa + "(" + Left(DescrToPrint, LenDescrizione) + ")"
-                        Stringa = "=R" + CStr(NETipo) + "/$" + Trim(Format(ContoStampa(Counter).Prezzo * 100, "0")) + "/*" + CStr(ContoStampa(Counter).Quantita) + "/" + Stringa
+                        Stringa = "=R" + CStr(Reparto) + "/$" + Trim(Format(ContoStampa(Counter).Prezzo * 100, "0")) + "/*" + CStr(ContoStampa(Counter).Quantita) + "/" + Stringa
                     End If
 
                     Stringa = Replace(Stringa, ",", ".")
