@@ -1821,9 +1821,9 @@ Tronca:
         Dim TempByte As Byte()
         ReDim TempByte(0)
 
-        ' Censura counts the sends of this command. It starts at -1 so that the first send makes
+        ' Tentativi counts the sends of this command. It starts at -1 so that the first send makes
         ' it 0.
-        Dim Censura As Integer = -1
+        Dim Tentativi As Integer = -1
 
         EchoComando = ""
 
@@ -1853,7 +1853,7 @@ Tronca:
         While True
             ' Every attempt takes the next sequence digit, including a resend after NAK, so the
             ' printer sees a new frame number each time.
-            Censura += 1
+            Tentativi += 1
             Counter += 1
             If Counter > 9 Then
                 Counter = 0
@@ -1993,8 +1993,8 @@ Tronca:
                     LanECR.Send(System.Text.Encoding.Default.GetBytes(Chr(6)))
                 End If
                 'CONTROLLO SE E' UNA RIPETIZIONE
-                If Censura < 3 Then
-                    ' Censura reaches 3 on the fourth send, so after four NAKs the function stops
+                If Tentativi < 3 Then
+                    ' Tentativi reaches 3 on the fourth send, so after four NAKs the function stops
                     ' and returns 0.
                     Continue While
                 Else
