@@ -142,21 +142,20 @@ Tronca:
         Registratore = Registratoreset
 
         Dim Stringa As String
-        Dim Descrizione As String
-        Dim NETipo As Short
+        Dim Reparto As Short
         Dim Risposta As Integer
         Dim Tentativi As Short
         Dim Sconto As Boolean
         ' This local Counter shadows the module frame counter, so the item loop does not change
         ' frame numbering.
         Dim Counter As Short
-        Dim CounterConneziona As Short
+        Dim CounterConnessione As Short
         Dim LastSendTime As Long
 
         Dim UltimaRiga As Integer
 
         Tentativi = 0
-        CounterConneziona = 0
+        CounterConnessione = 0
         ' UBound runs before On Error Resume Next, so a Nothing array raises an error to the
         ' caller.
         UltimaRiga = UBound(ContoStampa)
@@ -168,10 +167,10 @@ Tronca:
         Tentativi = 0
         '*************************************************
         '** CONNET AL'ECR PRIMA DI STAMPARE SE ETHERNET **
-CopriLan:
-        ' CopriLan is the retry point after a failed status check. CounterConneziona is reset so
+Connetti:
+        ' Connetti is the retry point after a failed status check. CounterConnessione is reset so
         ' every retry gets the full set of connection attempts.
-        CounterConneziona = 0
+        CounterConnessione = 0
 
         If Registratore.Connessione = ConnectionType.Seriale Then
             'COMPORTO SERIALE
@@ -193,7 +192,7 @@ CopriLan:
                 .Open()
             End With
             ' Err 5 is reported as PortaNONValida and 57 as PortaGiaAperta. Any other open error returns
-            ' Esito 2.
+            ' StampanteInErrore.
             Select Case Err.Number
                 Case 0
                 Case 5
@@ -205,7 +204,7 @@ CopriLan:
 
                     GoTo Tronca
                 Case Else
-                    ScontrinoRCH.Esito = 2
+                    ScontrinoRCH.Esito = ECRErrors.StampanteInErrore
 
                     GoTo Tronca
             End Select
@@ -239,7 +238,7 @@ Connetti1:
                         'SE CONNECTED RISULTA TRUE CE L'HO FATTA
                         If Connected = False Then
                             'QUANDO RITORNO QUI LA CONNESSIONE NON E' RIUSCITA
-                            If CounterConneziona < 4 Then
+                            If CounterConnessione < 4 Then
                                 ' A failed connection is retried up to four more times, 2 s apart
                                 ' with a beep, five attempts in all. After that ECRNONinRete
                                 ' is returned.
@@ -247,7 +246,7 @@ Connetti1:
                                 LanECR.Close()
                                 Aspetta(2000)
 
-                                CounterConneziona += 1
+                                CounterConnessione += 1
                                 Beep()
                                 GoTo Connetti1
                             Else
@@ -262,9 +261,9 @@ Connetti1:
                     Else
                         ' A failed ping waits 1 s and pings again, up to five pings, before
                         ' ECRNONinRete.
-                        If CounterConneziona < 4 Then
+                        If CounterConnessione < 4 Then
                             Aspetta(1000)
-                            CounterConneziona += 1
+                            CounterConnessione += 1
                         Else
                             GoTo NonRaggiungibile
                         End If
@@ -307,7 +306,6 @@ Connesso1:
 
         'SONO DI NON FISCALE
         'CHIUDO IL DOCUMENTO
-        Descrizione = ""
         ' Only -1, a closed document, lets printing start. It sets PrimaRiga so the first line
         ' gets the longer pause.
         Risposta = VerificaStato(Tipo, False, False)
@@ -324,7 +322,7 @@ Connesso1:
         Else
             If Registratore.Connessione = ConnectionType.Ethernet Then
                 ' On Ethernet a status other than -1, 1 or 2 drops the socket and starts again
-                ' from CopriLan, at most two more times, 2 s apart.
+                ' from Connetti, at most two more times, 2 s apart.
                 If Tentativi < 2 Then
                     ' Errors are skipped again until the new link is up, as on the first attempt.
                     On Error Resume Next
@@ -333,7 +331,7 @@ Connesso1:
                     LanECR.Close()
                     Aspetta(2000)
                     Tentativi += 1
-                    GoTo CopriLan
+                    GoTo Connetti
                 Else
                     ScontrinoRCH.Esito = ECRErrors.StampanteInErrore
 
@@ -357,8 +355,6 @@ Connesso1:
             ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") + " -  Inizio controllo RT")
             Dim RispostaRT As String
 
-            Dim R1 As String
-
             RispostaRT = ""
             Stringa = "<</?m"
             RispostaRT = Replace(InviaStringaRCH(Stringa, Tipo, True), Chr(3), "")
@@ -371,7 +367,6 @@ Connesso1:
 
             Stringa = "<</?7"
             RispostaRT = Replace(InviaStringaRCH(Stringa, Tipo, True), Chr(3), "")
-            R1 = ""
             If RispostaRT <> "" Then
                 If InStr(RispostaRT, "N7") > 0 Then
                     RispostaRT = Mid(RispostaRT, InStr(RispostaRT, "N7") + 2)
@@ -485,9 +480,9 @@ Connesso1:
             DescrToPrint = PulisciStr(DescrToPrint)
 
             ' Department numbers below 1 are sent as department 1.
-            NETipo = ContoStampa(Counter).RepartoCassa
-            If NETipo < 1 Then
-                NETipo = 1
+            Reparto = ContoStampa(Counter).RepartoCassa
+            If Reparto < 1 Then
+                Reparto = 1
             End If
 
             Select Case ContoStampa(Counter).Tipo
@@ -509,10 +504,10 @@ Connesso1:
                                 Stringa = Stringa + "(" + Left(CStr(ContoStampa(Counter).Quantita) + " X " + DescrToPrint + Space(LenDescrizione), LenDescrizione) + ")"
                             End If
 
-                            Stringa = "=R" + CStr(NETipo) + "/$" + Trim(Format(ContoStampa(Counter).Importo * 100, "0")) + "/" + Stringa
+                            Stringa = "=R" + CStr(Reparto) + "/$" + Trim(Format(ContoStampa(Counter).Importo * 100, "0")) + "/" + Stringa
                         Else
                             Stringa = Stringa + "(" + Left(DescrToPrint + Space(LenDescrizione), LenDescrizione) + ")"
-                            Stringa = "=R" + CStr(NETipo) + "/$" + Trim(Format(ContoStampa(Counter).Prezzo * 100, "0")) + "/*" + CStr(ContoStampa(Counter).Quantita) + "/" + Stringa
+                            Stringa = "=R" + CStr(Reparto) + "/$" + Trim(Format(ContoStampa(Counter).Prezzo * 100, "0")) + "/*" + CStr(ContoStampa(Counter).Quantita) + "/" + Stringa
                         End If
 
                         ' A quantity formatted with a decimal comma gets a period. The replace
@@ -568,10 +563,10 @@ Connesso1:
                             Stringa = Stringa + "(" + Left(CStr(ContoStampa(Counter).Quantita) + " X " + DescrToPrint, LenDescrizione) + ")"
 
                         End If
-                        Stringa = "=R" + CStr(NETipo) + "/$" + Trim(Format(ContoStampa(Counter).Importo * 100, "0")) + "/" + Stringa
+                        Stringa = "=R" + CStr(Reparto) + "/$" + Trim(Format(ContoStampa(Counter).Importo * 100, "0")) + "/" + Stringa
                     Else
                         Stringa = Stringa + "(" + Left(DescrToPrint, LenDescrizione) + ")"
-                        Stringa = "=R" + CStr(NETipo) + "/$" + Trim(Format(ContoStampa(Counter).Prezzo * 100, "0")) + "/*" + CStr(ContoStampa(Counter).Quantita) + "/" + Stringa
+                        Stringa = "=R" + CStr(Reparto) + "/$" + Trim(Format(ContoStampa(Counter).Prezzo * 100, "0")) + "/*" + CStr(ContoStampa(Counter).Quantita) + "/" + Stringa
                     End If
 
                     Stringa = Replace(Stringa, ",", ".")
@@ -963,7 +958,7 @@ Tronca:
         Connected = False
 
         ' An Esito still at 0 means no step set an error, so it is reported as EsitoOK.
-        If ScontrinoRCH.Esito = 0 Then
+        If ScontrinoRCH.Esito = ECRErrors.NONEseguito Then
             ScontrinoRCH.Esito = ECRErrors.EsitoOK
             ScontrinoRCH.Dati = ""
         End If
@@ -1764,7 +1759,6 @@ Tronca:
     Private Function InviaDisplay(ByVal Tipo As Integer, ByVal Stringa As String) As Integer
 
         Dim Checksum As String
-        Dim Start As Long = 0
         Dim ContatoreRiga As Integer
 
         If Tipo = 1 Then
@@ -1794,11 +1788,6 @@ Tronca:
         End If
 
         Aspetta(50)
-
-        Dim Risp() As Byte
-        ReDim Risp(0)
-        Dim Rispstring As String = ""
-
 
         'CONTROLLO ECO STRINGA
         Select Case Tipo
@@ -1832,9 +1821,9 @@ Tronca:
         Dim TempByte As Byte()
         ReDim TempByte(0)
 
-        ' Censura counts the sends of this command. It starts at -1 so that the first send makes
+        ' Tentativi counts the sends of this command. It starts at -1 so that the first send makes
         ' it 0.
-        Dim Censura As Integer = -1
+        Dim Tentativi As Integer = -1
 
         EchoComando = ""
 
@@ -1842,7 +1831,7 @@ Tronca:
             ' Bytes left over from an earlier exchange are read and thrown away before sending, so
             ' they are not taken as the reply to this command.
             If Comm.BytesToRead > 0 Then
-                ComRisposta = Comm.ReadExisting().ToString
+                ComRisposta = Comm.ReadExisting()
             End If
         Else
             Try
@@ -1864,7 +1853,7 @@ Tronca:
         While True
             ' Every attempt takes the next sequence digit, including a resend after NAK, so the
             ' printer sees a new frame number each time.
-            Censura += 1
+            Tentativi += 1
             Counter += 1
             If Counter > 9 Then
                 Counter = 0
@@ -1888,7 +1877,7 @@ Tronca:
 
             If Registratore.Connessione = ConnectionType.Seriale Then
                 If Comm.BytesToRead > 0 Then
-                    ComRisposta = ComRisposta + Comm.ReadExisting().ToString
+                    ComRisposta = ComRisposta + Comm.ReadExisting()
                 End If
             Else
                 Try
@@ -1915,7 +1904,7 @@ Tronca:
             Do While (TimeGet() - Tempo + 86400000) Mod 86400000 < 3000 + TempoAttesaFatt
                 If Registratore.Connessione = ConnectionType.Seriale Then
                     If Comm.BytesToRead > 0 Then
-                        ComRisposta = ComRisposta + New String(Comm.ReadExisting().ToCharArray())
+                        ComRisposta = ComRisposta + Comm.ReadExisting()
                     End If
                 Else
                     Try
@@ -1934,7 +1923,6 @@ Tronca:
                 Application.DoEvents()
 
             Loop
-            ComRisposta = ComRisposta
 
             ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") + " -  : (S) " + ComRisposta)
 
@@ -2005,8 +1993,8 @@ Tronca:
                     LanECR.Send(System.Text.Encoding.Default.GetBytes(Chr(6)))
                 End If
                 'CONTROLLO SE E' UNA RIPETIZIONE
-                If Censura < 3 Then
-                    ' Censura reaches 3 on the fourth send, so after four NAKs the function stops
+                If Tentativi < 3 Then
+                    ' Tentativi reaches 3 on the fourth send, so after four NAKs the function stops
                     ' and returns 0.
                     Continue While
                 Else
@@ -2296,7 +2284,7 @@ Fine:
         Dim Stringa As String
         Dim StringArray As String()
         Dim N As Integer
-        Dim CounterConneziona As Short = 0
+        Dim CounterConnessione As Short = 0
         Dim Risposta As Short
 
 
@@ -2364,12 +2352,12 @@ Connetti2:
                     Loop
 
                     If Connected = False Then
-                        If CounterConneziona < 4 Then
+                        If CounterConnessione < 4 Then
 
                             LanECR.Disconnect(True)
                             LanECR.Close()
                             Aspetta(2000)
-                            CounterConneziona += 1
+                            CounterConnessione += 1
                             GoTo Connetti2
                         Else
                             GoTo NonRaggiungibile2
@@ -2568,7 +2556,7 @@ Tronca:
 Tronca2:
         ' A nonzero Risposta with no Esito set yet, such as the PrintECR codes 1010 and 1099,
         ' becomes StampanteInErrore.
-        If Risposta AndAlso StampaSuECRRCH.Esito = 0 Then
+        If Risposta AndAlso StampaSuECRRCH.Esito = ECRErrors.NONEseguito Then
             StampaSuECRRCH.Esito = ECRErrors.StampanteInErrore
         End If
         StringaNF = ""
@@ -2614,7 +2602,7 @@ Tronca2:
 
         Dim wasOpen As Boolean
         Dim Stringa As String
-        Dim R1 As String
+        Dim RispostaRT As String
 
 
         If Registratore.Connessione = ConnectionType.Seriale Then
@@ -2669,11 +2657,11 @@ Tronca2:
         End If
 
         Stringa = "<</?m"
-        R1 = InviaStringaRCH(Stringa, 0, True)
-        If R1 = "" Then
+        RispostaRT = InviaStringaRCH(Stringa, 0, True)
+        If RispostaRT = "" Then
         Else
-            If InStr(R1, "Nm ") > 0 Then
-                GetStatoRT_RCH.Matricola = Replace(Mid(R1, InStr(R1, "Nm ") + 3, 11), " ", "")
+            If InStr(RispostaRT, "Nm ") > 0 Then
+                GetStatoRT_RCH.Matricola = Replace(Mid(RispostaRT, InStr(RispostaRT, "Nm ") + 3, 11), " ", "")
             End If
             ' OccupazioneDGFE is always -1 here; no reply changes it.
             GetStatoRT_RCH.OccupazioneDGFE = -1
@@ -2683,10 +2671,10 @@ Tronca2:
 
             Stringa = "<</?i/*5"
 
-            R1 = InviaStringaRCH(Stringa, 0, True)
+            RispostaRT = InviaStringaRCH(Stringa, 0, True)
             stato = ""
-            If R1 <> "" Then
-                stato = R1
+            If RispostaRT <> "" Then
+                stato = RispostaRT
             End If
             GetStatoRT_RCH.FilesPendenti = 0
             ' The reply needs more than 7 characters. The 8 characters from position 7 start with
@@ -2703,7 +2691,7 @@ Tronca2:
                 End If
             End If
 
-            If R1 <> "" Then
+            If RispostaRT <> "" Then
                 GetStatoRT_RCH.Esito = ECRErrors.EsitoOK
             End If
 
@@ -2732,14 +2720,14 @@ Tronca:
     Public Function Annullo_RCH(ByRef Registratoreset As ECRStructure, ByVal MatricolaAnnullo As String, ByVal DataAnnullo As Date, ByVal Chiusura As Integer, ByVal nScontrino As Integer) As ErroriECRStru
 
         Registratore = Registratoreset
-        Annullo_RCH.Esito = 0
+        Annullo_RCH.Esito = ECRErrors.NONEseguito
 
         On Error Resume Next
 
         Dim wasOPen As Boolean
         Dim Stringa As String
         Dim Risposta As Short
-        Dim R1 As String
+        Dim RispostaRT As String
         Dim MatricolaCliente As String
 
         If Registratore.Connessione = ConnectionType.Seriale Then
@@ -2796,10 +2784,10 @@ Tronca:
         MatricolaCliente = ""
 
         Stringa = "<</?m"
-        R1 = Replace(InviaStringaRCH(Stringa, 0, True), Chr(3), "")
-        If R1 <> "" Then
-            If InStr(R1, "Nm ") > 0 Then
-                MatricolaCliente = Replace(Mid(R1, InStr(R1, "Nm ") + 3, 11), " ", "")
+        RispostaRT = Replace(InviaStringaRCH(Stringa, 0, True), Chr(3), "")
+        If RispostaRT <> "" Then
+            If InStr(RispostaRT, "Nm ") > 0 Then
+                MatricolaCliente = Replace(Mid(RispostaRT, InStr(RispostaRT, "Nm ") + 3, 11), " ", "")
             End If
 
         End If
@@ -2807,15 +2795,14 @@ Tronca:
         If MatricolaCliente = MatricolaAnnullo Then
 
             ' The date goes out as ddMMyy, followed by the closure and receipt numbers.
-            Stringa = "=" + "k/" + "&" + Format(DataAnnullo, "ddMMyy") + "/[" + CStr(Val(Chiusura)) + "/]" + CStr(Val(nScontrino))
-            ' The string "0" is converted to Tipo 0.
-            Risposta = InviaStringaRCH(Stringa, "0")
+            Stringa = "=" + "k/" + "&" + Format(DataAnnullo, "ddMMyy") + "/[" + CStr(Chiusura) + "/]" + CStr(nScontrino)
+            Risposta = InviaStringaRCH(Stringa, 0)
             ' A refused void leaves Esito at 0 and skips "=C1".
             If Risposta <> -1 Then
                 GoTo Fine
             End If
             Stringa = "=C1"
-            Risposta = InviaStringaRCH(Stringa, "0")
+            Risposta = InviaStringaRCH(Stringa, 0)
             If Risposta = -1 Then
                 Annullo_RCH.Esito = ECRErrors.EsitoOK
             End If
