@@ -133,7 +133,7 @@ Module EpsonMod
                         LanECR.BeginConnect(Registratore.IPAddress, Registratore.SocketPort, AddressOf RitornoSocket, Nothing)
                         ' BeginConnect runs in the background. This loop polls Connected for up to
                         ' 4000 of TimeGet's units, while DoEvents keeps the form responsive.
-                        Do While (TimeOutQuery + 4000) Mod &H5265C00 > TimeGet()
+                        Do While (TimeOutQuery + 4000) Mod 86400000 > TimeGet()
                             Application.DoEvents()
                             If LanECR.Connected Then
                                 Connected = True
@@ -402,7 +402,7 @@ ComandoLiberoEpson_Error:
                         TimeOutQuery = TimeGet()
                         ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Inizio collegamento " & Registratore.IPAddress & ":" & Registratore.SocketPort)
                         LanECR.BeginConnect(Registratore.IPAddress, Registratore.SocketPort, AddressOf RitornoSocket, Nothing)
-                        Do While (TimeOutQuery + 4000) Mod &H5265C00 > TimeGet()
+                        Do While (TimeOutQuery + 4000) Mod 86400000 > TimeGet()
                             Application.DoEvents()
                             If LanECR.Connected Then
                                 Connected = True
@@ -1286,7 +1286,7 @@ ScontrinoEpsonFP_Error:
                     Dim TimeOutQuery As Long = TimeGet()
                     ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Inizio collegamento " & Registratore.IPAddress & ":" & Registratore.SocketPort)
                     LanECR.BeginConnect(Registratore.IPAddress, Registratore.SocketPort, AddressOf RitornoSocket, Nothing)
-                    Do While (TimeOutQuery + 4000) Mod &H5265C00 > TimeGet()
+                    Do While (TimeOutQuery + 4000) Mod 86400000 > TimeGet()
                         Application.DoEvents()
                         If LanECR.Connected Then
                             Connected = True
@@ -1521,7 +1521,7 @@ ConnectionError:
                     Dim TimeOutQuery As Long = TimeGet()
                     ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Inizio collegamento " & Registratore.IPAddress & ":" & Registratore.SocketPort)
                     LanECR.BeginConnect(Registratore.IPAddress, Registratore.SocketPort, AddressOf RitornoSocket, Nothing)
-                    Do While (TimeOutQuery + 2000) Mod &H5265C00 > TimeGet()
+                    Do While (TimeOutQuery + 2000) Mod 86400000 > TimeGet()
                         Application.DoEvents()
                         If LanECR.Connected Then
                             Connected = True
@@ -1618,7 +1618,7 @@ ScriviDisplayEpsonFP_Error:
                     Dim TimeOutQuery As Long = TimeGet()
                     ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Inizio collegamento " & Registratore.IPAddress & ":" & Registratore.SocketPort)
                     LanECR.BeginConnect(Registratore.IPAddress, Registratore.SocketPort, AddressOf RitornoSocket, Nothing)
-                    Do While (TimeOutQuery + 4000) Mod &H5265C00 > TimeGet()
+                    Do While (TimeOutQuery + 4000) Mod 86400000 > TimeGet()
                         Application.DoEvents()
                         If LanECR.Connected Then
                             Connected = True
@@ -1727,7 +1727,7 @@ LetturaFiscaleEpsonFP_Error:
                     Dim TimeOutQuery As Long = TimeGet()
                     ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Inizio collegamento " & Registratore.IPAddress & ":" & Registratore.SocketPort)
                     LanECR.BeginConnect(Registratore.IPAddress, Registratore.SocketPort, AddressOf RitornoSocket, Nothing)
-                    Do While (TimeOutQuery + 4000) Mod &H5265C00 > TimeGet()
+                    Do While (TimeOutQuery + 4000) Mod 86400000 > TimeGet()
                         Application.DoEvents()
                         If LanECR.Connected Then
                             Connected = True
@@ -1849,7 +1849,7 @@ ChiusuraFiscaleEpsonFP_Error:
                     Dim TimeOutQuery As Long = TimeGet()
                     ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Inizio collegamento " & Registratore.IPAddress & ":" & Registratore.SocketPort)
                     LanECR.BeginConnect(Registratore.IPAddress, Registratore.SocketPort, AddressOf RitornoSocket, Nothing)
-                    Do While (TimeOutQuery + 2000) Mod &H5265C00 > TimeGet()
+                    Do While (TimeOutQuery + 2000) Mod 86400000 > TimeGet()
                         Application.DoEvents()
                         If LanECR.Connected Then
                             Connected = True
@@ -1947,7 +1947,7 @@ ApriCassettoEpsonFP_Error:
                     Dim TimeOutQuery As Long = TimeGet()
                     ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Inizio collegamento " & Registratore.IPAddress & ":" & Registratore.SocketPort)
                     LanECR.BeginConnect(Registratore.IPAddress, Registratore.SocketPort, AddressOf RitornoSocket, Nothing)
-                    Do While (TimeOutQuery + 4000) Mod &H5265C00 > TimeGet()
+                    Do While (TimeOutQuery + 4000) Mod 86400000 > TimeGet()
                         Application.DoEvents()
                         If LanECR.Connected Then
                             Connected = True
@@ -2057,7 +2057,7 @@ RistampaUltimoScontrinoEpsonFP_Error:
                     Dim TimeOutQuery As Long = TimeGet()
                     ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Inizio collegamento " & Registratore.IPAddress & ":" & Registratore.SocketPort)
                     LanECR.BeginConnect(Registratore.IPAddress, Registratore.SocketPort, AddressOf RitornoSocket, Nothing)
-                    Do While (TimeOutQuery + 4000) Mod &H5265C00 > TimeGet()
+                    Do While (TimeOutQuery + 4000) Mod 86400000 > TimeGet()
                         Application.DoEvents()
                         If LanECR.Connected Then
                             Connected = True
@@ -2161,7 +2161,7 @@ StampaMemoriaFiscaleEpsonFP_Error:
                     Dim TimeOutQuery As Long = TimeGet()
                     ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Inizio collegamento " & Registratore.IPAddress & ":" & Registratore.SocketPort)
                     LanECR.BeginConnect(Registratore.IPAddress, Registratore.SocketPort, AddressOf RitornoSocket, Nothing)
-                    Do While (TimeOutQuery + 4000) Mod &H5265C00 > TimeGet()
+                    Do While (TimeOutQuery + 4000) Mod 86400000 > TimeGet()
                         Application.DoEvents()
                         If LanECR.Connected Then
                             Connected = True
@@ -2264,7 +2264,7 @@ StampaGiornaleDiFondoEpsonFP_Error:
                 Dim TimeOutQuery As Long = TimeGet()
                 ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Inizio collegamento " & Registratore.IPAddress & ":" & Registratore.SocketPort)
                 LanECR.BeginConnect(Registratore.IPAddress, Registratore.SocketPort, AddressOf RitornoSocket, Nothing)
-                Do While (TimeOutQuery + 1000) Mod &H5265C00 > TimeGet()
+                Do While (TimeOutQuery + 1000) Mod 86400000 > TimeGet()
                     Application.DoEvents()
                     If LanECR.Connected Then
                         Connected = True
@@ -2537,7 +2537,7 @@ LeggiDataCassaEpsonFP_Error:
             '
             ' Attendo la risposta della stampante
             '
-            Do While (Tempo + TimeoutScontrino + TempoAttesaMax) Mod &H5265C00 > TimeGet()
+            Do While (Tempo + TimeoutScontrino + TempoAttesaMax) Mod 86400000 > TimeGet()
                 '
                 ' Controllo la presenza di caratteri sulla seriale.
                 '
@@ -2765,7 +2765,7 @@ LeggiDataCassaEpsonFP_Error:
         '
         ' Attendo la risposta della stampante
         '
-        Do While (Tempo + 1000) Mod &H5265C00 > TimeGet()
+        Do While (Tempo + 1000) Mod 86400000 > TimeGet()
             If Registratore.Connessione = ConnectionType.Seriale Then
                 If Comm.BytesToRead > 0 Then
                     i += Comm.ReadExisting.ToString
@@ -3006,7 +3006,7 @@ VerificaStato_error:
                     Dim TimeOutQuery As Long = TimeGet()
                     ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Inizio collegamento " & Registratore.IPAddress & ":" & Registratore.SocketPort)
                     LanECR.BeginConnect(Registratore.IPAddress, Registratore.SocketPort, AddressOf RitornoSocket, Nothing)
-                    Do While (TimeOutQuery + 4000) Mod &H5265C00 > TimeGet()
+                    Do While (TimeOutQuery + 4000) Mod 86400000 > TimeGet()
                         Application.DoEvents()
                         If LanECR.Connected Then
                             Connected = True
@@ -3156,7 +3156,7 @@ GetStatoRT_EpsonFP_Error:
                     Dim TimeOutQuery As Long = TimeGet()
                     ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Inizio collegamento " & Registratore.IPAddress & ":" & Registratore.SocketPort)
                     LanECR.BeginConnect(Registratore.IPAddress, Registratore.SocketPort, AddressOf RitornoSocket, Nothing)
-                    Do While (TimeOutQuery + 4000) Mod &H5265C00 > TimeGet()
+                    Do While (TimeOutQuery + 4000) Mod 86400000 > TimeGet()
                         Application.DoEvents()
                         If LanECR.Connected Then
                             Connected = True
