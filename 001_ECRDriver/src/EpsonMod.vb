@@ -191,10 +191,10 @@ connectionOK2:
 
 
         If res = -1 Then
-            ComandoLiberoEpson.Esito = -1
+            ComandoLiberoEpson.Esito = ECRErrors.EsitoOK
             ComandoLiberoEpson.Dati = StringaEco
         Else
-            ComandoLiberoEpson.Esito = 0
+            ComandoLiberoEpson.Esito = ECRErrors.NONEseguito
             ComandoLiberoEpson.Dati = StringaEco
         End If
 
@@ -483,10 +483,10 @@ connectionOK2:
             StringaCassa = "113801"
             res = InviaEpson(StringaCassa, False)
             If res = 22 Then
-                ScontrinoEpsonFP.Esito = 1010
+                ScontrinoEpsonFP.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
                 GoTo ScontrinoEpsonFP_Error
             ElseIf res <> -1 Then
-                ScontrinoEpsonFP.Esito = 1099
+                ScontrinoEpsonFP.Esito = ECRErrors.StampanteOccupata
                 GoTo ScontrinoEpsonFP_Error
             End If
             ' If "113801" is missing from the reply, InStr gives 0 and the slice starts at
@@ -500,13 +500,13 @@ connectionOK2:
                 If _Log Then
                     ScriviLOG(Now & " - Errore 22")
                 End If
-                ScontrinoEpsonFP.Esito = 1010
+                ScontrinoEpsonFP.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
                 GoTo ScontrinoEpsonFP_Error
             ElseIf res <> -1 Then
                 If _Log Then
                     ScriviLOG(Now & " - Errore " & res)
                 End If
-                ScontrinoEpsonFP.Esito = 1099
+                ScontrinoEpsonFP.Esito = ECRErrors.StampanteOccupata
                 GoTo ScontrinoEpsonFP_Error
             End If
             ' The ten characters after "321701" hold the parts the serial is built from.
@@ -537,10 +537,10 @@ connectionOK2:
             StringaCassa = "107001"
             res = InviaEpson(StringaCassa, False)
             If res = 22 Then
-                ScontrinoEpsonFP.Esito = 1010
+                ScontrinoEpsonFP.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
                 GoTo ScontrinoEpsonFP_Error
             ElseIf res <> -1 Then
-                ScontrinoEpsonFP.Esito = 1099
+                ScontrinoEpsonFP.Esito = ECRErrors.StampanteOccupata
                 GoTo ScontrinoEpsonFP_Error
             End If
             ' Val reads the four characters after "107001", and a non-numeric slice gives 0.
@@ -550,10 +550,10 @@ connectionOK2:
             StringaCassa = "205201"
             res = InviaEpson(StringaCassa, False)
             If res = 22 Then
-                ScontrinoEpsonFP.Esito = 1010
+                ScontrinoEpsonFP.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
                 GoTo ScontrinoEpsonFP_Error
             ElseIf res <> -1 Then
-                ScontrinoEpsonFP.Esito = 1099
+                ScontrinoEpsonFP.Esito = ECRErrors.StampanteOccupata
                 GoTo ScontrinoEpsonFP_Error
             End If
             ' The closure field is 4 characters that start 18 after "2052", plus 1. Example:
@@ -3064,10 +3064,10 @@ VerificaStato_error:
         StringaCassa = "321701"
         NumeroProgressivo = InviaEpson(StringaCassa, False)
         If NumeroProgressivo = 22 Then
-            GetStatoRT_EpsonFP.Esito = 1010
+            GetStatoRT_EpsonFP.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
             GoTo GetStatoRT_EpsonFP_Error
         ElseIf NumeroProgressivo <> -1 Then
-            GetStatoRT_EpsonFP.Esito = 1099
+            GetStatoRT_EpsonFP.Esito = ECRErrors.StampanteOccupata
             GoTo GetStatoRT_EpsonFP_Error
         End If
         Dim risp2 As String = Mid(StringaEco, InStr(StringaEco, "321701") + 6, 10)
@@ -3119,7 +3119,7 @@ GetStatoRT_EpsonFP_Error:
         ' Voids an earlier receipt given its serial, date, closure and number. An open connection
         ' is reused and left open.
         Annullo_EpsonFP = New ErroriECRStru
-        Annullo_EpsonFP.Esito = 0
+        Annullo_EpsonFP.Esito = ECRErrors.NONEseguito
         '
         ' ********** APERTURA DEL COLLEGAMENTO
         Registratore = Registratoreset
@@ -3205,9 +3205,9 @@ GetStatoRT_EpsonFP_Error:
             End If
             Annullo_EpsonFP.Esito = ECRErrors.EsitoOK
         ElseIf stat = "1" Then 'head aperto
-            Annullo_EpsonFP.Esito = 0
+            Annullo_EpsonFP.Esito = ECRErrors.NONEseguito
         Else
-            Annullo_EpsonFP.Esito = 0
+            Annullo_EpsonFP.Esito = ECRErrors.NONEseguito
         End If
 
 Annullo_EpsonFP_Error:
