@@ -245,7 +245,7 @@ ComandoLiberoEpson_Error:
         Registratore = Registratoreset
 
         Dim desc, StringaParlante, StringaCassa As String
-        Dim ReparoDefault, QtaRig As Short
+        Dim RepartoDefault, QtaRig As Short
         Dim TopRecord As Integer
         Dim i As Short
         Dim TimeOutQuery As Long
@@ -461,7 +461,7 @@ connectionOK2:
         Select Case res
             Case VerificaEpson.StampanteOK
                 PrimaRiga = True
-            Case VerificaEpson.CopercioAperto
+            Case VerificaEpson.CoperchioAperto
                 ScontrinoEpsonFP.Esito = ECRErrors.StampanteAperta
                 GoTo ScontrinoEpsonFP_Error
             Case VerificaEpson.MancaCarta
@@ -616,8 +616,8 @@ connectionOK2:
             End If
 
             ' Departments below 1 become 1.
-            ReparoDefault = ContoStampa(i).RepartoCassa
-            If ReparoDefault < 1 Then ReparoDefault = 1
+            RepartoDefault = ContoStampa(i).RepartoCassa
+            If RepartoDefault < 1 Then RepartoDefault = 1
             Select Case ContoStampa(i).Tipo
 
                 Case TipoDett.Item
@@ -640,7 +640,7 @@ connectionOK2:
                         ' "0002500" and "000000200".
                         StringaCassa = StringaCassa & Right("0000000" & Format(ContoStampa(i).Quantita * 1000, "0"), 7)
                         StringaCassa = StringaCassa & Right("000000000" & Format(Format(ContoStampa(i).Prezzo, "0.00") * 100, "0"), 9)
-                        StringaCassa = StringaCassa & Right("00" & Format(ReparoDefault, "0"), 2) & "1"
+                        StringaCassa = StringaCassa & Right("00" & Format(RepartoDefault, "0"), 2) & "1"
 
                         StringaCassa = "108101" & StringaCassa
                         res = InviaEpson(StringaCassa, False)
@@ -679,7 +679,7 @@ connectionOK2:
 
 
                         End If
-                        StringaCassa = StringaCassa & Right("00" & Format(ReparoDefault, "0"), 2)
+                        StringaCassa = StringaCassa & Right("00" & Format(RepartoDefault, "0"), 2)
 
 
                         ' Layout: description at W_LenDesc, 7-digit quantity, 9-digit amount,
@@ -707,7 +707,7 @@ connectionOK2:
                             StringaCassa = StringaCassa & Right("000000000" & Format(Format(ContoStampa(i).Prezzo, "0.00") * 100, "0"), 9)
                             StringaCassa = StringaCassa & Right("000000000" & Format(Format(ContoStampa(i).Prezzo, "0.00") * 100, "0"), 9)
                             StringaCassa = StringaCassa & "02"
-                            StringaCassa = StringaCassa & Right("00" & Format(ReparoDefault, "0"), 2)
+                            StringaCassa = StringaCassa & Right("00" & Format(RepartoDefault, "0"), 2)
                             StringaCassa = StringaCassa & "1"
                             res = InviaEpson(StringaCassa, False)
                             If res = 22 Then
@@ -722,7 +722,7 @@ connectionOK2:
                                 StringaCassa = "109001" & Left(W_Desc & Space(W_LenDesc), W_LenDesc)
                                 StringaCassa = StringaCassa & Right("000000000" & Format(Format(ContoStampa(i).Prezzo, "0.00") * 100, "0"), 9)
                                 StringaCassa = StringaCassa & "00"
-                                StringaCassa = StringaCassa & Right("00" & Format(ReparoDefault, "0"), 2)
+                                StringaCassa = StringaCassa & Right("00" & Format(RepartoDefault, "0"), 2)
                                 StringaCassa = StringaCassa & "1"
                                 res = InviaEpson(StringaCassa, False)
                                 If res = 22 Then
@@ -737,7 +737,7 @@ connectionOK2:
                                 StringaCassa = "109001" & Left(W_Desc & Space(W_LenDesc), W_LenDesc)
                                 StringaCassa = StringaCassa & Right("000000000" & Format(Format(ContoStampa(i).Prezzo, "0.00") * 100, "0"), 9)
                                 StringaCassa = StringaCassa & "01"
-                                StringaCassa = StringaCassa & Right("00" & Format(ReparoDefault, "0"), 2)
+                                StringaCassa = StringaCassa & Right("00" & Format(RepartoDefault, "0"), 2)
                                 StringaCassa = StringaCassa & "1"
                                 res = InviaEpson(StringaCassa, False)
                                 If res = 22 Then
@@ -791,9 +791,9 @@ connectionOK2:
                         ' surcharge row, then the 2-digit department and "1".
                         StringaCassa = "108301" & Left("ABBUONI" & Space(25), 25) & Right("000000000" & Format(ContoStampa(i).Importo * 100, "0"), 9) & "1001"
                     Else
-                        If ReparoDefault < 1 Then ReparoDefault = 1
+                        If RepartoDefault < 1 Then RepartoDefault = 1
                         StringaCassa = "108301" & Left("ABBUONO" & Space(25), 25) & Right("000000000" & Format(ContoStampa(i).Importo * 100, "0"), 9) & "0" & _
-                        Right("00" & ReparoDefault, 2) & "1"
+                        Right("00" & RepartoDefault, 2) & "1"
                     End If
                     res = InviaEpson(StringaCassa, False)
                     If res = 22 Then
@@ -809,9 +809,9 @@ connectionOK2:
                     If PrimoScontoMaggIt Then
                         StringaCassa = "108301" & Left("SCONTI" & Space(25), 25) & Right("000000000" & Format(ContoStampa(i).Importo * 100, "0"), 9) & "1001"
                     Else
-                        If ReparoDefault < 1 Then ReparoDefault = 1
+                        If RepartoDefault < 1 Then RepartoDefault = 1
                         StringaCassa = "108301" & Left("SCONTO" & Space(25), 25) & Right("000000000" & Format(ContoStampa(i).Importo * 100, "0"), 9) & "0" & _
-                        Right("00" & ReparoDefault, 2) & "1"
+                        Right("00" & RepartoDefault, 2) & "1"
                     End If
                     res = InviaEpson(StringaCassa, False)
                     If res = 22 Then
@@ -826,9 +826,9 @@ connectionOK2:
                     If PrimoScontoMaggIt Then
                         StringaCassa = "108301" & Left("MAGGIORAZIONI" & Space(25), 25) & Right("000000000" & Format(ContoStampa(i).Importo * 100, "0"), 9) & "6001"
                     Else
-                        If ReparoDefault < 1 Then ReparoDefault = 1
+                        If RepartoDefault < 1 Then RepartoDefault = 1
                         StringaCassa = "108301" & Left("MAGGIORAZIONE" & Space(25), 25) & Right("000000000" & Format(ContoStampa(i).Importo * 100, "0"), 9) & "5" & _
-                        Right("00" & ReparoDefault, 2) & "1"
+                        Right("00" & RepartoDefault, 2) & "1"
                     End If
                     res = InviaEpson(StringaCassa, False)
                     If res = 22 Then
@@ -883,7 +883,7 @@ connectionOK2:
                     If ResoRT Then
                         ChiusuraEsplicita = True
                         Dim W_DescPagamento As String = UCase(ContoStampa(i).Descrizione)
-                        Dim WReparoPag As Short = ContoStampa(i).RepartoCassa
+                        Dim WRepartoPag As Short = ContoStampa(i).RepartoCassa
                         If W_DescPagamento = "" Then
                             W_DescPagamento = "CONTANTI"
                         End If
@@ -943,12 +943,12 @@ connectionOK2:
 
                         ChiusuraEsplicita = True
                         Dim W_DescPagamento As String = UCase(ContoStampa(i).Descrizione)
-                        Dim WReparoPag As Short = ContoStampa(i).RepartoCassa
+                        Dim WRepartoPag As Short = ContoStampa(i).RepartoCassa
                         StringaCassa = Left(W_DescPagamento & Space(25), 25)
                         StringaCassa = StringaCassa & Right("000000000" & Format(ContoStampa(i).Importo * 100, "0"), 9)
                         ' RepartoCassa picks the payment suffix, and unknown values fall back to
                         ' "0001".
-                        Select Case WReparoPag
+                        Select Case WRepartoPag
                             Case Global.ECRDriver.TipoCassa.CartaCredito
                                 StringaCassa = "108401" & StringaCassa & "2011"
                                 If W_DescPagamento = "" Then
@@ -1326,7 +1326,7 @@ connectionOK:
         Select Case NumeroProgressivo
             Case VerificaEpson.StampanteOK
 
-            Case VerificaEpson.CopercioAperto
+            Case VerificaEpson.CoperchioAperto
                 StampaSuECREpsonFP.Esito = ECRErrors.StampanteAperta
                 GoTo StampaSuECREpsonFP_Error
             Case VerificaEpson.MancaCarta
@@ -2807,7 +2807,7 @@ LeggiDataCassaEpsonFP_Error:
         Dim Errore, Mancanza, Generico As Byte
 
         ' Returns -1 when the printer can print, 99 when it does not answer,
-        ' VerificaEpson.CopercioAperto for an open cover and 0 for the other blocking states. GDFE
+        ' VerificaEpson.CoperchioAperto for an open cover and 0 for the other blocking states. GDFE
         ' is cleared first, so only this check can set it for the coming receipt.
         VerificaStato = -1
         GDFE = False
@@ -2854,7 +2854,7 @@ LeggiDataCassaEpsonFP_Error:
                     InviaDisplay("1062012" & StringaDisplay1 & StringaDisplay2 & "01")
                     ' An open cover ends the check at once and skips the GDFE and receipt-state
                     ' steps.
-                    VerificaStato = VerificaEpson.CopercioAperto
+                    VerificaStato = VerificaEpson.CoperchioAperto
                     GoTo VerificaStato_error
             End Select
 
@@ -3245,7 +3245,7 @@ Annullo_EpsonFP_Error:
     Enum VerificaEpson
         StampanteOK = -1
         MancaCarta = 2
-        CopercioAperto = 3
+        CoperchioAperto = 3
     End Enum
     ''' <summary>
     ''' ContoStru.Tipo row codes, the same as the other modules and H2000RT's CONTODETTTYPE.
