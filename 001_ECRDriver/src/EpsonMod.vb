@@ -72,7 +72,6 @@ Module EpsonMod
         Dim j As Short = 0
         Dim TimeOutQuery As Long
         Dim res As Integer
-        Dim TempoInizio As Long = Environment.TickCount
 
         ' Gestione degli Errori *
         On Error Resume Next
@@ -245,7 +244,7 @@ ComandoLiberoEpson_Error:
         Registratore = Registratoreset
 
         Dim desc, StringaParlante, StringaCassa As String
-        Dim RepartoDefault, QtaRig As Short
+        Dim RepartoDefault As Short
         Dim TopRecord As Integer
         Dim i As Short
         Dim TimeOutQuery As Long
@@ -255,7 +254,6 @@ ComandoLiberoEpson_Error:
 
         ' TopRecord is the upper bound; rows after a Nothing or Tipo 0 entry are never read.
         TopRecord = UBound(ContoStampa)
-        Dim TempoInizio As Long = Environment.TickCount
 
         ' Gestione degli Errori *
         On Error Resume Next
@@ -268,7 +266,6 @@ ComandoLiberoEpson_Error:
         ' bufferizzata oppure no nel driver, il tempo di attesa
         ' a fine scontrino
         '
-        Dim i0, i1, i2, i3, i4, i5 As String
         ' Same positional parsing as in InviaEpson, done here so LunghezzaDescrizione and
         ' AttesaScontrino are current before the rows are built.
         If Registratore.Options <> "" Then
@@ -593,7 +590,6 @@ connectionOK2:
         res = InviaEpson(StringaCassa, False)
 
 
-        Dim ModelloFP As Boolean
         Dim W_Desc As String = ""
         Dim W_LenDesc As Short = 32
         Dim ChiusuraEsplicita As Boolean = False
@@ -1159,7 +1155,6 @@ ScontrinoEpsonFP_Error:
 
         Dim stampa As String
 
-        Dim righe() As String
         Dim progressivo As Short = 1
         'stampo il barcode
 
@@ -1482,8 +1477,6 @@ ConnectionError:
         '
         '****************************************************************************
         Registratore = Registratoreset
-        Dim StringaCassa As String
-        Dim NumeroProgressivo As Short = 0
         ' Gestione degli Errori *
         On Error Resume Next
         Dim GiaAperto As Boolean
@@ -1812,7 +1805,6 @@ ChiusuraFiscaleEpsonFP_Error:
         '
         '
         '****************************************************************************
-        Dim NumeroProgressivo As Short = 0
         ApriCassettoEpsonFP = New ErroriECRStru
         Registratore = RegistratoreSet
 
@@ -2353,8 +2345,7 @@ LeggiDataCassaEpsonFP_Error:
         '
         '****************************************************************************
         Static Data As String
-        Dim Return_Value, CHKSum As String
-        Dim iConta As Integer
+        Dim CHKSum As String
         Dim Ritorno As Integer
         Dim Tempo, TempoAttesaMax As Long
         Dim CodiceComando As Integer
@@ -2449,7 +2440,6 @@ LeggiDataCassaEpsonFP_Error:
         StringaEco = ""
 
 
-        Dim RisUltimaCoda As Short
         Dim StringaLetta As String
 
         StringaLetta = Stringa
@@ -2721,7 +2711,7 @@ LeggiDataCassaEpsonFP_Error:
         '
         '
         '****************************************************************************
-        Dim Return_Value, CHKSum As String
+        Dim CHKSum As String
         Dim Tempo As Long
         Dim CodiceComando As Integer
         Dim ContatoreComando As String
