@@ -68,16 +68,12 @@ Module EpsonMod
 
         StringaResult = ""
 
-        Dim i As Short = 0
-        Dim j As Short = 0
         Dim TimeOutQuery As Long
         Dim res As Integer
 
         ' Gestione degli Errori *
         On Error Resume Next
 
-        i = 0
-        j = 0
         '
         ' Apro la Porta Seriale
         '
@@ -243,14 +239,12 @@ ComandoLiberoEpson_Error:
         ScontrinoEpsonFP = New ErroriECRStru
         Registratore = Registratoreset
 
-        Dim desc, StringaParlante, StringaCassa As String
+        Dim StringaParlante, StringaCassa As String
         Dim RepartoDefault As Short
         Dim TopRecord As Integer
         Dim i As Short
         Dim TimeOutQuery As Long
         Dim res As Integer
-        Dim k As Short = 0
-        Dim j As Short = 0
 
         ' TopRecord is the upper bound; rows after a Nothing or Tipo 0 entry are never read.
         TopRecord = UBound(ContoStampa)
@@ -258,7 +252,6 @@ ComandoLiberoEpson_Error:
         ' Gestione degli Errori *
         On Error Resume Next
 
-        k = 0
         '
         '
         ' Leggo le opzioni specificate nell'ellisse
@@ -352,7 +345,6 @@ ComandoLiberoEpson_Error:
 
         If opzioniCassetto = 0 Then
         End If
-        j = 0
         '
         ' Apro la Porta Seriale
         '
@@ -449,8 +441,6 @@ connectionOK:
             Application.DoEvents()
 connectionOK2:
         End If
-
-        desc = ""
 
         ' The status check must run before any receipt command, because it sets PrimaRiga and
         ' GDFE.
@@ -2354,7 +2344,6 @@ LeggiDataCassaEpsonFP_Error:
         ' Invio il comando al registratore e attendo risposta
         '
         Dim ArrayByte(0) As Byte
-        Dim BufferInvio() As Byte
 
         ' Options are read again on every command, so a change in Registratore.Options takes
         ' effect on the next send. The fields are separated by ';' and read by position: fast
@@ -2499,7 +2488,6 @@ LeggiDataCassaEpsonFP_Error:
 
             Stringa = Stringa & CHKSum & Chr(ETX)
 
-            BufferInvio = System.Text.Encoding.Default.GetBytes(Stringa)
             '
             ' Invio al registratore
             '
@@ -2713,7 +2701,6 @@ LeggiDataCassaEpsonFP_Error:
         '****************************************************************************
         Dim CHKSum As String
         Dim Tempo As Long
-        Dim CodiceComando As Integer
         Dim ContatoreComando As String
         Dim comando As String
         Dim ArrayByte(0) As Byte
@@ -2722,8 +2709,6 @@ LeggiDataCassaEpsonFP_Error:
         '
         ' Preparo la stringa da inviare
         '
-        CodiceComando = -1
-        CodiceComando = CodiceComando + 1
         Counter = Counter + 1
         If Counter > 99 Then Counter = 0
         ContatoreComando = Right("00" & CStr(Counter), 2)
