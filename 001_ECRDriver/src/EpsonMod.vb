@@ -262,7 +262,7 @@ ComandoLiberoEpson_Error:
         ' Same positional parsing as in InviaEpson, done here so LunghezzaDescrizione and
         ' AttesaScontrino are current before the rows are built.
         If Registratore.Options <> "" Then
-            Dim arr As String() = Registratore.Options.ToString().Split(New Char() {";"})
+            Dim arr As String() = Registratore.Options.Split(New Char() {";"})
 
             If arr(0) <> "" Then
                 Select Case arr(0)
@@ -531,7 +531,7 @@ connectionOK2:
                 GoTo ScontrinoEpsonFP_Error
             End If
             ' Val reads the four characters after "107001", and a non-numeric slice gives 0.
-            ScontrinoEpsonFP.nDocumento = Val(CStr(Mid(StringaEco, InStr(StringaEco, "107001") + 6, 4)))
+            ScontrinoEpsonFP.nDocumento = Val(Mid(StringaEco, InStr(StringaEco, "107001") + 6, 4))
 
 
             StringaCassa = "205201"
@@ -2355,7 +2355,7 @@ LeggiDataCassaEpsonFP_Error:
         ' is below the floor.
         If Registratore.Options <> "" Then
 
-            Dim arr As String() = Registratore.Options.ToString().Split(New Char() {";"})
+            Dim arr As String() = Registratore.Options.Split(New Char() {";"})
 
             If arr(0) <> "" Then
                 Select Case arr(0)
@@ -2525,7 +2525,7 @@ LeggiDataCassaEpsonFP_Error:
                     ' buffer. Every exit path below clears Data, so no reply text carries over
                     ' into the next command.
                     If Comm.BytesToRead > 0 Then
-                        Data += Comm.ReadExisting.ToString
+                        Data += Comm.ReadExisting
                     End If
                 Else
                     Try
@@ -2743,7 +2743,7 @@ LeggiDataCassaEpsonFP_Error:
         Do While (Tempo + 1000) Mod 86400000 > TimeGet()
             If Registratore.Connessione = ConnectionType.Seriale Then
                 If Comm.BytesToRead > 0 Then
-                    i += Comm.ReadExisting.ToString
+                    i += Comm.ReadExisting
 
                 End If
             Else
