@@ -1,6 +1,5 @@
 Imports System.Net.Sockets
 Imports System.IO.Ports
-Imports System.Threading.Thread
 
 ''' <summary>
 ''' Every entry point shares the port, socket, Counter, GDFE and Registratore held here, and each
