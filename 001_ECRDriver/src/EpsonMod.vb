@@ -2783,7 +2783,7 @@ LeggiDataCassaEpsonFP_Error:
         ' Returns -1 when the printer can print, 99 when it does not answer,
         ' VerificaEpson.CoperchioAperto for an open cover and 0 for the other blocking states. GDFE
         ' is cleared first, so only this check can set it for the coming receipt.
-        VerificaStato = -1
+        VerificaStato = VerificaEpson.StampanteOK
         GDFE = False
         Risposta = InviaEpson("108801", False)
         Aspetta(50)
@@ -2809,7 +2809,7 @@ LeggiDataCassaEpsonFP_Error:
             Mancanza = Val(Mid(Risposta, 4, 1))
             Select Case Errore
                 Case 0
-                    VerificaStato = -1
+                    VerificaStato = VerificaEpson.StampanteOK
                 ' Missing paper only shows the message. The result is left to the GDFE and
                 ' receipt-state checks below.
                 Case 2 'N = Manca carta
@@ -2834,9 +2834,9 @@ LeggiDataCassaEpsonFP_Error:
 
             Select Case Generico
                 Case 0 'Normale
-                    VerificaStato = -1
+                    VerificaStato = VerificaEpson.StampanteOK
                 Case 1
-                    VerificaStato = -1 '
+                    VerificaStato = VerificaEpson.StampanteOK '
                     ' State 1 still allows printing, but it sets GDFE, and ScontrinoEpsonFP then
                     ' prints the warning document after the receipt.
                     GDFE = True
@@ -2877,7 +2877,7 @@ LeggiDataCassaEpsonFP_Error:
 
             Select Case Mancanza
                 Case 1 'Scontrino non terminato
-                    VerificaStato = -1
+                    VerificaStato = VerificaEpson.StampanteOK
 
                 ' For receipt states 0, 3 and 5, "102801" is sent, and any result other than -1
                 ' makes the check return 0.
