@@ -1,6 +1,5 @@
 Imports System.Net.Sockets
 Imports System.IO.Ports
-Imports System.Threading.Thread
 
 ''' <summary>
 ''' Every entry point shares the port, socket, Counter, GDFE and Registratore held here, and each
@@ -68,17 +67,12 @@ Module EpsonMod
 
         StringaResult = ""
 
-        Dim i As Short = 0
-        Dim j As Short = 0
         Dim TimeOutQuery As Long
         Dim res As Integer
-        Dim TempoInizio As Long = Environment.TickCount
 
         ' Gestione degli Errori *
         On Error Resume Next
 
-        i = 0
-        j = 0
         '
         ' Apro la Porta Seriale
         '
@@ -133,7 +127,7 @@ Module EpsonMod
                         LanECR.BeginConnect(Registratore.IPAddress, Registratore.SocketPort, AddressOf RitornoSocket, Nothing)
                         ' BeginConnect runs in the background. This loop polls Connected for up to
                         ' 4000 of TimeGet's units, while DoEvents keeps the form responsive.
-                        Do While (TimeOutQuery + 4000) Mod &H5265C00 > TimeGet()
+                        Do While (TimeOutQuery + 4000) Mod 86400000 > TimeGet()
                             Application.DoEvents()
                             If LanECR.Connected Then
                                 Connected = True
@@ -191,10 +185,10 @@ connectionOK2:
 
 
         If res = -1 Then
-            ComandoLiberoEpson.Esito = -1
+            ComandoLiberoEpson.Esito = ECRErrors.EsitoOK
             ComandoLiberoEpson.Dati = StringaEco
         Else
-            ComandoLiberoEpson.Esito = 0
+            ComandoLiberoEpson.Esito = ECRErrors.NONEseguito
             ComandoLiberoEpson.Dati = StringaEco
         End If
 
@@ -244,23 +238,19 @@ ComandoLiberoEpson_Error:
         ScontrinoEpsonFP = New ErroriECRStru
         Registratore = Registratoreset
 
-        Dim desc, StringaParlante, StringaCassa As String
-        Dim ReparoDefault, QtaRig As Short
+        Dim StringaParlante, StringaCassa As String
+        Dim RepartoDefault As Short
         Dim TopRecord As Integer
         Dim i As Short
         Dim TimeOutQuery As Long
         Dim res As Integer
-        Dim k As Short = 0
-        Dim j As Short = 0
 
         ' TopRecord is the upper bound; rows after a Nothing or Tipo 0 entry are never read.
         TopRecord = UBound(ContoStampa)
-        Dim TempoInizio As Long = Environment.TickCount
 
         ' Gestione degli Errori *
         On Error Resume Next
 
-        k = 0
         '
         '
         ' Leggo le opzioni specificate nell'ellisse
@@ -268,11 +258,10 @@ ComandoLiberoEpson_Error:
         ' bufferizzata oppure no nel driver, il tempo di attesa
         ' a fine scontrino
         '
-        Dim i0, i1, i2, i3, i4, i5 As String
         ' Same positional parsing as in InviaEpson, done here so LunghezzaDescrizione and
         ' AttesaScontrino are current before the rows are built.
         If Registratore.Options <> "" Then
-            Dim arr As String() = Registratore.Options.ToString().Split(New Char() {";"})
+            Dim arr As String() = Registratore.Options.Split(New Char() {";"})
 
             If arr(0) <> "" Then
                 Select Case arr(0)
@@ -355,7 +344,6 @@ ComandoLiberoEpson_Error:
 
         If opzioniCassetto = 0 Then
         End If
-        j = 0
         '
         ' Apro la Porta Seriale
         '
@@ -402,7 +390,7 @@ ComandoLiberoEpson_Error:
                         TimeOutQuery = TimeGet()
                         ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Inizio collegamento " & Registratore.IPAddress & ":" & Registratore.SocketPort)
                         LanECR.BeginConnect(Registratore.IPAddress, Registratore.SocketPort, AddressOf RitornoSocket, Nothing)
-                        Do While (TimeOutQuery + 4000) Mod &H5265C00 > TimeGet()
+                        Do While (TimeOutQuery + 4000) Mod 86400000 > TimeGet()
                             Application.DoEvents()
                             If LanECR.Connected Then
                                 Connected = True
@@ -453,15 +441,13 @@ connectionOK:
 connectionOK2:
         End If
 
-        desc = ""
-
         ' The status check must run before any receipt command, because it sets PrimaRiga and
         ' GDFE.
         res = VerificaStato()
         Select Case res
             Case VerificaEpson.StampanteOK
                 PrimaRiga = True
-            Case VerificaEpson.CopercioAperto
+            Case VerificaEpson.CoperchioAperto
                 ScontrinoEpsonFP.Esito = ECRErrors.StampanteAperta
                 GoTo ScontrinoEpsonFP_Error
             Case VerificaEpson.MancaCarta
@@ -483,10 +469,10 @@ connectionOK2:
             StringaCassa = "113801"
             res = InviaEpson(StringaCassa, False)
             If res = 22 Then
-                ScontrinoEpsonFP.Esito = 1010
+                ScontrinoEpsonFP.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
                 GoTo ScontrinoEpsonFP_Error
             ElseIf res <> -1 Then
-                ScontrinoEpsonFP.Esito = 1099
+                ScontrinoEpsonFP.Esito = ECRErrors.StampanteOccupata
                 GoTo ScontrinoEpsonFP_Error
             End If
             ' If "113801" is missing from the reply, InStr gives 0 and the slice starts at
@@ -500,13 +486,13 @@ connectionOK2:
                 If _Log Then
                     ScriviLOG(Now & " - Errore 22")
                 End If
-                ScontrinoEpsonFP.Esito = 1010
+                ScontrinoEpsonFP.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
                 GoTo ScontrinoEpsonFP_Error
             ElseIf res <> -1 Then
                 If _Log Then
                     ScriviLOG(Now & " - Errore " & res)
                 End If
-                ScontrinoEpsonFP.Esito = 1099
+                ScontrinoEpsonFP.Esito = ECRErrors.StampanteOccupata
                 GoTo ScontrinoEpsonFP_Error
             End If
             ' The ten characters after "321701" hold the parts the serial is built from.
@@ -537,23 +523,23 @@ connectionOK2:
             StringaCassa = "107001"
             res = InviaEpson(StringaCassa, False)
             If res = 22 Then
-                ScontrinoEpsonFP.Esito = 1010
+                ScontrinoEpsonFP.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
                 GoTo ScontrinoEpsonFP_Error
             ElseIf res <> -1 Then
-                ScontrinoEpsonFP.Esito = 1099
+                ScontrinoEpsonFP.Esito = ECRErrors.StampanteOccupata
                 GoTo ScontrinoEpsonFP_Error
             End If
             ' Val reads the four characters after "107001", and a non-numeric slice gives 0.
-            ScontrinoEpsonFP.nDocumento = Val(CStr(Mid(StringaEco, InStr(StringaEco, "107001") + 6, 4)))
+            ScontrinoEpsonFP.nDocumento = Val(Mid(StringaEco, InStr(StringaEco, "107001") + 6, 4))
 
 
             StringaCassa = "205201"
             res = InviaEpson(StringaCassa, False)
             If res = 22 Then
-                ScontrinoEpsonFP.Esito = 1010
+                ScontrinoEpsonFP.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
                 GoTo ScontrinoEpsonFP_Error
             ElseIf res <> -1 Then
-                ScontrinoEpsonFP.Esito = 1099
+                ScontrinoEpsonFP.Esito = ECRErrors.StampanteOccupata
                 GoTo ScontrinoEpsonFP_Error
             End If
             ' The closure field is 4 characters that start 18 after "2052", plus 1. Example:
@@ -593,7 +579,6 @@ connectionOK2:
         res = InviaEpson(StringaCassa, False)
 
 
-        Dim ModelloFP As Boolean
         Dim W_Desc As String = ""
         Dim W_LenDesc As Short = 32
         Dim ChiusuraEsplicita As Boolean = False
@@ -616,8 +601,8 @@ connectionOK2:
             End If
 
             ' Departments below 1 become 1.
-            ReparoDefault = ContoStampa(i).RepartoCassa
-            If ReparoDefault < 1 Then ReparoDefault = 1
+            RepartoDefault = ContoStampa(i).RepartoCassa
+            If RepartoDefault < 1 Then RepartoDefault = 1
             Select Case ContoStampa(i).Tipo
 
                 Case TipoDett.Item
@@ -640,7 +625,7 @@ connectionOK2:
                         ' "0002500" and "000000200".
                         StringaCassa = StringaCassa & Right("0000000" & Format(ContoStampa(i).Quantita * 1000, "0"), 7)
                         StringaCassa = StringaCassa & Right("000000000" & Format(Format(ContoStampa(i).Prezzo, "0.00") * 100, "0"), 9)
-                        StringaCassa = StringaCassa & Right("00" & Format(ReparoDefault, "0"), 2) & "1"
+                        StringaCassa = StringaCassa & Right("00" & Format(RepartoDefault, "0"), 2) & "1"
 
                         StringaCassa = "108101" & StringaCassa
                         res = InviaEpson(StringaCassa, False)
@@ -679,7 +664,7 @@ connectionOK2:
 
 
                         End If
-                        StringaCassa = StringaCassa & Right("00" & Format(ReparoDefault, "0"), 2)
+                        StringaCassa = StringaCassa & Right("00" & Format(RepartoDefault, "0"), 2)
 
 
                         ' Layout: description at W_LenDesc, 7-digit quantity, 9-digit amount,
@@ -707,7 +692,7 @@ connectionOK2:
                             StringaCassa = StringaCassa & Right("000000000" & Format(Format(ContoStampa(i).Prezzo, "0.00") * 100, "0"), 9)
                             StringaCassa = StringaCassa & Right("000000000" & Format(Format(ContoStampa(i).Prezzo, "0.00") * 100, "0"), 9)
                             StringaCassa = StringaCassa & "02"
-                            StringaCassa = StringaCassa & Right("00" & Format(ReparoDefault, "0"), 2)
+                            StringaCassa = StringaCassa & Right("00" & Format(RepartoDefault, "0"), 2)
                             StringaCassa = StringaCassa & "1"
                             res = InviaEpson(StringaCassa, False)
                             If res = 22 Then
@@ -722,7 +707,7 @@ connectionOK2:
                                 StringaCassa = "109001" & Left(W_Desc & Space(W_LenDesc), W_LenDesc)
                                 StringaCassa = StringaCassa & Right("000000000" & Format(Format(ContoStampa(i).Prezzo, "0.00") * 100, "0"), 9)
                                 StringaCassa = StringaCassa & "00"
-                                StringaCassa = StringaCassa & Right("00" & Format(ReparoDefault, "0"), 2)
+                                StringaCassa = StringaCassa & Right("00" & Format(RepartoDefault, "0"), 2)
                                 StringaCassa = StringaCassa & "1"
                                 res = InviaEpson(StringaCassa, False)
                                 If res = 22 Then
@@ -737,7 +722,7 @@ connectionOK2:
                                 StringaCassa = "109001" & Left(W_Desc & Space(W_LenDesc), W_LenDesc)
                                 StringaCassa = StringaCassa & Right("000000000" & Format(Format(ContoStampa(i).Prezzo, "0.00") * 100, "0"), 9)
                                 StringaCassa = StringaCassa & "01"
-                                StringaCassa = StringaCassa & Right("00" & Format(ReparoDefault, "0"), 2)
+                                StringaCassa = StringaCassa & Right("00" & Format(RepartoDefault, "0"), 2)
                                 StringaCassa = StringaCassa & "1"
                                 res = InviaEpson(StringaCassa, False)
                                 If res = 22 Then
@@ -791,9 +776,9 @@ connectionOK2:
                         ' surcharge row, then the 2-digit department and "1".
                         StringaCassa = "108301" & Left("ABBUONI" & Space(25), 25) & Right("000000000" & Format(ContoStampa(i).Importo * 100, "0"), 9) & "1001"
                     Else
-                        If ReparoDefault < 1 Then ReparoDefault = 1
+                        If RepartoDefault < 1 Then RepartoDefault = 1
                         StringaCassa = "108301" & Left("ABBUONO" & Space(25), 25) & Right("000000000" & Format(ContoStampa(i).Importo * 100, "0"), 9) & "0" & _
-                        Right("00" & ReparoDefault, 2) & "1"
+                        Right("00" & RepartoDefault, 2) & "1"
                     End If
                     res = InviaEpson(StringaCassa, False)
                     If res = 22 Then
@@ -809,9 +794,9 @@ connectionOK2:
                     If PrimoScontoMaggIt Then
                         StringaCassa = "108301" & Left("SCONTI" & Space(25), 25) & Right("000000000" & Format(ContoStampa(i).Importo * 100, "0"), 9) & "1001"
                     Else
-                        If ReparoDefault < 1 Then ReparoDefault = 1
+                        If RepartoDefault < 1 Then RepartoDefault = 1
                         StringaCassa = "108301" & Left("SCONTO" & Space(25), 25) & Right("000000000" & Format(ContoStampa(i).Importo * 100, "0"), 9) & "0" & _
-                        Right("00" & ReparoDefault, 2) & "1"
+                        Right("00" & RepartoDefault, 2) & "1"
                     End If
                     res = InviaEpson(StringaCassa, False)
                     If res = 22 Then
@@ -826,9 +811,9 @@ connectionOK2:
                     If PrimoScontoMaggIt Then
                         StringaCassa = "108301" & Left("MAGGIORAZIONI" & Space(25), 25) & Right("000000000" & Format(ContoStampa(i).Importo * 100, "0"), 9) & "6001"
                     Else
-                        If ReparoDefault < 1 Then ReparoDefault = 1
+                        If RepartoDefault < 1 Then RepartoDefault = 1
                         StringaCassa = "108301" & Left("MAGGIORAZIONE" & Space(25), 25) & Right("000000000" & Format(ContoStampa(i).Importo * 100, "0"), 9) & "5" & _
-                        Right("00" & ReparoDefault, 2) & "1"
+                        Right("00" & RepartoDefault, 2) & "1"
                     End If
                     res = InviaEpson(StringaCassa, False)
                     If res = 22 Then
@@ -883,7 +868,7 @@ connectionOK2:
                     If ResoRT Then
                         ChiusuraEsplicita = True
                         Dim W_DescPagamento As String = UCase(ContoStampa(i).Descrizione)
-                        Dim WReparoPag As Short = ContoStampa(i).RepartoCassa
+                        Dim WRepartoPag As Short = ContoStampa(i).RepartoCassa
                         If W_DescPagamento = "" Then
                             W_DescPagamento = "CONTANTI"
                         End If
@@ -943,12 +928,12 @@ connectionOK2:
 
                         ChiusuraEsplicita = True
                         Dim W_DescPagamento As String = UCase(ContoStampa(i).Descrizione)
-                        Dim WReparoPag As Short = ContoStampa(i).RepartoCassa
+                        Dim WRepartoPag As Short = ContoStampa(i).RepartoCassa
                         StringaCassa = Left(W_DescPagamento & Space(25), 25)
                         StringaCassa = StringaCassa & Right("000000000" & Format(ContoStampa(i).Importo * 100, "0"), 9)
                         ' RepartoCassa picks the payment suffix, and unknown values fall back to
                         ' "0001".
-                        Select Case WReparoPag
+                        Select Case WRepartoPag
                             Case Global.ECRDriver.TipoCassa.CartaCredito
                                 StringaCassa = "108401" & StringaCassa & "2011"
                                 If W_DescPagamento = "" Then
@@ -1159,7 +1144,6 @@ ScontrinoEpsonFP_Error:
 
         Dim stampa As String
 
-        Dim righe() As String
         Dim progressivo As Short = 1
         'stampo il barcode
 
@@ -1286,7 +1270,7 @@ ScontrinoEpsonFP_Error:
                     Dim TimeOutQuery As Long = TimeGet()
                     ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Inizio collegamento " & Registratore.IPAddress & ":" & Registratore.SocketPort)
                     LanECR.BeginConnect(Registratore.IPAddress, Registratore.SocketPort, AddressOf RitornoSocket, Nothing)
-                    Do While (TimeOutQuery + 4000) Mod &H5265C00 > TimeGet()
+                    Do While (TimeOutQuery + 4000) Mod 86400000 > TimeGet()
                         Application.DoEvents()
                         If LanECR.Connected Then
                             Connected = True
@@ -1326,7 +1310,7 @@ connectionOK:
         Select Case NumeroProgressivo
             Case VerificaEpson.StampanteOK
 
-            Case VerificaEpson.CopercioAperto
+            Case VerificaEpson.CoperchioAperto
                 StampaSuECREpsonFP.Esito = ECRErrors.StampanteAperta
                 GoTo StampaSuECREpsonFP_Error
             Case VerificaEpson.MancaCarta
@@ -1482,8 +1466,6 @@ ConnectionError:
         '
         '****************************************************************************
         Registratore = Registratoreset
-        Dim StringaCassa As String
-        Dim NumeroProgressivo As Short = 0
         ' Gestione degli Errori *
         On Error Resume Next
         Dim GiaAperto As Boolean
@@ -1521,7 +1503,7 @@ ConnectionError:
                     Dim TimeOutQuery As Long = TimeGet()
                     ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Inizio collegamento " & Registratore.IPAddress & ":" & Registratore.SocketPort)
                     LanECR.BeginConnect(Registratore.IPAddress, Registratore.SocketPort, AddressOf RitornoSocket, Nothing)
-                    Do While (TimeOutQuery + 2000) Mod &H5265C00 > TimeGet()
+                    Do While (TimeOutQuery + 2000) Mod 86400000 > TimeGet()
                         Application.DoEvents()
                         If LanECR.Connected Then
                             Connected = True
@@ -1618,7 +1600,7 @@ ScriviDisplayEpsonFP_Error:
                     Dim TimeOutQuery As Long = TimeGet()
                     ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Inizio collegamento " & Registratore.IPAddress & ":" & Registratore.SocketPort)
                     LanECR.BeginConnect(Registratore.IPAddress, Registratore.SocketPort, AddressOf RitornoSocket, Nothing)
-                    Do While (TimeOutQuery + 4000) Mod &H5265C00 > TimeGet()
+                    Do While (TimeOutQuery + 4000) Mod 86400000 > TimeGet()
                         Application.DoEvents()
                         If LanECR.Connected Then
                             Connected = True
@@ -1727,7 +1709,7 @@ LetturaFiscaleEpsonFP_Error:
                     Dim TimeOutQuery As Long = TimeGet()
                     ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Inizio collegamento " & Registratore.IPAddress & ":" & Registratore.SocketPort)
                     LanECR.BeginConnect(Registratore.IPAddress, Registratore.SocketPort, AddressOf RitornoSocket, Nothing)
-                    Do While (TimeOutQuery + 4000) Mod &H5265C00 > TimeGet()
+                    Do While (TimeOutQuery + 4000) Mod 86400000 > TimeGet()
                         Application.DoEvents()
                         If LanECR.Connected Then
                             Connected = True
@@ -1812,7 +1794,6 @@ ChiusuraFiscaleEpsonFP_Error:
         '
         '
         '****************************************************************************
-        Dim NumeroProgressivo As Short = 0
         ApriCassettoEpsonFP = New ErroriECRStru
         Registratore = RegistratoreSet
 
@@ -1849,7 +1830,7 @@ ChiusuraFiscaleEpsonFP_Error:
                     Dim TimeOutQuery As Long = TimeGet()
                     ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Inizio collegamento " & Registratore.IPAddress & ":" & Registratore.SocketPort)
                     LanECR.BeginConnect(Registratore.IPAddress, Registratore.SocketPort, AddressOf RitornoSocket, Nothing)
-                    Do While (TimeOutQuery + 2000) Mod &H5265C00 > TimeGet()
+                    Do While (TimeOutQuery + 2000) Mod 86400000 > TimeGet()
                         Application.DoEvents()
                         If LanECR.Connected Then
                             Connected = True
@@ -1947,7 +1928,7 @@ ApriCassettoEpsonFP_Error:
                     Dim TimeOutQuery As Long = TimeGet()
                     ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Inizio collegamento " & Registratore.IPAddress & ":" & Registratore.SocketPort)
                     LanECR.BeginConnect(Registratore.IPAddress, Registratore.SocketPort, AddressOf RitornoSocket, Nothing)
-                    Do While (TimeOutQuery + 4000) Mod &H5265C00 > TimeGet()
+                    Do While (TimeOutQuery + 4000) Mod 86400000 > TimeGet()
                         Application.DoEvents()
                         If LanECR.Connected Then
                             Connected = True
@@ -2057,7 +2038,7 @@ RistampaUltimoScontrinoEpsonFP_Error:
                     Dim TimeOutQuery As Long = TimeGet()
                     ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Inizio collegamento " & Registratore.IPAddress & ":" & Registratore.SocketPort)
                     LanECR.BeginConnect(Registratore.IPAddress, Registratore.SocketPort, AddressOf RitornoSocket, Nothing)
-                    Do While (TimeOutQuery + 4000) Mod &H5265C00 > TimeGet()
+                    Do While (TimeOutQuery + 4000) Mod 86400000 > TimeGet()
                         Application.DoEvents()
                         If LanECR.Connected Then
                             Connected = True
@@ -2161,7 +2142,7 @@ StampaMemoriaFiscaleEpsonFP_Error:
                     Dim TimeOutQuery As Long = TimeGet()
                     ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Inizio collegamento " & Registratore.IPAddress & ":" & Registratore.SocketPort)
                     LanECR.BeginConnect(Registratore.IPAddress, Registratore.SocketPort, AddressOf RitornoSocket, Nothing)
-                    Do While (TimeOutQuery + 4000) Mod &H5265C00 > TimeGet()
+                    Do While (TimeOutQuery + 4000) Mod 86400000 > TimeGet()
                         Application.DoEvents()
                         If LanECR.Connected Then
                             Connected = True
@@ -2264,7 +2245,7 @@ StampaGiornaleDiFondoEpsonFP_Error:
                 Dim TimeOutQuery As Long = TimeGet()
                 ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Inizio collegamento " & Registratore.IPAddress & ":" & Registratore.SocketPort)
                 LanECR.BeginConnect(Registratore.IPAddress, Registratore.SocketPort, AddressOf RitornoSocket, Nothing)
-                Do While (TimeOutQuery + 1000) Mod &H5265C00 > TimeGet()
+                Do While (TimeOutQuery + 1000) Mod 86400000 > TimeGet()
                     Application.DoEvents()
                     If LanECR.Connected Then
                         Connected = True
@@ -2353,8 +2334,7 @@ LeggiDataCassaEpsonFP_Error:
         '
         '****************************************************************************
         Static Data As String
-        Dim Return_Value, CHKSum As String
-        Dim iConta As Integer
+        Dim CHKSum As String
         Dim Ritorno As Integer
         Dim Tempo, TempoAttesaMax As Long
         Dim CodiceComando As Integer
@@ -2363,7 +2343,6 @@ LeggiDataCassaEpsonFP_Error:
         ' Invio il comando al registratore e attendo risposta
         '
         Dim ArrayByte(0) As Byte
-        Dim BufferInvio() As Byte
 
         ' Options are read again on every command, so a change in Registratore.Options takes
         ' effect on the next send. The fields are separated by ';' and read by position: fast
@@ -2375,7 +2354,7 @@ LeggiDataCassaEpsonFP_Error:
         ' is below the floor.
         If Registratore.Options <> "" Then
 
-            Dim arr As String() = Registratore.Options.ToString().Split(New Char() {";"})
+            Dim arr As String() = Registratore.Options.Split(New Char() {";"})
 
             If arr(0) <> "" Then
                 Select Case arr(0)
@@ -2449,7 +2428,6 @@ LeggiDataCassaEpsonFP_Error:
         StringaEco = ""
 
 
-        Dim RisUltimaCoda As Short
         Dim StringaLetta As String
 
         StringaLetta = Stringa
@@ -2509,7 +2487,6 @@ LeggiDataCassaEpsonFP_Error:
 
             Stringa = Stringa & CHKSum & Chr(ETX)
 
-            BufferInvio = System.Text.Encoding.Default.GetBytes(Stringa)
             '
             ' Invio al registratore
             '
@@ -2537,7 +2514,7 @@ LeggiDataCassaEpsonFP_Error:
             '
             ' Attendo la risposta della stampante
             '
-            Do While (Tempo + TimeoutScontrino + TempoAttesaMax) Mod &H5265C00 > TimeGet()
+            Do While (Tempo + TimeoutScontrino + TempoAttesaMax) Mod 86400000 > TimeGet()
                 '
                 ' Controllo la presenza di caratteri sulla seriale.
                 '
@@ -2547,7 +2524,7 @@ LeggiDataCassaEpsonFP_Error:
                     ' buffer. Every exit path below clears Data, so no reply text carries over
                     ' into the next command.
                     If Comm.BytesToRead > 0 Then
-                        Data += Comm.ReadExisting.ToString
+                        Data += Comm.ReadExisting
                     End If
                 Else
                     Try
@@ -2721,9 +2698,8 @@ LeggiDataCassaEpsonFP_Error:
         '
         '
         '****************************************************************************
-        Dim Return_Value, CHKSum As String
+        Dim CHKSum As String
         Dim Tempo As Long
-        Dim CodiceComando As Integer
         Dim ContatoreComando As String
         Dim comando As String
         Dim ArrayByte(0) As Byte
@@ -2732,8 +2708,6 @@ LeggiDataCassaEpsonFP_Error:
         '
         ' Preparo la stringa da inviare
         '
-        CodiceComando = -1
-        CodiceComando = CodiceComando + 1
         Counter = Counter + 1
         If Counter > 99 Then Counter = 0
         ContatoreComando = Right("00" & CStr(Counter), 2)
@@ -2765,10 +2739,10 @@ LeggiDataCassaEpsonFP_Error:
         '
         ' Attendo la risposta della stampante
         '
-        Do While (Tempo + 1000) Mod &H5265C00 > TimeGet()
+        Do While (Tempo + 1000) Mod 86400000 > TimeGet()
             If Registratore.Connessione = ConnectionType.Seriale Then
                 If Comm.BytesToRead > 0 Then
-                    i += Comm.ReadExisting.ToString
+                    i += Comm.ReadExisting
 
                 End If
             Else
@@ -2807,9 +2781,9 @@ LeggiDataCassaEpsonFP_Error:
         Dim Errore, Mancanza, Generico As Byte
 
         ' Returns -1 when the printer can print, 99 when it does not answer,
-        ' VerificaEpson.CopercioAperto for an open cover and 0 for the other blocking states. GDFE
+        ' VerificaEpson.CoperchioAperto for an open cover and 0 for the other blocking states. GDFE
         ' is cleared first, so only this check can set it for the coming receipt.
-        VerificaStato = -1
+        VerificaStato = VerificaEpson.StampanteOK
         GDFE = False
         Risposta = InviaEpson("108801", False)
         Aspetta(50)
@@ -2835,7 +2809,7 @@ LeggiDataCassaEpsonFP_Error:
             Mancanza = Val(Mid(Risposta, 4, 1))
             Select Case Errore
                 Case 0
-                    VerificaStato = -1
+                    VerificaStato = VerificaEpson.StampanteOK
                 ' Missing paper only shows the message. The result is left to the GDFE and
                 ' receipt-state checks below.
                 Case 2 'N = Manca carta
@@ -2854,15 +2828,15 @@ LeggiDataCassaEpsonFP_Error:
                     InviaDisplay("1062012" & StringaDisplay1 & StringaDisplay2 & "01")
                     ' An open cover ends the check at once and skips the GDFE and receipt-state
                     ' steps.
-                    VerificaStato = VerificaEpson.CopercioAperto
+                    VerificaStato = VerificaEpson.CoperchioAperto
                     GoTo VerificaStato_error
             End Select
 
             Select Case Generico
                 Case 0 'Normale
-                    VerificaStato = -1
+                    VerificaStato = VerificaEpson.StampanteOK
                 Case 1
-                    VerificaStato = -1 '
+                    VerificaStato = VerificaEpson.StampanteOK '
                     ' State 1 still allows printing, but it sets GDFE, and ScontrinoEpsonFP then
                     ' prints the warning document after the receipt.
                     GDFE = True
@@ -2903,7 +2877,7 @@ LeggiDataCassaEpsonFP_Error:
 
             Select Case Mancanza
                 Case 1 'Scontrino non terminato
-                    VerificaStato = -1
+                    VerificaStato = VerificaEpson.StampanteOK
 
                 ' For receipt states 0, 3 and 5, "102801" is sent, and any result other than -1
                 ' makes the check return 0.
@@ -3006,7 +2980,7 @@ VerificaStato_error:
                     Dim TimeOutQuery As Long = TimeGet()
                     ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Inizio collegamento " & Registratore.IPAddress & ":" & Registratore.SocketPort)
                     LanECR.BeginConnect(Registratore.IPAddress, Registratore.SocketPort, AddressOf RitornoSocket, Nothing)
-                    Do While (TimeOutQuery + 4000) Mod &H5265C00 > TimeGet()
+                    Do While (TimeOutQuery + 4000) Mod 86400000 > TimeGet()
                         Application.DoEvents()
                         If LanECR.Connected Then
                             Connected = True
@@ -3064,10 +3038,10 @@ VerificaStato_error:
         StringaCassa = "321701"
         NumeroProgressivo = InviaEpson(StringaCassa, False)
         If NumeroProgressivo = 22 Then
-            GetStatoRT_EpsonFP.Esito = 1010
+            GetStatoRT_EpsonFP.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
             GoTo GetStatoRT_EpsonFP_Error
         ElseIf NumeroProgressivo <> -1 Then
-            GetStatoRT_EpsonFP.Esito = 1099
+            GetStatoRT_EpsonFP.Esito = ECRErrors.StampanteOccupata
             GoTo GetStatoRT_EpsonFP_Error
         End If
         Dim risp2 As String = Mid(StringaEco, InStr(StringaEco, "321701") + 6, 10)
@@ -3119,7 +3093,7 @@ GetStatoRT_EpsonFP_Error:
         ' Voids an earlier receipt given its serial, date, closure and number. An open connection
         ' is reused and left open.
         Annullo_EpsonFP = New ErroriECRStru
-        Annullo_EpsonFP.Esito = 0
+        Annullo_EpsonFP.Esito = ECRErrors.NONEseguito
         '
         ' ********** APERTURA DEL COLLEGAMENTO
         Registratore = Registratoreset
@@ -3156,7 +3130,7 @@ GetStatoRT_EpsonFP_Error:
                     Dim TimeOutQuery As Long = TimeGet()
                     ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Inizio collegamento " & Registratore.IPAddress & ":" & Registratore.SocketPort)
                     LanECR.BeginConnect(Registratore.IPAddress, Registratore.SocketPort, AddressOf RitornoSocket, Nothing)
-                    Do While (TimeOutQuery + 4000) Mod &H5265C00 > TimeGet()
+                    Do While (TimeOutQuery + 4000) Mod 86400000 > TimeGet()
                         Application.DoEvents()
                         If LanECR.Connected Then
                             Connected = True
@@ -3205,9 +3179,9 @@ GetStatoRT_EpsonFP_Error:
             End If
             Annullo_EpsonFP.Esito = ECRErrors.EsitoOK
         ElseIf stat = "1" Then 'head aperto
-            Annullo_EpsonFP.Esito = 0
+            Annullo_EpsonFP.Esito = ECRErrors.NONEseguito
         Else
-            Annullo_EpsonFP.Esito = 0
+            Annullo_EpsonFP.Esito = ECRErrors.NONEseguito
         End If
 
 Annullo_EpsonFP_Error:
@@ -3245,7 +3219,7 @@ Annullo_EpsonFP_Error:
     Enum VerificaEpson
         StampanteOK = -1
         MancaCarta = 2
-        CopercioAperto = 3
+        CoperchioAperto = 3
     End Enum
     ''' <summary>
     ''' ContoStru.Tipo row codes, the same as the other modules and H2000RT's CONTODETTTYPE.
