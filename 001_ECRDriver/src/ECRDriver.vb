@@ -185,7 +185,7 @@ Public Class ECRDriver
         ResoRT_Chiusura = Chiusura
         ResoRT_nScontrino = nScontrino
         ResoScontrino = New ErroriECRStru
-        ResoScontrino.Esito = 0
+        ResoScontrino.Esito = ECRErrors.NONEseguito
         ResoScontrino.Dati = ""
         If IsNothing(Conto) = False Then
             Comanda = Conto
@@ -215,7 +215,7 @@ Public Class ECRDriver
                             Case ECRType.DTR_GO
                                 ResoScontrino = ScontrinoXonXoff(_Registratore, 3, Comanda, False, False, 20, "", Nothing, "", 40, "")
                             Case Else
-                                ResoScontrino.Esito = 1
+                                ResoScontrino.Esito = ECRErrors.TipoCassa_NONValido
                         End Select
                     Else
                         ResoScontrino.Esito = -999
@@ -233,7 +233,7 @@ Public Class ECRDriver
         ResoRT_Chiusura = 0
         ResoRT_nScontrino = 0
         StampaComandoLibero = New ErroriECRStru
-        StampaComandoLibero.Esito = 0
+        StampaComandoLibero.Esito = ECRErrors.NONEseguito
         StampaComandoLibero.Dati = ""
         Try
             If _ABCDE = True Then
@@ -259,7 +259,7 @@ Public Class ECRDriver
                     Case ECRType.DTR_GO
                         StampaComandoLibero = ComandoLiberoXonXoff(_Registratore, ComandoLibero)
                     Case Else
-                        StampaComandoLibero.Esito = 1
+                        StampaComandoLibero.Esito = ECRErrors.TipoCassa_NONValido
                 End Select
             Else
                 StampaComandoLibero.Esito = -999
@@ -276,7 +276,7 @@ Public Class ECRDriver
         ' Barcode is upper-cased here, before any model routine sees it.
         Barcode = UCase(Barcode)
         StampaScontrino = New ErroriECRStru
-        StampaScontrino.Esito = 0
+        StampaScontrino.Esito = ECRErrors.NONEseguito
         StampaScontrino.Dati = ""
         If IsNothing(Conto) = False Then
             ' Comanda is a Shared field that holds the caller's array itself, so the model routine
@@ -314,7 +314,7 @@ Public Class ECRDriver
                                 ' are not interchangeable.
                                 StampaScontrino = ScontrinoXonXoff(_Registratore, 1, Comanda, False, False, 20, Appendice, Nothing, Barcode, 40, LotteryCode)
                             Case Else
-                                StampaScontrino.Esito = 1
+                                StampaScontrino.Esito = ECRErrors.TipoCassa_NONValido
                         End Select
                     Else
                         StampaScontrino.Esito = -999
@@ -357,7 +357,7 @@ Public Class ECRDriver
                     Case ECRType.DTR_GO
                         StampaNONFiscale = StampaSuECRXonXoff(_Registratore, Stringa, 0, CShort(Colonne), False, 0, 0, 0, False, Barcode)
                     Case Else
-                        StampaNONFiscale.Esito = 1
+                        StampaNONFiscale.Esito = ECRErrors.TipoCassa_NONValido
                 End Select
             Else
                 StampaNONFiscale.Esito = -999
@@ -384,13 +384,13 @@ Public Class ECRDriver
                 Case ECRType.EpsonFP
                     StampaMemoriaFiscale = StampaMemoriaFiscaleEpsonFP(_Registratore, 0, DataDal, DataAl)
                 Case ECRType.Ditron_WinECRCom
-                    StampaMemoriaFiscale.Esito = 10
+                    StampaMemoriaFiscale.Esito = ECRErrors.NONDisponibile
                 Case ECRType.Olivetti_ELA
-                    StampaMemoriaFiscale.Esito = 10
+                    StampaMemoriaFiscale.Esito = ECRErrors.NONDisponibile
                 Case ECRType.DTR_GO
                     StampaMemoriaFiscale = StampeDaMemoriaDGFESarema(_Registratore, DataDal, DataAl, "2w")
                 Case Else
-                    StampaMemoriaFiscale.Esito = 1
+                    StampaMemoriaFiscale.Esito = ECRErrors.TipoCassa_NONValido
             End Select
         Else
             StampaMemoriaFiscale.Esito = -999
@@ -402,7 +402,7 @@ Public Class ECRDriver
         If _ABCDE = True Then
             Select Case _Registratore.Tipo
                 Case ECRType.Generic_XonXoff
-                    StampaGiornaleDiFondo.Esito = 10
+                    StampaGiornaleDiFondo.Esito = ECRErrors.NONDisponibile
                 Case ECRType.TreiFast_Easy
                     StampaGiornaleDiFondo = StampaGiornaleDiFondoXonXoff(_Registratore, 1, DataDal, DataAl)
                 Case ECRType.AxonFP
@@ -416,13 +416,13 @@ Public Class ECRDriver
                 Case ECRType.EpsonFP
                     StampaGiornaleDiFondo = StampaGiornaleDiFondoEpsonFP(_Registratore, 0, DataDal, DataAl)
                 Case ECRType.Ditron_WinECRCom
-                    StampaGiornaleDiFondo.Esito = 10
+                    StampaGiornaleDiFondo.Esito = ECRErrors.NONDisponibile
                 Case ECRType.Olivetti_ELA
-                    StampaGiornaleDiFondo.Esito = 10
+                    StampaGiornaleDiFondo.Esito = ECRErrors.NONDisponibile
                 Case ECRType.DTR_GO
                     StampaGiornaleDiFondo = StampeDaMemoriaDGFESarema(_Registratore, DataDal, DataAl, "5w")
                 Case Else
-                    StampaGiornaleDiFondo.Esito = 1
+                    StampaGiornaleDiFondo.Esito = ECRErrors.TipoCassa_NONValido
             End Select
         Else
             StampaGiornaleDiFondo.Esito = -999
@@ -434,7 +434,7 @@ Public Class ECRDriver
             Select Case _Registratore.Tipo
                 ' DTR_GO has no case in this Select, so it returns Esito 1 rather than 10.
                 Case ECRType.Generic_XonXoff, ECRType.CustomSR, ECRType.TreiFast_Easy, ECRType.AxonFP
-                    LeggiDataOraCassa.Esito = 10
+                    LeggiDataOraCassa.Esito = ECRErrors.NONDisponibile
                 Case ECRType.CustomKR
                     LeggiDataOraCassa = LeggiDataCassaCustomKR(_Registratore, 0)
                 Case ECRType.RCHPrintF
@@ -442,11 +442,11 @@ Public Class ECRDriver
                 Case ECRType.EpsonFP
                     LeggiDataOraCassa = LeggiDataCassaEpsonFP(_Registratore, 0)
                 Case ECRType.Ditron_WinECRCom
-                    LeggiDataOraCassa.Esito = 10
+                    LeggiDataOraCassa.Esito = ECRErrors.NONDisponibile
                 Case ECRType.Olivetti_ELA
-                    LeggiDataOraCassa.Esito = 10
+                    LeggiDataOraCassa.Esito = ECRErrors.NONDisponibile
                 Case Else
-                    LeggiDataOraCassa.Esito = 1
+                    LeggiDataOraCassa.Esito = ECRErrors.TipoCassa_NONValido
             End Select
         Else
             LeggiDataOraCassa.Esito = -999
@@ -481,7 +481,7 @@ Public Class ECRDriver
                 Case ECRType.DTR_GO
                     LetturaFiscale = LetturaFiscaleXonXoff(_Registratore, 0)
                 Case Else
-                    LetturaFiscale.Esito = 1
+                    LetturaFiscale.Esito = ECRErrors.TipoCassa_NONValido
             End Select
         Else
             LetturaFiscale.Esito = -999
@@ -516,7 +516,7 @@ Public Class ECRDriver
                 Case ECRType.DTR_GO
                     ChiusuraFiscale = ChiusuraFiscaleXonXoff(_Registratore, TipoChiusura)
                 Case Else
-                    ChiusuraFiscale.Esito = 1
+                    ChiusuraFiscale.Esito = ECRErrors.TipoCassa_NONValido
             End Select
         Else
             ChiusuraFiscale.Esito = -999
@@ -542,11 +542,11 @@ Public Class ECRDriver
                 Case ECRType.EpsonFP
                     ScriviDisplay = ScriviDisplayEpsonFP(_Registratore, Riga1, Riga2)
                 Case ECRType.Ditron_WinECRCom
-                    ScriviDisplay.Esito = 10
+                    ScriviDisplay.Esito = ECRErrors.NONDisponibile
                 Case ECRType.Olivetti_ELA
-                    ScriviDisplay.Esito = 10
+                    ScriviDisplay.Esito = ECRErrors.NONDisponibile
                 Case Else
-                    ScriviDisplay.Esito = 1
+                    ScriviDisplay.Esito = ECRErrors.TipoCassa_NONValido
             End Select
         Else
             ScriviDisplay.Esito = -999
@@ -571,7 +571,7 @@ Public Class ECRDriver
                 Case ECRType.Olivetti_ELA
                     ApriCassetto = ApriCassettoOlivetti(_Registratore)
                 Case Else
-                    ApriCassetto.Esito = 1
+                    ApriCassetto.Esito = ECRErrors.TipoCassa_NONValido
             End Select
         Else
             ApriCassetto.Esito = -999
@@ -582,7 +582,7 @@ Public Class ECRDriver
         If _ABCDE = True Then
             Select Case _Registratore.Tipo
                 Case ECRType.Generic_XonXoff, ECRType.CustomSR
-                    GetStatoCassa.Esito = 10
+                    GetStatoCassa.Esito = ECRErrors.NONDisponibile
                 Case ECRType.TreiFast_Easy
                     GetStatoCassa = GetStatoRT_Treifasy(_Registratore)
                 Case ECRType.AxonFP
@@ -600,7 +600,7 @@ Public Class ECRDriver
                 Case ECRType.DTR_GO
                     GetStatoCassa = GetStatoRT_DTRGO(_Registratore)
                 Case Else
-                    GetStatoCassa.Esito = 1
+                    GetStatoCassa.Esito = ECRErrors.TipoCassa_NONValido
             End Select
         Else
             GetStatoCassa.Esito = -999
@@ -682,7 +682,7 @@ Public Class ECRDriver
                     ' receive DataAnnullo.
                     AnnullaScontrino = AnnulloRT_Treifasy(_Registratore, MatricolaAnnullo, Chiusura.ToString(), CStr(nScontrino))
                 Case ECRType.Generic_XonXoff, ECRType.CustomSR
-                    AnnullaScontrino.Esito = 10
+                    AnnullaScontrino.Esito = ECRErrors.NONDisponibile
                 Case ECRType.AxonFP
                     AnnullaScontrino = Annullo_AxonFP(_Registratore, MatricolaAnnullo, DataAnnullo, Chiusura, nScontrino)
                 Case ECRType.CustomKR
@@ -699,7 +699,7 @@ Public Class ECRDriver
                 Case ECRType.DTR_GO
                     AnnullaScontrino = AnnulloRT_DTRGO(_Registratore, MatricolaAnnullo, CStr(Chiusura), CStr(nScontrino), DataAnnullo)
                 Case Else
-                    AnnullaScontrino.Esito = 1
+                    AnnullaScontrino.Esito = ECRErrors.TipoCassa_NONValido
             End Select
         Else
             AnnullaScontrino.Esito = -999
@@ -806,7 +806,7 @@ Public Class ECRDriver
             Me.IDStato = 0
             Me.Stato = ""
             Me.FilesPendenti = 0
-            Me.Esito = 0
+            Me.Esito = ECRErrors.NONEseguito
         End Sub
     End Structure
     Public Structure ErroriECRStru
@@ -820,7 +820,7 @@ Public Class ECRDriver
         ''' FaseScontrino is not set here and keeps its default of 0, which is ECREFasi.Connessione.
         ''' </summary>
         Public Sub New(Optional StatoIniziale As Short = 0)
-            Me.Esito = 0
+            Me.Esito = ECRErrors.NONEseguito
             Me.Dati = ""
             Me.Matricola = ""
             Me.Chiusura = ""
