@@ -151,7 +151,7 @@ Public Class ECRDriver
     Public Function StampaScontrinoStringa(Conto As String, Optional Appendice As String = "", Optional Barcode As String = "", Optional LotteryCode As String = "") As ErroriECRStru
         Dim TmpStringa() As String
         TmpStringa = Split(Conto, ";")
-        Dim TmpStringa2(UBound(TmpStringa)) As ContoStru
+        Dim TmpConto(UBound(TmpStringa)) As ContoStru
         For x As Integer = 0 To UBound(TmpStringa)
             If TmpStringa(x) <> "" Then
                 Dim TmpStringa3() As String
@@ -159,8 +159,8 @@ Public Class ECRDriver
                 ' the index into TmpStringa3 throw IndexOutOfRangeException, and this parsing is
                 ' not inside a Try.
                 TmpStringa3 = Split(TmpStringa(x), ":")
-                TmpStringa2(x) = New ContoStru
-                With TmpStringa2(x)
+                TmpConto(x) = New ContoStru
+                With TmpConto(x)
                     ' Val reads only the leading digits with "." as the decimal point, so "1x"
                     ' gives 1 and a non-numeric Tipo gives 0.
                     .Tipo = Val(TmpStringa3(0))
@@ -173,7 +173,7 @@ Public Class ECRDriver
                 End With
             End If
         Next
-        StampaScontrinoStringa = StampaScontrino(TmpStringa2, Appendice, Barcode, LotteryCode)
+        StampaScontrinoStringa = StampaScontrino(TmpConto, Appendice, Barcode, LotteryCode)
     End Function
     Public Function ResoScontrino(ByRef Conto() As ContoStru, ByVal Matricola As String, ByVal Data As Date, ByVal Chiusura As Integer, ByVal nScontrino As Integer) As ErroriECRStru
         ' The refund reference is stored in Shared fields before dispatch, not passed as
@@ -621,13 +621,13 @@ Public Class ECRDriver
     Public Function AnnullaScontrinoManualeStringa(ByVal MatricolaAnnullo As String, ByVal DataAnnullo As Date, ByVal Chiusura As Integer, ByVal nScontrino As Integer, ByVal Conto As String) As ErroriECRStru
         Dim TmpStringa() As String
         TmpStringa = Split(Conto, ";")
-        Dim TmpStringa2(UBound(TmpStringa)) As ContoStru
+        Dim TmpConto(UBound(TmpStringa)) As ContoStru
         For x As Integer = 0 To UBound(TmpStringa)
             If TmpStringa(x) <> "" Then
                 Dim TmpStringa3() As String
                 TmpStringa3 = Split(TmpStringa(x), ":")
-                TmpStringa2(x) = New ContoStru
-                With TmpStringa2(x)
+                TmpConto(x) = New ContoStru
+                With TmpConto(x)
                     .Tipo = Val(TmpStringa3(0))
                     .Descrizione = TmpStringa3(1)
                     .Quantita = MyVal(TmpStringa3(2))
@@ -638,7 +638,7 @@ Public Class ECRDriver
                 End With
             End If
         Next
-        AnnullaScontrinoManualeStringa = AnnullaScontrinoManuale(MatricolaAnnullo, DataAnnullo, Chiusura, nScontrino, TmpStringa2)
+        AnnullaScontrinoManualeStringa = AnnullaScontrinoManuale(MatricolaAnnullo, DataAnnullo, Chiusura, nScontrino, TmpConto)
     End Function
     Public Function AnnullaScontrinoManuale(ByVal MatricolaAnnullo As String, ByVal sDataAnnullo As String, ByVal Chiusura As Integer, ByVal nScontrino As Integer, ByRef Conto() As ContoStru) As ErroriECRStru
         AnnullaScontrinoManuale = AnnullaScontrinoManuale(MatricolaAnnullo, CDate(sDataAnnullo), Chiusura, nScontrino, Conto)
