@@ -6,7 +6,6 @@ Module Funzioni
         Dim i As Integer
         Dim lunghezza As Integer
         Dim PrtSt As String
-        Dim St1 As String
         PulisciStrECR = ""
         PrtSt = ""
         If st = "" Then Exit Function
@@ -34,8 +33,7 @@ Module Funzioni
         For i = 1 To lunghezza Step 1
             PrtSt = PrtSt & IIf(Asc(Mid(tmp, i, 1)) > 127, "_", Mid(tmp, i, 1))
         Next
-        St1 = PrtSt
-        PulisciStrECR = St1
+        PulisciStrECR = PrtSt
     End Function
 
 
