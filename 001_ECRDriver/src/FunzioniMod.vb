@@ -98,10 +98,10 @@ Friend Module FunzioniMod
     Public Function AllineaImporti(ByVal Stringa1 As String, ByVal Stringa2 As String, ByVal Caratteri As Int16) As String
         Dim Spazi As Int16
         Dim Stringa3 As String
-        'Comment: Accorcia la stringa se necessario in modo che sia comprensiva del minimo spazio tra subtotale e descrizione
+        'Accorcia la stringa se necessario in modo che sia comprensiva del minimo spazio tra subtotale e descrizione
         Stringa1 = RTrim(Stringa1)
         Stringa2 = Trim(Stringa2)
-        'Comment: Spazio tra le due stringhe
+        'Spazio tra le due stringhe
         Spazi = Caratteri - Stringa1.Length - Stringa2.Length
         ' On overflow the description is cut so exactly one space is left. Stringa2 must be
         ' shorter than Caratteri, or Left gets a negative length and raises.
@@ -113,7 +113,7 @@ Friend Module FunzioniMod
         AllineaImporti = Stringa1 & Stringa3 & Stringa2
     End Function
 
-    'Comment: Sostituisce caratteri "strani" per la seriale
+    'Sostituisce caratteri "strani" per la seriale
     Public Function PulisciStringa(ByVal Stringa As String, Optional ByVal ClienteFattura As Boolean = False) As String
         Dim Posizione As Integer
         Dim Filtro As String
