@@ -1,6 +1,4 @@
-#Region "Using directives"
 Imports System.Runtime.InteropServices
-#End Region
 
 Public Structure ResultCorrispettiviStru
 

@@ -1,6 +1,3 @@
-#Region "Using directives"
-#End Region
-
 ''' <summary>
 ''' Values are explicit, so reordering members never changes their numbers.
 ''' </summary>
