@@ -116,7 +116,7 @@ Public Class Corrispettivi
                 End If
                 Dim Riep = New DatiRiepilogo()
                 Select Case Riga.TipoRiga
-                    Case 0
+                    Case TipoRigaCorrispettivi.Standard
                         With Riep
                             ' Format follows the current culture, so the decimal comma is
                             ' replaced, e.g. 1234.5 gives "1234,50" and then "1234.50".
@@ -145,7 +145,7 @@ Public Class Corrispettivi
                         End With
                         BodyFat.DatiRiepilogo.Add(Riep)
                         ImponibileImporto = True
-                    Case 1
+                    Case TipoRigaCorrispettivi.Ventilazione
                         With Riep
                             .ImponibileImporto = Replace(Format(Riga.ImponibileImporto, "0.00"), ",", ".")
                             .DatiIVA = New DatiIVA()
