@@ -1220,7 +1220,7 @@ ScontrinoEpsonFP_Error:
         Dim TopRecord As Integer
         Dim i As Integer
         Dim Progressivo As Integer
-        Dim NumeroProgressivo As Short = 0
+        Dim res As Short = 0
 
         ' Gestione degli Errori *
         On Error Resume Next
@@ -1245,9 +1245,9 @@ ScontrinoEpsonFP_Error:
 
                 Err.Clear()
                 .Open()
-                NumeroProgressivo = Err.Number
-                If NumeroProgressivo <> 0 Then
-                    Select Case NumeroProgressivo
+                res = Err.Number
+                If res <> 0 Then
+                    Select Case res
                         Case ErrorCode.PortOccupata
                             StampaSuECREpsonFP.Esito = ECRErrors.PortaGiaAperta
                         Case ErrorCode.PortaInesistente
@@ -1306,8 +1306,8 @@ connectionOK:
             On Error GoTo 0
         End If
 
-        NumeroProgressivo = VerificaStato()
-        Select Case NumeroProgressivo
+        res = VerificaStato()
+        Select Case res
             Case VerificaEpson.StampanteOK
 
             Case VerificaEpson.CoperchioAperto
@@ -1328,7 +1328,7 @@ connectionOK:
         ' LF is removed and the text is split on CR, so both CRLF and a bare CR end a line. Text
         ' made only of blanks sends nothing and closes the link.
         If Trim(Replace(StrToPrint, Chr(13), "")) = "" Then
-            NumeroProgressivo = 0
+            res = 0
             GoTo StampaSuECREpsonFP_Error
         End If
         '
@@ -1346,9 +1346,9 @@ connectionOK:
         Else
             StringaCassa = "106301"
         End If
-        NumeroProgressivo = PrintECR(StringaCassa, Progressivo)
+        res = PrintECR(StringaCassa, Progressivo)
 
-        If NumeroProgressivo <> 0 Then GoTo StampaSuECREpsonFP_Error
+        If res <> 0 Then GoTo StampaSuECREpsonFP_Error
 
         '
         ' Scorro l'array  e invio le singole stringhe al registratore passandola
@@ -1370,10 +1370,10 @@ connectionOK:
             StrToPrint = Replace(PulisciStr(RichiestaFatt(i)), "TOTALE", "TOT.  ", 1)
 
             StringaCassa = "1064011" & Left(Left(StrToPrint, Colonne) & Space(Colonne), Colonne)
-            NumeroProgressivo = PrintECR(StringaCassa, Progressivo)
+            res = PrintECR(StringaCassa, Progressivo)
             '
 
-            If NumeroProgressivo <> 0 Then GoTo StampaSuECREpsonFP_Error
+            If res <> 0 Then GoTo StampaSuECREpsonFP_Error
         Next
         '
         ' Stampo l'appendice se è stato richiesto
@@ -1383,12 +1383,12 @@ connectionOK:
             ' unlike StampaAppendiceEpsonFP.
             If Len(Barcode) = 8 OrElse Len(Barcode) = 7 Then
                 StringaCassa = "1071013" & Barcode
-                NumeroProgressivo = PrintECR(StringaCassa, Progressivo)
+                res = PrintECR(StringaCassa, Progressivo)
             ElseIf Len(Barcode) = 13 OrElse Len(Barcode) = 12 Then
                 StringaCassa = "1071012" & Barcode
-                NumeroProgressivo = PrintECR(StringaCassa, Progressivo)
+                res = PrintECR(StringaCassa, Progressivo)
             End If
-            If NumeroProgressivo <> 0 Then GoTo StampaSuECREpsonFP_Error
+            If res <> 0 Then GoTo StampaSuECREpsonFP_Error
 
         End If
         '
@@ -1398,14 +1398,14 @@ connectionOK:
             ' Invoices end with "1096010000" and then "1097010000"; other documents end with
             ' "106501".
             StringaCassa = "1096010000"
-            NumeroProgressivo = PrintECR(StringaCassa, Progressivo)
-            If NumeroProgressivo <> 0 Then GoTo StampaSuECREpsonFP_Error
+            res = PrintECR(StringaCassa, Progressivo)
+            If res <> 0 Then GoTo StampaSuECREpsonFP_Error
             StringaCassa = "1097010000"
         Else
             StringaCassa = "106501"
         End If
-        NumeroProgressivo = PrintECR(StringaCassa, Progressivo)
-        If NumeroProgressivo <> 0 Then GoTo StampaSuECREpsonFP_Error
+        res = PrintECR(StringaCassa, Progressivo)
+        If res <> 0 Then GoTo StampaSuECREpsonFP_Error
 
 
         StampaSuECREpsonFP.Esito = ECRErrors.EsitoOK
@@ -1427,9 +1427,9 @@ StampaSuECREpsonFP_Error:
         ' Disabilito la gestione degli errori
         On Error GoTo 0
 ConnectionError:
-        ' NumeroProgressivo holds whatever was stored in it last (port error, status result or
+        ' res holds whatever was stored in it last (port error, status result or
         ' print result). Any nonzero value forces StampanteInErrore.
-        If NumeroProgressivo <> 0 Then
+        If res <> 0 Then
             StampaSuECREpsonFP.Esito = ECRErrors.StampanteInErrore
         End If
         StringaNF = ""
@@ -1623,14 +1623,14 @@ ScriviDisplayEpsonFP_Error:
         End If
 
         Dim StringaCassa As String
-        Dim NumeroProgressivo As Short
+        Dim res As Short
 
         StringaCassa = "200101"
-        NumeroProgressivo = InviaEpson(StringaCassa, False)
+        res = InviaEpson(StringaCassa, False)
 
-        If NumeroProgressivo = 22 Then
+        If res = 22 Then
             LetturaFiscaleEpsonFP.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
-        ElseIf NumeroProgressivo <> -1 Then
+        ElseIf res <> -1 Then
             LetturaFiscaleEpsonFP.Esito = ECRErrors.StampanteInErrore
         Else
             LetturaFiscaleEpsonFP.Esito = ECRErrors.EsitoOK
@@ -1731,26 +1731,26 @@ LetturaFiscaleEpsonFP_Error:
         End If
 
         Dim StringaCassa As String
-        Dim NumeroProgressivo As Short
+        Dim res As Short
 
         If TipoChiusura = 1 Then
             StringaCassa = "200101"
-            NumeroProgressivo = InviaEpson(StringaCassa, False)
+            res = InviaEpson(StringaCassa, False)
             Aspetta(2000)
-            If NumeroProgressivo = 22 Then
+            If res = 22 Then
                 ChiusuraFiscaleEpsonFP.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
-            ElseIf NumeroProgressivo <> -1 Then
+            ElseIf res <> -1 Then
                 ChiusuraFiscaleEpsonFP.Esito = ECRErrors.StampanteInErrore
             End If
         End If
 
 
         StringaCassa = "300101"
-        NumeroProgressivo = InviaEpson(StringaCassa, False)
+        res = InviaEpson(StringaCassa, False)
         Aspetta(2000)
-        If NumeroProgressivo = 22 Then
+        If res = 22 Then
             ChiusuraFiscaleEpsonFP.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
-        ElseIf NumeroProgressivo <> -1 Then
+        ElseIf res <> -1 Then
             ChiusuraFiscaleEpsonFP.Esito = ECRErrors.StampanteInErrore
         Else
             ' The "300101" outcome is assigned last, so it decides Esito when both commands run.
@@ -1951,14 +1951,14 @@ ApriCassettoEpsonFP_Error:
         End If
 
         Dim StringaCassa As String
-        Dim NumeroProgressivo As Short
+        Dim res As Short
 
         StringaCassa = "104701"
-        NumeroProgressivo = InviaEpson(StringaCassa, False)
+        res = InviaEpson(StringaCassa, False)
 
-        If NumeroProgressivo = 22 Then
+        If res = 22 Then
             RistampaUltimoScontrinoEpsonFP.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
-        ElseIf NumeroProgressivo <> -1 Then
+        ElseIf res <> -1 Then
             RistampaUltimoScontrinoEpsonFP.Esito = ECRErrors.StampanteInErrore
         Else
             RistampaUltimoScontrinoEpsonFP.Esito = ECRErrors.EsitoOK
@@ -2061,16 +2061,16 @@ RistampaUltimoScontrinoEpsonFP_Error:
         End If
 
         Dim StringaCassa As String
-        Dim NumeroProgressivo As Short
+        Dim res As Short
 
         ' Dates go as ddMMyy, start date first, so 12 characters follow "301301".
         StringaCassa = "301301" & Format(DataDal, "ddMMyy") & Format(DataAl, "ddMMyy")
 
-        NumeroProgressivo = InviaEpson(StringaCassa, False)
+        res = InviaEpson(StringaCassa, False)
 
-        If NumeroProgressivo = 22 Then
+        If res = 22 Then
             StampaMemoriaFiscaleEpsonFP.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
-        ElseIf NumeroProgressivo <> -1 Then
+        ElseIf res <> -1 Then
             StampaMemoriaFiscaleEpsonFP.Esito = ECRErrors.StampanteInErrore
         Else
             StampaMemoriaFiscaleEpsonFP.Esito = ECRErrors.EsitoOK
@@ -2165,16 +2165,16 @@ StampaMemoriaFiscaleEpsonFP_Error:
         End If
 
         Dim StringaCassa As String
-        Dim NumeroProgressivo As Short
+        Dim res As Short
 
         ' Dates go as ddMMyy, start date first, so 12 characters follow "309901".
         StringaCassa = "309901" & Format(DataDal, "ddMMyy") & Format(DataAl, "ddMMyy")
 
-        NumeroProgressivo = InviaEpson(StringaCassa, False)
+        res = InviaEpson(StringaCassa, False)
 
-        If NumeroProgressivo = 22 Then
+        If res = 22 Then
             StampaGiornaleDiFondoEpsonFP.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
-        ElseIf NumeroProgressivo <> -1 Then
+        ElseIf res <> -1 Then
             StampaGiornaleDiFondoEpsonFP.Esito = ECRErrors.StampanteInErrore
         Else
             StampaGiornaleDiFondoEpsonFP.Esito = ECRErrors.EsitoOK
@@ -2267,10 +2267,10 @@ StampaGiornaleDiFondoEpsonFP_Error:
         End If
 
         Dim StringaCassa As String
-        Dim NumeroProgressivo As Short
+        Dim res As Short
 
         StringaCassa = "4201"
-        NumeroProgressivo = InviaEpson(StringaCassa, False)
+        res = InviaEpson(StringaCassa, False)
 
 
         If InStr(StringaEco, "4201") > 0 Then
@@ -3004,13 +3004,13 @@ VerificaStato_error:
 
         Dim StringaCassa As String
 
-        Dim NumeroProgressivo As Short
+        Dim res As Short
         Dim StatoLocale As String = ""
         StringaCassa = "113801"
-        NumeroProgressivo = InviaEpson(StringaCassa, False)
+        res = InviaEpson(StringaCassa, False)
 
         ' A failed state query goes to cleanup with Esito as created.
-        If NumeroProgressivo <> -1 Then
+        If res <> -1 Then
             GoTo GetStatoRT_EpsonFP_Error
         End If
         StringaEco = Mid(StringaEco, InStr(StringaEco, "113801") + 6)
@@ -3036,11 +3036,11 @@ VerificaStato_error:
 
         '
         StringaCassa = "321701"
-        NumeroProgressivo = InviaEpson(StringaCassa, False)
-        If NumeroProgressivo = 22 Then
+        res = InviaEpson(StringaCassa, False)
+        If res = 22 Then
             GetStatoRT_EpsonFP.Esito = ECRErrors.ECR_ErroreFunzioneNonAbilitata
             GoTo GetStatoRT_EpsonFP_Error
-        ElseIf NumeroProgressivo <> -1 Then
+        ElseIf res <> -1 Then
             GetStatoRT_EpsonFP.Esito = ECRErrors.StampanteOccupata
             GoTo GetStatoRT_EpsonFP_Error
         End If
@@ -3059,8 +3059,8 @@ VerificaStato_error:
         GetStatoRT_EpsonFP.OccupazioneDGFE = -1
         '
         StringaCassa = "107701"
-        NumeroProgressivo = InviaEpson(StringaCassa, False)
-        If NumeroProgressivo = -1 Then
+        res = InviaEpson(StringaCassa, False)
+        If res = -1 Then
             ' The occupancy is two characters that start seven after "1077".
             GetStatoRT_EpsonFP.OccupazioneDGFE = CInt(Val(Mid(StringaEco, InStr(StringaEco, "1077") + 4 + 3, 2)))
         End If
