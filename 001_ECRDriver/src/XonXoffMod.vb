@@ -102,7 +102,7 @@ Module XonXoffMod
 
                   LanECR.ReceiveTimeout = 1000
 
-                  Dim inizioPing As Long = TimeGet()
+                  Dim InizioCollegamento As Long = TimeGet()
 
                   ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Inizio collegamento")
                   LanECR.BeginConnect(Registratore.IPAddress, Registratore.SocketPort, AddressOf RitornoSocket, Nothing)
@@ -111,7 +111,7 @@ Module XonXoffMod
                   ' The deadline is taken modulo 86400000. If the start time plus 4000 reaches
                   ' that value, the deadline wraps to a small number and the wait ends at the
                   ' first check.
-                  While (inizioPing + 4000) Mod 86400000 > TimeGet
+                  While (InizioCollegamento + 4000) Mod 86400000 > TimeGet
                      Application.DoEvents()
                      If LanECR.Connected Then
                         Connected = True
@@ -463,12 +463,12 @@ Fine:
 
                   LanECR.ReceiveTimeout = 1000
 
-                  Dim inizioPing As Long = TimeGet()
+                  Dim InizioCollegamento As Long = TimeGet()
 
                   ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Inizio collegamento")
                   LanECR.BeginConnect(Registratore.IPAddress, Registratore.SocketPort, AddressOf RitornoSocket, Nothing)
 
-                  While (inizioPing + 4000) Mod 86400000 > TimeGet
+                  While (InizioCollegamento + 4000) Mod 86400000 > TimeGet
                      Application.DoEvents()
                      If LanECR.Connected Then
                         Connected = True
@@ -1432,11 +1432,11 @@ Fine:
                LanECR = New System.Net.Sockets.Socket(System.Net.Sockets.AddressFamily.InterNetwork, System.Net.Sockets.SocketType.Stream, System.Net.Sockets.ProtocolType.Tcp)
 
                LanECR.ReceiveTimeout = 1000
-               Dim inizioPing As Long = TimeGet()
+               Dim InizioCollegamento As Long = TimeGet()
                ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Inizio collegamento")
                LanECR.BeginConnect(Registratore.IPAddress, Registratore.SocketPort, AddressOf RitornoSocket, Nothing)
 
-               While (inizioPing + 4000) Mod 86400000 > TimeGet
+               While (InizioCollegamento + 4000) Mod 86400000 > TimeGet
                   Application.DoEvents()
                   If LanECR.Connected Then
                      Connected = True
@@ -1652,10 +1652,10 @@ FineSeriale:
                LanECR = New System.Net.Sockets.Socket(System.Net.Sockets.AddressFamily.InterNetwork, System.Net.Sockets.SocketType.Stream, System.Net.Sockets.ProtocolType.Tcp)
 
                LanECR.ReceiveTimeout = 1000
-               Dim inizioPing As Long = TimeGet()
+               Dim InizioCollegamento As Long = TimeGet()
                LanECR.BeginConnect(Registratore.IPAddress, Registratore.SocketPort, AddressOf RitornoSocket, Nothing)
 
-               While (inizioPing + 4000) Mod 86400000 > TimeGet
+               While (InizioCollegamento + 4000) Mod 86400000 > TimeGet
                   Application.DoEvents()
                   If LanECR.Connected Then
                      Connected = True
@@ -1747,10 +1747,10 @@ Fine:
                LanECR = New System.Net.Sockets.Socket(System.Net.Sockets.AddressFamily.InterNetwork, System.Net.Sockets.SocketType.Stream, System.Net.Sockets.ProtocolType.Tcp)
 
                LanECR.ReceiveTimeout = 1000
-               Dim inizioPing As Long = TimeGet()
+               Dim InizioCollegamento As Long = TimeGet()
                LanECR.BeginConnect(Registratore.IPAddress, Registratore.SocketPort, AddressOf RitornoSocket, Nothing)
 
-               While (inizioPing + 4000) Mod 86400000 > TimeGet
+               While (InizioCollegamento + 4000) Mod 86400000 > TimeGet
                   Application.DoEvents()
                   If LanECR.Connected Then
                      Connected = True
@@ -1839,11 +1839,11 @@ Fine:
                LanECR = New System.Net.Sockets.Socket(System.Net.Sockets.AddressFamily.InterNetwork, System.Net.Sockets.SocketType.Stream, System.Net.Sockets.ProtocolType.Tcp)
 
                LanECR.ReceiveTimeout = 1000
-               Dim inizioPing As Long = TimeGet()
+               Dim InizioCollegamento As Long = TimeGet()
                ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Inizio collegamento")
                LanECR.BeginConnect(Registratore.IPAddress, Registratore.SocketPort, AddressOf RitornoSocket, Nothing)
 
-               While (inizioPing + 2000) Mod 86400000 > TimeGet
+               While (InizioCollegamento + 2000) Mod 86400000 > TimeGet
                   Application.DoEvents()
                   If LanECR.Connected Then
                      Connected = True
@@ -1979,11 +1979,11 @@ Fine:
                LanECR = New System.Net.Sockets.Socket(System.Net.Sockets.AddressFamily.InterNetwork, System.Net.Sockets.SocketType.Stream, System.Net.Sockets.ProtocolType.Tcp)
 
                LanECR.ReceiveTimeout = 1000
-               Dim inizioPing As Long = TimeGet()
+               Dim InizioCollegamento As Long = TimeGet()
                ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Inizio collegamento")
                LanECR.BeginConnect(Registratore.IPAddress, Registratore.SocketPort, AddressOf RitornoSocket, Nothing)
 
-               While (inizioPing + 2000) Mod 86400000 > TimeGet
+               While (InizioCollegamento + 2000) Mod 86400000 > TimeGet
                   Application.DoEvents()
                   If LanECR.Connected Then
                      Connected = True
@@ -2097,11 +2097,11 @@ Fine:
                LanECR = New System.Net.Sockets.Socket(System.Net.Sockets.AddressFamily.InterNetwork, System.Net.Sockets.SocketType.Stream, System.Net.Sockets.ProtocolType.Tcp)
 
                LanECR.ReceiveTimeout = 1000
-               Dim inizioPing As Long = TimeGet()
+               Dim InizioCollegamento As Long = TimeGet()
 
                LanECR.BeginConnect(Registratore.IPAddress, Registratore.SocketPort, AddressOf RitornoSocket, Nothing)
 
-               While (inizioPing + 2000) Mod 86400000 > TimeGet
+               While (InizioCollegamento + 2000) Mod 86400000 > TimeGet
                   Application.DoEvents()
                   If LanECR.Connected Then
                      Connected = True
@@ -2189,11 +2189,11 @@ Fine:
                LanECR = New System.Net.Sockets.Socket(System.Net.Sockets.AddressFamily.InterNetwork, System.Net.Sockets.SocketType.Stream, System.Net.Sockets.ProtocolType.Tcp)
 
                LanECR.ReceiveTimeout = 1000
-               Dim inizioPing As Long = TimeGet()
+               Dim InizioCollegamento As Long = TimeGet()
 
                LanECR.BeginConnect(Registratore.IPAddress, Registratore.SocketPort, AddressOf RitornoSocket, Nothing)
 
-               While (inizioPing + 2000) Mod 86400000 > TimeGet
+               While (InizioCollegamento + 2000) Mod 86400000 > TimeGet
                   Application.DoEvents()
                   If LanECR.Connected Then
                      Connected = True
@@ -2355,11 +2355,11 @@ Fine:
                LanECR = New System.Net.Sockets.Socket(System.Net.Sockets.AddressFamily.InterNetwork, System.Net.Sockets.SocketType.Stream, System.Net.Sockets.ProtocolType.Tcp)
 
                LanECR.ReceiveTimeout = 1000
-               Dim inizioPing As Long = TimeGet()
+               Dim InizioCollegamento As Long = TimeGet()
 
                LanECR.BeginConnect(Registratore.IPAddress, Registratore.SocketPort, AddressOf RitornoSocket, Nothing)
 
-               While (inizioPing + 2000) Mod 86400000 > TimeGet
+               While (InizioCollegamento + 2000) Mod 86400000 > TimeGet
                   Application.DoEvents()
                   If LanECR.Connected Then
                      Connected = True
@@ -2829,12 +2829,12 @@ Fine:
                LanECR = New System.Net.Sockets.Socket(System.Net.Sockets.AddressFamily.InterNetwork, System.Net.Sockets.SocketType.Stream, System.Net.Sockets.ProtocolType.Tcp)
 
                LanECR.ReceiveTimeout = 1000
-               Dim inizioPing As Long = TimeGet()
+               Dim InizioCollegamento As Long = TimeGet()
 
                ScriviLOG(Format(Now, "dd/MM/yyyy HH:mm:ss.fff") & " - Inizio collegamento")
                LanECR.BeginConnect(Registratore.IPAddress, Registratore.SocketPort, AddressOf RitornoSocket, Nothing)
 
-               While (inizioPing + 2000) Mod 86400000 > TimeGet
+               While (InizioCollegamento + 2000) Mod 86400000 > TimeGet
                   Application.DoEvents()
                   If LanECR.Connected Then
                      Connected = True
@@ -2959,11 +2959,11 @@ Fine:
                LanECR = New System.Net.Sockets.Socket(System.Net.Sockets.AddressFamily.InterNetwork, System.Net.Sockets.SocketType.Stream, System.Net.Sockets.ProtocolType.Tcp)
 
                LanECR.ReceiveTimeout = 1000
-               Dim inizioPing As Long = TimeGet()
+               Dim InizioCollegamento As Long = TimeGet()
 
                LanECR.BeginConnect(Registratore.IPAddress, Registratore.SocketPort, AddressOf RitornoSocket, Nothing)
 
-               While (inizioPing + 2000) Mod 86400000 > TimeGet
+               While (InizioCollegamento + 2000) Mod 86400000 > TimeGet
                   Application.DoEvents()
                   If LanECR.Connected Then
                      Connected = True
@@ -3044,10 +3044,10 @@ Fine:
                   LanECR = New System.Net.Sockets.Socket(System.Net.Sockets.AddressFamily.InterNetwork, System.Net.Sockets.SocketType.Stream, System.Net.Sockets.ProtocolType.Tcp)
 
                   LanECR.ReceiveTimeout = 1000
-                  Dim inizioPing As Long = TimeGet()
+                  Dim InizioCollegamento As Long = TimeGet()
                   LanECR.BeginConnect(Registratore.IPAddress, Registratore.SocketPort, AddressOf RitornoSocket, Nothing)
 
-                  While (inizioPing + 2000) Mod 86400000 > TimeGet
+                  While (InizioCollegamento + 2000) Mod 86400000 > TimeGet
                      Application.DoEvents()
                      If LanECR.Connected Then
                         Connected = True
@@ -3141,11 +3141,11 @@ Fine:
                   LanECR = New System.Net.Sockets.Socket(System.Net.Sockets.AddressFamily.InterNetwork, System.Net.Sockets.SocketType.Stream, System.Net.Sockets.ProtocolType.Tcp)
 
                   LanECR.ReceiveTimeout = 1000
-                  Dim inizioPing As Long = TimeGet()
+                  Dim InizioCollegamento As Long = TimeGet()
 
                   LanECR.BeginConnect(Registratore.IPAddress, Registratore.SocketPort, AddressOf RitornoSocket, Nothing)
 
-                  While (inizioPing + 2000) Mod 86400000 > TimeGet
+                  While (InizioCollegamento + 2000) Mod 86400000 > TimeGet
                      Application.DoEvents()
                      If LanECR.Connected Then
                         Connected = True
