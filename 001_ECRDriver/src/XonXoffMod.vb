@@ -39,7 +39,7 @@ Module XonXoffMod
       Debug.Print(ComandoLibero)
       Dim Ret As New ErroriECRStru
       Dim RispostaScontrino As String
-      Dim PrimaFase As Short = 0
+      Dim Tentativi As Short = 0
 
 
       Registratore = Registratoreset
@@ -48,7 +48,7 @@ Module XonXoffMod
 
 
       On Error Resume Next
-      PrimaFase = 0
+      Tentativi = 0
 
       If Registratore.Connessione = ConnectionType.Seriale Then
 
@@ -87,7 +87,7 @@ Module XonXoffMod
             On Error GoTo 0
          End With
       Else
-         ' PrimaFase counts ping failures and connect failures together. After four retries the
+         ' Tentativi counts ping failures and connect failures together. After four retries the
          ' fifth failure ends the attempt. The worst case is five 4000 ms connect waits plus four
          ' 2000 ms pauses, about 28 s plus ping time.
          While (True)
@@ -122,11 +122,11 @@ Module XonXoffMod
 
 
                   If Connected = False Then
-                     If PrimaFase < 4 Then
+                     If Tentativi < 4 Then
                         LanECR.Disconnect(True)
                         LanECR.Close()
                         Aspetta(2000)
-                        PrimaFase += 1
+                        Tentativi += 1
                         Continue While
                      Else
                         CodiceErrore = 5
@@ -140,9 +140,9 @@ Module XonXoffMod
                   On Error GoTo 0
                   GoTo Collegato
                Else
-                  If PrimaFase < 4 Then
+                  If Tentativi < 4 Then
                      Aspetta(1000)
-                     PrimaFase += 1
+                     Tentativi += 1
                   Else
                      Exit While
                   End If
@@ -407,7 +407,7 @@ Fine:
       Debug.Print(LotteryCode)
       Dim Ret As New ErroriECRStru
       Dim RispostaScontrino As String
-      Dim PrimaFase As Short = 0
+      Dim Tentativi As Short = 0
 
 
       Registratore = Registratoreset
@@ -421,7 +421,7 @@ Fine:
       Dim CodiceErrore As Integer
 
       On Error Resume Next
-      PrimaFase = 0
+      Tentativi = 0
 
       If Registratore.Connessione = ConnectionType.Seriale Then
          With Comm
@@ -479,11 +479,11 @@ Fine:
 
 
                   If Connected = False Then
-                     If PrimaFase < 4 Then
+                     If Tentativi < 4 Then
                         LanECR.Disconnect(True)
                         LanECR.Close()
                         Aspetta(2000)
-                        PrimaFase += 1
+                        Tentativi += 1
                         Continue While
                      Else
                         CodiceErrore = 5
@@ -495,9 +495,9 @@ Fine:
                   On Error GoTo 0
                   GoTo Collegato
                Else
-                  If PrimaFase < 4 Then
+                  If Tentativi < 4 Then
                      Aspetta(1000)
-                     PrimaFase += 1
+                     Tentativi += 1
                   Else
                      Exit While
                   End If
@@ -1376,7 +1376,7 @@ Fine:
       Dim Intestazione As String
       Dim ArrivoRiga As String
 
-      Dim PrimaFase As Short = 0
+      Dim Tentativi As Short = 0
 
 
       ' Widths above 48 fall back to 32, not to 48. Smaller widths are used unchanged.
@@ -1446,11 +1446,11 @@ Fine:
                End While
 
                If Connected = False Then
-                  If PrimaFase < 4 Then
+                  If Tentativi < 4 Then
                      LanECR.Disconnect(True)
                      LanECR.Close()
                      Aspetta(2000)
-                     PrimaFase += 1
+                     Tentativi += 1
                      Continue While
                   Else
                      Exit While
@@ -3008,7 +3008,7 @@ Fine:
       Dim Ret As New ErroriECRStru
 
       On Error Resume Next
-      Dim PrimaFase As Short = 0
+      Dim Tentativi As Short = 0
       Dim PortaAperta As Boolean
       Registratore = RegistratoreSet
 
@@ -3056,11 +3056,11 @@ Fine:
                   End While
 
                   If Connected = False Then
-                     If PrimaFase < 4 Then
+                     If Tentativi < 4 Then
                         LanECR.Disconnect(True)
                         LanECR.Close()
                         Aspetta(2000)
-                        PrimaFase += 1
+                        Tentativi += 1
                         Continue While
                      Else
                         Exit While
@@ -3103,7 +3103,7 @@ Fine:
    Public Function RistampaUltimoScontrinoSarema(ByRef RegistratoreSet As ECRStructure, ByVal Tipo As Short, ByVal Sala As Short, ByVal DaRadio As Short) As ErroriECRStru
       Dim Ret As New ErroriECRStru
 
-      Dim PrimaFase As Short = 0
+      Dim Tentativi As Short = 0
       Dim PortaAperta As Boolean
       Registratore = RegistratoreSet
 
@@ -3154,11 +3154,11 @@ Fine:
                   End While
 
                   If Connected = False Then
-                     If PrimaFase < 4 Then
+                     If Tentativi < 4 Then
                         LanECR.Disconnect(True)
                         LanECR.Close()
                         Aspetta(2000)
-                        PrimaFase += 1
+                        Tentativi += 1
                         Continue While
                      Else
                         Exit While
