@@ -70,7 +70,7 @@ ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
         ' module-level and persist across calls. A non-numeric value in positions 3 to 5 makes
         ' Int32.Parse throw.
         If Registratore.Options <> "" Then
-            Dim Appo() As String = Registratore.Options.ToString.Split(";")
+            Dim Appo() As String = Registratore.Options.Split(";")
             If Appo(0) <> "" Then
                 Select Case Appo(0)
                     Case "0"
